@@ -1,0 +1,4 @@
+Partial Public Class RDbFormatDialog
+    Inherits System.Windows.Forms.UserControl
+
+End Class
