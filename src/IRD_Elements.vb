@@ -11,7 +11,7 @@ Public Interface IRD_Elements
 
     Overloads Sub Add(ByVal iElement As IRD_Element)
     Overloads Sub Add(ByVal iElements As IRD_Elements)
-    Sub Append_XML(ByVal lVersion As dramevel.bi.et.RDReportCommon.RIVersion, ByVal iParentNode As System.Xml.XmlElement)
+    Sub Append_XML(ByVal lVersion As RDReportCommon.RIVersion, ByVal iParentNode As System.Xml.XmlElement)
     Sub InsertAt(ByVal iElement As IRD_Element, ByVal iPosition As Integer)
     Function Item(ByVal iCount As Integer) As IRD_Element
     Sub Remove(ByVal iKey As Object)

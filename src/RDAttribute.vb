@@ -2,6 +2,7 @@ Option Strict Off
 Option Explicit On
 Imports System.Xml
 Imports dramevel.bi.et.common.appl
+Imports dramevel.bi.et.ReportDesigner.RDReportCommon
 
 ''' <summary>
 ''' Holds one report attribute and converts its presentations between the single byte code used

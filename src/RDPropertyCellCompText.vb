@@ -137,7 +137,7 @@ Public Class RDPropertyCellCompText
         Else
             ' On backends below this level only BEx texts are offered. The central list is filled
             ' before it is shown.
-            If Not Backend.isEHPMinSP("70118") Then
+            If Not Info.Backend.isEHPMinSP("70118") Then
                 'at this time only Programm is supported if backend version is between 10 and appropriate SP/Version for 70118.SPD 24/EHP4 for 7.0/SPD 18/EHP1 for 7.01
                 pComp.CustomTextType = RDCellComponent.eCustomTextType.BExText
                 ToggleTextInput(True)

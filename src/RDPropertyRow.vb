@@ -21,7 +21,7 @@ Public Class RDPropertyRow
 
         ' numPosition is capped at the parent pattern's row count; for example, 4 rows give a
         ' maximum of 4.
-        Dim numberOfRowsInTable As RowPattern = RDReportCommon.cRDRowPattern(iRDbElement.Parent)
+        Dim numberOfRowsInTable As RDRowpattern = RDReportCommon.cRDRowPattern(iRDbElement.Parent)
         Me.numPosition.Maximum = New Decimal(numberOfRowsInTable.GetRows.Count)
         ' Value is set before Minimum becomes 1, and the flag swallows any change event this
         ' raises.

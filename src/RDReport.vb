@@ -850,7 +850,7 @@ Public Class RDReport
         Dim lSupressEvts As Boolean = RDCommon.SuppressEvents
         RDCommon.SuppressEvents = True
 
-        Dim lBlock As RDBlock = RDReportCommon.cRDBlock(Blocks(iBlock.PositionInCollection))
+        Dim lBlock As RDBlock = RDReportCommon.cRDBlock(Blocks.Item(iBlock.PositionInCollection))
         lBlock.Delete_Children()
         Blocks.Remove(iBlock.PositionInCollection)
         iBlock.OwnFormat = Nothing
