@@ -117,9 +117,9 @@ Optional ByVal iIsKey As Boolean = False, Optional ByVal iIsText As Boolean = Fa
                 pIsKey = True
                 pText = "internal, non-display presentation like KEY"
             Case ePresentation.CUSTOM
-                COMMON.Log.Debug.StopHere("do not use this constructor for custom presentation")
+                COMMON.appl.Log.Debug.StopHere("do not use this constructor for custom presentation")
             Case Else
-                COMMON.Log.Debug.StopHere("unhandled presentation")
+                COMMON.appl.Log.Debug.StopHere("unhandled presentation")
         End Select
     End Sub
 
@@ -158,7 +158,7 @@ Optional ByVal iIsKey As Boolean = False, Optional ByVal iIsText As Boolean = Fa
         If [Enum].IsDefined(GetType(ePresentation), iString) Then
             pType = [Enum].Parse(GetType(ePresentation), iString)
         Else
-            COMMON.Log.Debug.Fail("undefined Presentation Type: " & iString, "")
+            COMMON.appl.Log.Debug.Fail("undefined Presentation Type: " & iString, "")
         End If
         pName = iNode.SelectSingleNode("Name").InnerText
         pText = iNode.SelectSingleNode("Text").InnerText
