@@ -1,4 +1,4 @@
-Public Class EditBorderCtl
+Partial Public Class EditBorderCtl
     Inherits System.Windows.Forms.UserControl
 
     Public Sub New()

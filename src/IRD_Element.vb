@@ -22,6 +22,14 @@ Public Interface IRD_Element
     ReadOnly Property MasterFormat() As RDFormat
     ReadOnly Property MergedFormat() As RDFormat
     ReadOnly Property VisibleFormat() As RDFormat
+    ''' <summary>
+    ''' The format shown in toolbars and dialogs; with iWithEventing its commands reach the element.
+    ''' </summary>
+    ReadOnly Property ToolbarFormat(Optional ByVal iWithEventing As Boolean = True) As RDFormat
+    ''' <summary>
+    ''' Default member: element(iWithEventing) is ToolbarFormat(iWithEventing).
+    ''' </summary>
+    Default ReadOnly Property Item(ByVal iWithEventing As Boolean) As RDFormat
     ReadOnly Property DoesNotHaveCellFormat() As Boolean
     Property OwnFormat() As RDFormat
     ReadOnly Property getContextMenu() As Syncfusion.Windows.Forms.Tools.XPMenus.PopupMenu
@@ -35,6 +43,10 @@ Public Interface IRD_Element
     ''' </summary>
     Property Parent() As IRD_Element
     ReadOnly Property Guid() As String
+    ''' <summary>
+    ''' Type of the element class, for commands that call its methods by reflection.
+    ''' </summary>
+    ReadOnly Property GetTypeofMe() As Type
     ReadOnly Property GetCoordinates() As RDCommon.GridCordinates
     ''' <summary>
     ''' Tree node that represents this element in the structure tree.

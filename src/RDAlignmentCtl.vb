@@ -4,7 +4,7 @@ Imports System.Windows.Forms
 
 Imports dramevel.bi.et.common.appl
 
-Public Class RDAlignmentCtl
+Partial Public Class RDAlignmentCtl
     Inherits System.Windows.Forms.UserControl
 
     ''' <summary>

@@ -25,7 +25,7 @@ Public Class RDBlock
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub CreateStaticSection(ByVal iRowPattern As RDRowpattern)
-        With Log
+        With New Log
             .Push(.Level.Debug, "RDBLOCK: create Static Block")
             ' The previous SuppressEvents value is saved and restored at the end, so a caller that
             ' already suppressed events keeps that setting.
@@ -53,7 +53,7 @@ Public Class RDBlock
     ''' <param name="iQuery">The associated query. If no query is provided, a new query addin is called.</param>
     ''' <remarks></remarks>
     Public Sub CreateFromQuery(ByVal iQuery As RDQuery)
-        With Log
+        With New Log
             .Push(.Level.Debug, "RDBLOCK: createfromQuery start")
             ' A new query is created only when none is given and the block is dynamic. If the new
             ' query is not valid for formatting, the method returns and leaves the block
@@ -88,7 +88,7 @@ Public Class RDBlock
     ''' <param name="iRowPattern"></param>
     ''' <remarks></remarks>
     Public Sub CreateFromHeaderFooter(ByVal iRowPattern As RDRowpattern)
-        With Log
+        With New Log
             .Push(.Level.Debug, "RDBLOCK: createfromHeaderFooter start")
             Dim lTempSuppressEvents As Boolean = RDCommon.SuppressEvents
             RDCommon.SuppressEvents = True
@@ -119,7 +119,7 @@ Public Class RDBlock
 
     Private Sub CreateFromQueryView()
         ' ##PERFORMACNE
-        With Log
+        With New Log
             .Push(.Level.Debug, "RDBLOCK: createFromQueryView Start")
             Const iLevel As Integer = 0
             ' The group's parent is set before CreateFromQuery builds its content, at level 0.
@@ -516,7 +516,7 @@ Public Class RDBlock
     End Property
 
     Public Sub SetQueryID(ByVal iNewQueryID As Integer)
-        With Log
+        With New Log
             .Debug.Assert(RDReportCommon.getFromQueryCollection(iNewQueryID) IsNot Nothing, "No information provided")
             pQueryID = iNewQueryID
         End With
@@ -534,7 +534,7 @@ Public Class RDBlock
 
     Public Overrides Property Width() As Integer
         Get
-            With Log
+            With New Log
                 Dim lReturn As Integer
                 ' The width is the sum of the first row's cell widths. Example: cells of 100, 150
                 ' and 50 give 300. If there is no first row, the width is 0.
@@ -707,7 +707,7 @@ Public Class RDBlock
 
     Public Overrides ReadOnly Property GetRows() As RDRows
         Get
-            With Log
+            With New Log
                 .Push(.Level.Debug, "RDBLOCK: GetRows")
                 Dim lContentRow As RDGroup
                 Dim lRDRows As RDRows = Nothing
@@ -932,7 +932,7 @@ Public Class RDBlock
         End If
         lRDFormat.CanEditTextStyle = lCanEditTextStyle
         If (lRDFormat IsNot Nothing) Then
-            Dim lPopupMenu As PopupMenu = lRDFormat.ToContextmenu(True, lCanEditTextStyle, True)
+            Dim lPopupMenu As PopupMenu = lRDFormat.CreateFormatContextMenu(True, lCanEditTextStyle, True)
             ' Items are moved one at a time from the temporary menu into this one. Each is removed
             ' first, so it belongs to only one menu. The loop ends when the temporary menu is
             ' empty.
@@ -1027,7 +1027,7 @@ Public Class RDBlock
             ' Columns are deleted only when a current selection exists. Otherwise deleting a
             ' column does nothing.
             If RDReportCommon.Controller.RDControl.MainDocument.CurrentSelection IsNot Nothing Then 'Wenn ich ein Element lösche, verwende ich es als Fixpunkt der Column-Operation, z.B. Column-left
-                RDReportCommon.cRDColumn(iElement).ContextMenuDeleteColumn(iElement)  ' This applies pCurrentSelection
+                RDReportCommon.cRDColumn(iElement).ContextMenuDeleteColumn(iElement, EventArgs.Empty)  ' This applies pCurrentSelection
             End If
         Else
             MyBase.DeleteChild(iElement)

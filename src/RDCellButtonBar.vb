@@ -8,7 +8,7 @@ Imports dramevel.bi.et.common.appl
 ''' <summary>
 ''' Class RDCellButtonbar.
 ''' </summary>
-Public Class RDCellButtonBar
+Partial Public Class RDCellButtonBar
     Inherits System.Windows.Forms.UserControl
 
 #Region " Windows Form Designer generated code "
@@ -142,7 +142,7 @@ Public Class RDCellButtonBar
 
     Private Function GenerateFieldAsLabel(ByVal lComp As RDCellComponent, ByVal lNumExpander As Integer) As Control
         Dim lLabel As New Label
-        lLabel.Font = lComp.VisibleFormat.TextStyle(7)
+        lLabel.Font = lComp.VisibleFormat.TextStyle.Font(7)
         lLabel.BackColor = cFieldBackColor
         lLabel.Text = lComp.DisplayString
         ' Free width after pnlLeft (10) and pnlRight (4), split by the components not yet counted
@@ -171,7 +171,7 @@ Public Class RDCellButtonBar
 
     Private Function GenerateFieldAsButton(ByVal lComp As RDCellComponent, ByVal lNumExpander As Integer) As Control
         Dim lButton As New Button
-        lButton.Font = lComp.VisibleFormat.TextStyle(7)
+        lButton.Font = lComp.VisibleFormat.TextStyle.Font(7)
         lButton.BackColor = cFieldBackColor
         lButton.Text = lComp.DisplayString
         lButton.Width = CInt((Me.Width - (pnlLeft.Width + pnlRight.Width)) / (pCell.Components.Count - lNumExpander))

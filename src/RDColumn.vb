@@ -3,6 +3,7 @@ Option Strict On
 
 Imports System.Xml
 Imports dramevel.bi.et.common.appl
+Imports dramevel.bi.et.ReportDesigner.RDCommon
 
 
 
@@ -684,7 +685,7 @@ Public Class RDColumn
         Dim lMenu As Syncfusion.Windows.Forms.Tools.XPMenus.PopupMenu
 
         If Not lFormat Is Nothing Then
-            lMenu = lFormat.ContextMenu(True, lCanStyleText, True)
+            lMenu = lFormat.CreateFormatContextMenu(True, lCanStyleText, True)
             ' The format's menu items are moved one at a time from the front, so they keep their
             ' order at the end of the column menu.
             Do Until lMenu.ParentBarItem.Items.Count = 0
@@ -891,7 +892,7 @@ Public Class RDColumn
         SuppressEvents = True
         lMergePatternToUpdate.UpdateMergeInformation()
         SuppressEvents = lLastSuppressEvents
-        Call OnElementChanged(CType(RedrawMode.Cells + RedrawMode.Outline, RedrawMode), GetCorrespondingBlock)
+        Call OnElementChanged(CType(RedrawMode.Grid + RedrawMode.Cells + RedrawMode.Outline, RedrawMode), GetCorrespondingBlock)
     End Sub
 
     Private Sub ContextMenu_SetWidth(ByVal sender As Object, ByVal e As System.EventArgs)

@@ -13,7 +13,7 @@ Imports dramevel.bi.et.Communication
 
 #End Region
 
-Partial Class RDControl
+Public Partial Class RDControl
 
     Private Const pDocking As Boolean = False
 
@@ -1135,11 +1135,11 @@ Partial Class RDControl
                         'textformat has to be joined with the BOXFORMAT and be treated as textformat
 
                         'get Cell Formats
-                        Dim lFormatCell As RDFormat = lCell.get_ToolbarFormat(False)
+                        Dim lFormatCell As RDFormat = lCell.ToolbarFormat(False)
                         ' The key is taken from the cell style before the clone below.
                         Dim lKey As String = lFormatCell.CellStyle.ToString()
-                        'clone cell format, because of setting GUIDs in get_ToolbarFormat
-                        lFormatCell = lFormatCell.Clone(False).AsFormat()
+                        'clone cell format, because of setting GUIDs in ToolbarFormat
+                        lFormatCell = lFormatCell.Clone(False)
 
                         ' Counts whether this cell's GUID was already added to an existing entry,
                         ' so it is added at most once per cell.
@@ -1154,7 +1154,7 @@ Partial Class RDControl
 
                                     If TypeOf lComponent Is RDCellComponent Then
                                         If CType(lComponent, RDCellComponent).CanFormat Then
-                                            Dim lcpFormat As RDFormat = CType(lComponent, RDCellComponent).get_ToolbarFormat(False)
+                                            Dim lcpFormat As RDFormat = CType(lComponent, RDCellComponent).ToolbarFormat(False)
 
                                             'BUGFIX 10470 
 
@@ -2305,14 +2305,14 @@ Partial Class RDControl
 
 #Region "Menu Insert"
     Public Sub AlignColumns()
-        ' OSS NOTE 1585309 Block cannot be retrieved via Report.Blocks().. 
+        ' OSS NOTE 1585309 Block is retrieved via Report.Blocks.Item(), as Report.Blocks() takes a block type. 
         ' methods reports on multiple blocks (example dynamic datas and static texts)
         Dim lForAlignBlock As RDBlock
         ' Uses the block of the selection, or the first block (1-based) when nothing is selected.
         ' Its first row is the template.
         If Me.mMainDocument.CurrentSelection Is Nothing Then
             ' Take now first block
-            lForAlignBlock = RDReportCommon.cRDBlock(Me.mController.Report.Blocks(1))
+            lForAlignBlock = RDReportCommon.cRDBlock(Me.mController.Report.Blocks.Item(1))
         Else
             ' Take block corresponding to selection
             lForAlignBlock = Me.mMainDocument.CurrentSelection.GetCorrespondingBlock

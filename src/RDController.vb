@@ -20,6 +20,7 @@ Imports dramevel.bi.et.common.BExObjects
 Imports dramevel.bi.et.common.BExMsg
 Imports dramevel.bi.et.common.BExMsg.BExMessageGlobal
 Imports dramevel.bi.et.common.BExXMLServices
+Imports dramevel.bi.et.ReportDesigner.RDCommon
 
 Public Class RDController
 
@@ -1813,7 +1814,7 @@ Public Class RDController
             lMessage = GetTextFromBW("607", "Do you really want to delete the report?")
 
             'Execute action?
-            If Message.QuestionYesNo(, lMessage) _
+            If Message.QuestionYesNo(RDReportCommon.BExRD, lMessage) _
             = MsgBoxResult.Yes Then
                 Dim lDeleteResult As OSDeleteResult
                 Dim lOpenSaveServices As IOSServicesProvider = GetOpenSaveServicesProvider(OSDataProvType.Backend)

@@ -256,7 +256,7 @@ Public Class RDDimension
             '=== Members ===
             myChildnode = RDReportCommon.SerializeXMLDocument.CreateElement("Members")
             For Each myMember As RDMember In pMembers.Values
-                myChildnode.AppendChild(myMember.Serialize)
+                myChildnode.AppendChild(myMember.GetSerializedNode)
             Next
             myNode.AppendChild(myChildnode)
 

@@ -75,7 +75,7 @@ Partial Class RDDocument
         Me.ctlRulerHorizontal.Name = "ctlRulerHorizontal"
         Me.ctlRulerHorizontal.Orientation = dramevel.bi.et.ReportDesigner.RDRulerControl.enumOrientation.eoHorizontal
         Me.ctlRulerHorizontal.RulerAlignment = dramevel.bi.et.ReportDesigner.RDRulerControl.enumRulerAlignment.eraBottom
-        Me.ctlRulerHorizontal.ScaleMode = dramevel.bi.et.ReportDesigner.RDRulerControl.enumScaleMode.Centimeters
+        Me.ctlRulerHorizontal.ScaleMode = dramevel.bi.et.ReportDesigner.RDRulerControl.enumScaleMode.Centimeter
         Me.ctlRulerHorizontal.Size = New System.Drawing.Size(792, 25)
         Me.ctlRulerHorizontal.StartValue = 0
         Me.ctlRulerHorizontal.TabIndex = 5
@@ -116,7 +116,7 @@ Partial Class RDDocument
         Me.ctlRulerVertical.Name = "ctlRulerVertical"
         Me.ctlRulerVertical.Orientation = dramevel.bi.et.ReportDesigner.RDRulerControl.enumOrientation.eoVertical
         Me.ctlRulerVertical.RulerAlignment = dramevel.bi.et.ReportDesigner.RDRulerControl.enumRulerAlignment.eraBottom
-        Me.ctlRulerVertical.ScaleMode = dramevel.bi.et.ReportDesigner.RDRulerControl.enumScaleMode.Centimeters
+        Me.ctlRulerVertical.ScaleMode = dramevel.bi.et.ReportDesigner.RDRulerControl.enumScaleMode.Centimeter
         Me.ctlRulerVertical.Size = New System.Drawing.Size(26, 592)
         Me.ctlRulerVertical.StartValue = 0
         Me.ctlRulerVertical.TabIndex = 5

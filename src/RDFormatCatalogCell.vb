@@ -19,7 +19,7 @@ Imports dramevel.bi.et.designobjects
 
 Imports Syncfusion.Windows.Forms
 Imports System.Resources
-Public Class RDFormatCatalogCell
+Partial Public Class RDFormatCatalogCell
     Inherits UserControl
 
     ' Standard Attribute
@@ -500,8 +500,8 @@ Public Class RDFormatCatalogCell
     ''' Be careful: highliting mode could interfere with the setcontextmenu mode.
     ''' </remarks>
     Public Sub setContextMenu(Optional ByVal iWithEvents As Boolean = True)
-        Dim lContextMenu As System.Windows.Forms.ContextMenu = Format.BuildXPContextMenu(mCellFormatAllowed, mTextFormatAllowed, False)
-        RDControl.SetXPContextMenu(Me, lContextMenu)
+        Dim lContextMenu As Syncfusion.Windows.Forms.Tools.XPMenus.PopupMenu = Format.CreateFormatContextMenu(mCellFormatAllowed, mTextFormatAllowed, False)
+        RDReportCommon.Controller.RDControl.SetXPContextMenu(Me, lContextMenu)
 
         ' Handlers are added, not replaced. Calling this again with iWithEvents True for the same
         ' format subscribes a second time, and each handler then runs once per subscription.

@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Public Class RDGridDerived
+Partial Public Class RDGridDerived
 
     Public Event DerivedDragOver(ByRef drgevent As System.Windows.Forms.DragEventArgs)
 

@@ -8,7 +8,7 @@ Imports System.ComponentModel
 Imports System.Drawing
 Imports dramevel.bi.et.common.appl
 
-Public Class RDGridDyn
+Partial Public Class RDGridDyn
 
     Dim pBlock As RDBlock
 

@@ -2,7 +2,7 @@
 ''' Shows the fixed grid area of one report block, with an adjustable left spacer, and passes grid
 ''' selections on to its own listeners.
 ''' </summary>
-Public Class RDGridStatic
+Partial Public Class RDGridStatic
 
     Public Event ElementSelected(ByVal iElement As RDSelection)
     Public Event HeaderFooterCreated(ByVal iRowPatt As RDRowpattern, ByVal iType As RDCommon.eHeaderFooterType)

@@ -883,7 +883,7 @@ Public Class RDGroup
         End If
         lFormat.CanEditTextStyle = lCanEditTextStyle
 
-        Dim pContextMenuStyle As Syncfusion.Windows.Forms.Tools.XPMenus.PopupMenu = lFormat.GetContextMenu(True, lCanEditTextStyle, True)
+        Dim pContextMenuStyle As Syncfusion.Windows.Forms.Tools.XPMenus.PopupMenu = lFormat.CreateFormatContextMenu(True, lCanEditTextStyle, True)
 
         ' Items are always taken from index 0 and removed from the style menu before being
         ' added here, so all of them move over in their original order.

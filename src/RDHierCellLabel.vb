@@ -4,7 +4,7 @@ Imports dramevel.bi.et.common.appl
 ''' Shows a report cell as a rendered picture. On click, double-click or F2 it replaces the picture
 ''' with an editing button bar for that cell.
 ''' </summary>
-Public Class RDHierCellLabel
+Partial Public Class RDHierCellLabel
 
     Private pCell As RDCell
     Private pRenderBorders As Boolean = True

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Shows the image of one cell component.
 ''' </summary>
-Public Class RDImageControl
+Partial Public Class RDImageControl
 
     'Erzeugung
     Public Sub New(ByVal irdcellComponent As RDCellComponent)

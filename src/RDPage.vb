@@ -9,7 +9,7 @@ Imports dramevel.bi.et.reportdesigner.reportcommon.controller
 ''' Controls holds the section grids in top-to-bottom order, followed by Panel2 (the page) and
 ''' Panel1 (its shade). Several methods walk Controls by index and depend on that order.
 ''' </summary>
-Public Class RDPage
+Partial Public Class RDPage
 
     Public Event RDbElementSelected(ByRef iElement As RDSelection)
     Public Event AddDataprovider()

@@ -3,7 +3,7 @@ Imports dramevel.bi.et.common.appl.dataconnection
 
 Imports WTFFormel = dramevel.bi.et.ReportDesigner.Worksheet.Formulas
 
-Public Class RDPropertyCell
+Partial Public Class RDPropertyCell
     Inherits RDPropertyRDbElement
 
     Public Sub New()

@@ -1,6 +1,6 @@
 Imports dramevel.bi.et.common.appl
 
-Public Class RDPropertyCellComp
+Partial Public Class RDPropertyCellComp
 
 #Region "Class Fields"
 

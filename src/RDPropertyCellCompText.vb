@@ -5,7 +5,7 @@ Imports dramevel.bi.et.Communication
 
 #End Region
 
-Public Class RDPropertyCellCompText
+Partial Public Class RDPropertyCellCompText
     Inherits RDPropertyRDbElement
 
 #Region " Windows Form Designer generated code "

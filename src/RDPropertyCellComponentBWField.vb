@@ -1,5 +1,5 @@
 Imports dramevel.bi.et.common.appl
-Public Class RDPropertyCellComponentBWField
+Partial Public Class RDPropertyCellComponentBWField
     Inherits RDPropertyRDbElement
     Dim mListbox As New ListBox
     Dim mBWField As RDCellComponent

@@ -2,7 +2,7 @@
 ''' Property panel for a chart component in a report cell. Initialize must run before any handler
 ''' fires, because every handler dereferences the element it stores.
 ''' </summary>
-Public Class RDPropertyChartComp
+Partial Public Class RDPropertyChartComp
     Inherits RDPropertyRDbElement
 
 #Region "Fields and Constructor/Initialization"

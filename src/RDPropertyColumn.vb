@@ -1,6 +1,6 @@
 Imports Syncfusion.Windows.Forms.Tools
 
-Public Class RDPropertyColumn
+Partial Public Class RDPropertyColumn
     Inherits RDPropertyRDbElement
 
 #Region " Windows Form Designer generated code "

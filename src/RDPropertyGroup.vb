@@ -1,4 +1,4 @@
-Public Class RDPropertyGroup
+Partial Public Class RDPropertyGroup
     Inherits RDPropertyRDbElement
 
 #Region " Windows Form Designer generated code "

@@ -6,7 +6,7 @@ Imports system.String
 Imports Microsoft.VisualBasic.CompilerServices
 Imports System.ComponentModel
 Imports System
-Public Class RDPropertyRDbElement
+Partial Public Class RDPropertyRDbElement
 	Inherits System.Windows.Forms.UserControl
 
     Private WithEvents treeNode As Syncfusion.Windows.Forms.Tools.TreeViewAdv

@@ -3,7 +3,7 @@ Imports Syncfusion.Windows.Forms.Tools
 Imports dramevel.bi.et.Communication
 Imports dramevel.bi.et.XMLServices
 
-Public Class RDPropertyReport
+Partial Public Class RDPropertyReport
 
     Private WithEvents treeNode As TreeViewAdv
 

@@ -1,4 +1,4 @@
-Public Class RDPropertyRow
+Partial Public Class RDPropertyRow
     Inherits dramevel.bi.et.ReportDesigner.RDPropertyRDbElement
 
 #Region " Members "

@@ -1,6 +1,6 @@
 Imports dramevel.bi.et.common.appl
 
-Public Class RDPropertyRowPattern
+Partial Public Class RDPropertyRowPattern
     Inherits dramevel.bi.et.ReportDesigner.RDPropertyRDbElement
 
 #Region " Members "

@@ -832,7 +832,7 @@ Public Class RDRange
 		End If
 		lFormat.CanEditTextStyle = CanEditTextStyle
 		If Not (lFormat Is Nothing) Then
-			Dim lPopupMenu As Syncfusion.Windows.Forms.Tools.XPMenus.PopupMenu = lFormat.HotSpotTooltipContent(True, CanEditTextStyle, True)
+			Dim lPopupMenu As Syncfusion.Windows.Forms.Tools.XPMenus.PopupMenu = lFormat.CreateFormatContextMenu(True, CanEditTextStyle, True)
 			' Moves items one by one from the format's popup, always taking index 0, until that
 			' popup is empty.
 			While lPopupMenu.ParentBarItem.Items.Count > 0

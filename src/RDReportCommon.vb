@@ -491,6 +491,14 @@ Public Class RDReportCommon
     End Property
 
 #Region "Drag and Drop"
+    ''' <summary>Image indexes of the report-structure nodes of blocks (see RDfMain.3 and RDSection).</summary>
+    Public Enum eImageNames
+        Query = 461
+        PageHeader = 466
+        PageFooter = 465
+        StaticSection = 458
+    End Enum
+
     Public Enum eDragSource
         Grid = 1
         GroupLevelTree = 2
@@ -601,7 +609,8 @@ Public Class RDReportCommon
 
 #Region "Eventing"
 
-    Public Shared Sub OnElementChanged(ByVal iRedrawNeccessary As RDCommon.RedrawMode, ByVal iElement As IRD_Element, Optional ByVal iCommand As RDCommandObject = Nothing)
+    Public Shared Sub OnElementChanged(ByVal iRedrawNeccessary As RDCommon.RedrawMode, Optional ByVal iElement As IRD_Element = Nothing, Optional ByVal iCommand As RDCommandObject = Nothing)
+        RDUndoFrameWork.AddCommand(iCommand)
         If RDCommon.SuppressEvents = True Then
             Exit Sub 'avoid that recursive calls to the same event handlers get executed 
         End If
@@ -658,7 +667,7 @@ Public Class RDReportCommon
     End Sub
 
     'Eventing for Trace Messages against the WebreportDesigner 
-    Public Shared Sub OnCurrentOperationChanged(ByVal iString As String, ByVal iImageindex As Integer)
+    Public Shared Sub OnCurrentOperationChanged(ByVal iString As String, Optional ByVal iImageindex As Integer = -1)
         Log.Push(Log.Level.MethodParameter, "Current Operation changed Operation: " & iString, Nothing)
 
         RaiseEvent CurrentOperationChanged(iString, iImageindex)

@@ -931,7 +931,7 @@ Public Class RDRow
         lFormat.CanEditTextStyle = lCanEditTextStyle
 
         If Not lFormat Is Nothing Then
-            Dim lTempmenu As Syncfusion.Windows.Forms.Tools.XPMenus.PopupMenu = lFormat.ContextMenu(True, lCanEditTextStyle)
+            Dim lTempmenu As Syncfusion.Windows.Forms.Tools.XPMenus.PopupMenu = lFormat.CreateFormatContextMenu(True, lCanEditTextStyle)
             ' Items are moved, not copied. Each is removed from the temporary menu before
             ' being added here, and the loop ends when that menu is empty.
             Do While lTempmenu.ParentBarItem.Items.Count > 0

@@ -1445,10 +1445,10 @@ Public Class RDRowpattern
                         lMyNode.AppendChild(lNode)
                     End If
                 ElseIf Not isHierNode Then
-                    ' A plain rule that is not a hierarchy node writes the element returned by
-                    ' StructMember("Rule"). On load, Deserialize looks for a RuleMember element
+                    ' A plain rule that is not a hierarchy node writes its struct member as a
+                    ' RuleMember element. On load, Deserialize looks for a RuleMember element
                     ' first and falls back to a StructMember element.
-                    lMyNode.AppendChild(StructMember("Rule"))
+                    lMyNode.AppendChild(StructMember.GetSerializedNode("Rule"))
                 End If
             End If
 

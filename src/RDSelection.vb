@@ -1,5 +1,6 @@
 Option Explicit On
 Imports dramevel.bi.et.common.appl
+Imports dramevel.bi.et.ReportDesigner.RDCommon
 ''' <summary>
 ''' The current selection in the grid editor. It is one element (Singleonly), one rectangle or a
 ''' range built from row or column headers (Range), or several grid ranges (NonContiguous). Most
@@ -371,7 +372,7 @@ Public Class RDSelection
     ''' Unlike the other merged formats, this one names the selection as its owner. When
     ''' iWithEventing is set, it also gets events attached through AddEventsToFormat.
     ''' </summary>
-    Default Public Overrides ReadOnly Property ToolbarFormat(Optional ByVal iWithEventing As Boolean = True) As RDFormat
+    Public Overrides ReadOnly Property ToolbarFormat(Optional ByVal iWithEventing As Boolean = True) As RDFormat
         Get
             Dim cellStyle, textStyle, result As RDFormat
             If mType = myType.Singleonly Then
@@ -1516,9 +1517,9 @@ Public Class RDSelection
                 cRDRange(mElement).Merge()
                 OnElementChanged(RedrawMode.GridControlAndRuler, GetCorrespondingBlock)
             ElseIf TypeOf mElement Is RDRow Then
-                cRDRow(mElement).MergeRow(Me)
+                cRDRow(mElement).MergeRow(Me, EventArgs.Empty)
             ElseIf TypeOf mElement Is RDColumn Then
-                cRDColumn(mElement).MergeColumn(Me)
+                cRDColumn(mElement).MergeColumn(Me, EventArgs.Empty)
             Else
                 Log.Debug.Fail("not supported")
             End If

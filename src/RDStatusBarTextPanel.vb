@@ -1,4 +1,4 @@
-Public Class RDStatusBarTextPanel
+Partial Public Class RDStatusBarTextPanel
     Inherits Syncfusion.Windows.Forms.Tools.StatusBarAdvPanel
 
     Public Sub New()

@@ -28,6 +28,19 @@ Partial Public Class RDTextStyle
         Bold = 1
         Normal = 2
     End Enum
+    ''' <summary>
+    ''' Size arguments of Font: Original is the style's own FontSize.
+    ''' </summary>
+    Public Enum eFontSizeEx As Short
+        Original = -1
+    End Enum
+    ''' <summary>
+    ''' Kinds of text drawn with the style (see Item). LeftText is text laid out from the
+    ''' leading edge, as in a grid cell.
+    ''' </summary>
+    Public Enum RDTextStyleType
+        LeftText = 1
+    End Enum
 
 
     Dim pFontFamily As String                       ' Family of a Font (Arial, ...)
@@ -215,6 +228,15 @@ Partial Public Class RDTextStyle
 
                 Font = GenerateRestrictedFont(iSize)
             End Try
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Font for the given kind of text; every kind uses the style's font at its own size.
+    ''' </summary>
+    Public ReadOnly Property Item(ByVal iType As RDTextStyleType) As Font
+        Get
+            Return Me.Font()
         End Get
     End Property
     ''' <summary>

@@ -5,7 +5,7 @@ Imports dramevel.bi.et.common.appl
 ''' Wraps an RDTree and re-raises its selection, drag, expand, collapse and context menu events, so
 ''' callers never subscribe to the inner tree directly.
 ''' </summary>
-Public Class RDTreeEnhanced
+Partial Public Class RDTreeEnhanced
 
 #Region "Fields"
 

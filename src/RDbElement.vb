@@ -150,9 +150,9 @@ Public MustInherit Class RDbElement
     End Property
 
     ''' <summary>
-    ''' Always the base type, not the runtime subclass; use GetType() for the actual type.
+    ''' The base type here; element classes override it with their own type.
     ''' </summary>
-    Public ReadOnly Property GettypeofMe() As Type
+    Public Overridable ReadOnly Property GettypeofMe() As Type Implements IRD_Element.GetTypeofMe
         Get
             Return GetType(RDbElement)
         End Get
@@ -257,7 +257,7 @@ Public MustInherit Class RDbElement
     ''' </summary>
     ''' <value></value>
     ''' <remarks></remarks>
-    Public Overridable ReadOnly Property ToolbarFormat(Optional ByVal iWithEventing As Boolean = True) As RDFormat
+    Public Overridable ReadOnly Property ToolbarFormat(Optional ByVal iWithEventing As Boolean = True) As RDFormat Implements IRD_Element.ToolbarFormat
 
         Get
             ' With merged formatting, the toolbar shows the merged result. Everything in the
@@ -452,6 +452,15 @@ Public MustInherit Class RDbElement
                 End If
             End If
 
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Default member: element(iWithEventing) is ToolbarFormat(iWithEventing).
+    ''' </summary>
+    Default Public ReadOnly Property Item(ByVal iWithEventing As Boolean) As RDFormat Implements IRD_Element.Item
+        Get
+            Return Me.ToolbarFormat(iWithEventing)
         End Get
     End Property
 

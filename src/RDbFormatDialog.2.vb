@@ -407,6 +407,7 @@ Partial Public Class RDbFormatDialog
         Me.tabPage.Controls.Add(Me.tabCell)
         Me.tabPage.Controls.Add(Me.tabText)
         Me.tabPage.Controls.Add(Me.tabBorderSelect)
+        Me.tabPage.Controls.Add(Me.tabBorder)
         Me.tabPage.Location = New System.Drawing.Point(5, 5)
         Me.tabPage.Name = "tabPage"
         Me.tabPage.SelectedIndex = 0

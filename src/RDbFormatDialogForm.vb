@@ -2,7 +2,7 @@ Imports System.Resources
 Imports dramevel.bi.et.common.appl
 Imports dramevel.bi.et.common
 
-Public Class RDbFormatDialogForm
+Partial Public Class RDbFormatDialogForm
 
     Public Sub New()
         MyBase.New()

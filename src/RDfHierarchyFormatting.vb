@@ -9,7 +9,7 @@ Imports dramevel.bi.et.common.appl
 ''' Dialog for selecting the required Hierarchy Formatting option
 ''' </summary>
 ''' -----------------------------------------------------------------------------
-Public Class RDfHierarchyFormatting
+Partial Public Class RDfHierarchyFormatting
 
     Public Sub New()
         MyBase.New()

@@ -52,8 +52,7 @@ Partial Public Class RDfMain
     'Insert
 
     'Format
-    Friend WithEvents cmdAlignLeft, cmdAlignCenter, cmdAlignRight, cmdAlignTop As Syncfusion.Windows.Forms.Tools.XPMenus.BarItem
-    Friend WithEvents cmdAlignMiddle, cmdAlignBottom As Syncfusion.Windows.Forms.Tools.XPMenus.BarItem
+    Friend WithEvents cmdAlignLeft, cmdAlignMiddle As Syncfusion.Windows.Forms.Tools.XPMenus.BarItem
 
 #End Region
 
@@ -228,7 +227,7 @@ Partial Public Class RDfMain
             ' If reading the format fails, the error is logged and the buttons keep the enabled
             ' state and neutral values set above.
             Try
-                lFormat = iElement.Format(True)
+                lFormat = iElement.ToolbarFormat(True)
                 If Not lFormat Is Nothing Then
                     lCellStyle = lFormat.CellStyle
                     lTextStyle = lFormat.TextStyle
@@ -316,6 +315,31 @@ Partial Public Class RDfMain
         End If
         ' The Borders menu always mirrors the Borders dropdown.
         mnuBorders.Enabled = cmdBorders.Enabled
+    End Sub
+
+    ''' <summary>
+    ''' Paints iColor as a bar along the bottom of image iImageIndex of RDCommon.GlobalImageList
+    ''' (the swatch of the font and fill colour buttons) and refreshes the bar items showing it.
+    ''' An empty colour clears the bar.
+    ''' </summary>
+    Private Sub RepaintColor(ByVal iImageIndex As Integer, ByVal iColor As Color)
+        Dim lImageList As ImageList = RDCommon.GlobalImageList
+        If lImageList Is Nothing OrElse iImageIndex < 0 OrElse iImageIndex >= lImageList.Images.Count Then
+            Exit Sub
+        End If
+        Dim lImage As New Bitmap(lImageList.Images(iImageIndex))
+        Using lGraphics As Graphics = Graphics.FromImage(lImage)
+            lGraphics.CompositingMode = System.Drawing.Drawing2D.CompositingMode.SourceCopy
+            Using lBrush As New SolidBrush(iColor)
+                lGraphics.FillRectangle(lBrush, 0, lImage.Height - 4, lImage.Width, 4)
+            End Using
+        End Using
+        lImageList.Images(iImageIndex) = lImage
+        For Each lItem As Syncfusion.Windows.Forms.Tools.XPMenus.BarItem In ctlMainFrameBarManager.Items
+            If lItem.ImageIndex = iImageIndex Then
+                lItem.ImageIndex = iImageIndex
+            End If
+        Next
     End Sub
 
 #End Region
@@ -417,16 +441,16 @@ Partial Public Class RDfMain
 
         Dim lUnit As RDReportCommon.eUnit
         Select Case iScale
-            Case RDRulerControl.enumScaleMode.Inch
+            Case RDRulerControl.enumScaleMode.Inches
                 mStatusBarUnit.Content = RDReportCommon.eUnit.inch.ToString
                 lUnit = RDReportCommon.eUnit.inch
             Case RDRulerControl.enumScaleMode.Centimeter
                 mStatusBarUnit.Content = RDReportCommon.eUnit.cm.ToString
                 lUnit = RDReportCommon.eUnit.cm
-            Case RDRulerControl.enumScaleMode.Pixel
+            Case RDRulerControl.enumScaleMode.Pixels
                 mStatusBarUnit.Content = RDReportCommon.eUnit.pixel.ToString
                 lUnit = RDReportCommon.eUnit.pixel
-            Case RDRulerControl.enumScaleMode.Point
+            Case RDRulerControl.enumScaleMode.Points
                 mStatusBarUnit.Content = RDReportCommon.eUnit.points.ToString
                 lUnit = RDReportCommon.eUnit.points
             ' For an unsupported scale, lUnit keeps its default enum value and the unit panel
@@ -568,6 +592,71 @@ Partial Public Class RDfMain
         ' The popup is closed before the border is applied.
         cmdBorders.PopupControlContainer.HidePopup(Syncfusion.Windows.Forms.PopupCloseType.Done)
         Me.RDControl.FormatSetBorder(iBorder)
+    End Sub
+
+    ''' <summary>
+    ''' Undo and Redo share ctlPopUpCont. Selecting either drop-down fills the list with that
+    ''' stack, newest command first; mUndoListIsRedo remembers which one opened it.
+    ''' </summary>
+    Private mUndoListIsRedo As Boolean
+
+    Private Sub DropDownUndoRedo_Selected(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdUndo.Selected, cmdRedo.Selected
+        Try
+            mUndoListIsRedo = sender Is cmdRedo
+            Dim lList As ArrayList = RDUndoFrameWork.UndoList
+            If mUndoListIsRedo Then
+                lList = RDUndoFrameWork.RedoList
+            End If
+            ctlUndoListbox.Items.Clear()
+            For Each lCommand As RDCommandObject In lList
+                ctlUndoListbox.Items.Add(If(lCommand.Operation, ""))
+            Next
+            SetUndoActionLabel(0)
+        Catch ex As Exception
+            Log.Debug.Exception(ex)
+        End Try
+    End Sub
+
+    Private Sub SetUndoActionLabel(ByVal iCount As Integer)
+        If mUndoListIsRedo Then
+            ctlLabelUndoAction.Text = RDCommon.GetTextFromBW("222", "Redo") & " " & iCount
+        Else
+            ctlLabelUndoAction.Text = RDCommon.GetTextFromBW("221", "Undo") & " " & iCount
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Commands run newest first, so the mouse selects every entry from the top down to the one
+    ''' under it.
+    ''' </summary>
+    Private Sub ctlUndoListbox_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles ctlUndoListbox.MouseMove
+        Dim lIndex As Integer = ctlUndoListbox.IndexFromPoint(e.Location)
+        If lIndex = ListBox.NoMatches Then
+            Exit Sub
+        End If
+        ctlUndoListbox.BeginUpdate()
+        For i As Integer = 0 To ctlUndoListbox.Items.Count - 1
+            ctlUndoListbox.SetSelected(i, i <= lIndex)
+        Next
+        ctlUndoListbox.EndUpdate()
+        SetUndoActionLabel(lIndex + 1)
+    End Sub
+
+    Private Sub ctlUndoListbox_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles ctlUndoListbox.MouseUp
+        Try
+            ' NoMatches (-1) runs nothing and only closes the popup.
+            Dim lIndex As Integer = ctlUndoListbox.IndexFromPoint(e.Location)
+            ctlPopUpCont.HidePopup(Syncfusion.Windows.Forms.PopupCloseType.Done)
+            For i As Integer = 0 To lIndex
+                If mUndoListIsRedo Then
+                    RDUndoFrameWork.Redo()
+                Else
+                    RDUndoFrameWork.UnDo()
+                End If
+            Next
+        Catch ex As Exception
+            Log.Debug.Exception(ex)
+        End Try
     End Sub
 
     ''' <summary>

@@ -1,4 +1,4 @@
-Public Class RDfPageSetup
+Partial Public Class RDfPageSetup
     ''' <summary>
     ''' Largest page side in pixels. In the other units it gives maxima of 32100 / 96 = 334.375
     ''' inch, 849.3125 cm and 24075 points.

@@ -7,7 +7,7 @@ Imports dramevel.bi.et.common.appl
 ''' <summary>
 ''' Options dialog with a trace switch and a trace level from 1 to 3.
 ''' </summary>
-Public Class RDfrmOptions
+Partial Public Class RDfrmOptions
 
     Public Sub New()
         MyBase.New()

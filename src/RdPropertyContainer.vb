@@ -1,7 +1,7 @@
 Imports dramevel.bi.et.common.appl
 Imports System.Xml
 
-Public Class RdPropertyContainer
+Partial Public Class RdPropertyContainer
     Inherits System.Windows.Forms.UserControl
 
 #Region " Windows Form Designer generated code "

@@ -1,6 +1,6 @@
 Imports dramevel.bi.et.common.appl
 
-Public Class frmInsertRowsCols
+Partial Public Class frmInsertRowsCols
 
 #Region "Members"
     ''' <summary>
