@@ -230,6 +230,8 @@ Namespace Syncfusion.Windows.Forms.Tools
             For Each lSide As DockingStyle In New DockingStyle() {DockingStyle.Left, DockingStyle.Right, DockingStyle.Bottom, DockingStyle.Top}
                 If mPanes.Exists(Function(p) p.Side = lSide) Then Relayout(lSide)
             Next
+            ' The manager works on the host's window, so the host gets its window handle now.
+            HostControl.CreateControl()
         End Sub
     End Class
 
