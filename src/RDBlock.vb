@@ -642,7 +642,7 @@ Public Class RDBlock
         End Get
     End Property
 
-    Public ReadOnly Property GetTypeofMe() As System.Type
+    Public Overrides ReadOnly Property GetTypeofMe() As System.Type
         Get
             Return GetType(RDBlock)
         End Get

@@ -467,20 +467,14 @@ Public Class RDFormat
 #Region "Functions"
 
     ''' <summary>
-    ''' A copy with cloned styles and the same flags. Owner, Guid lists and merged formats are
-    ''' not copied.
+    ''' A new format with clones of both styles. Owner, flags, Guid lists and merged formats
+    ''' describe where a format is used and are not copied, so a clone stored by an element is
+    ''' registered like any own format.
     ''' </summary>
     Public Function Clone(Optional ByVal iWithSubObjects As Boolean = False) As RDFormat
         Dim lFormat As New RDFormat
         If HasCellStyle Then lFormat.CellStyle = pCellStyle.Clone(iWithSubObjects)
         If HasTextStyle Then lFormat.TextStyle = pTextStyle.Clone()
-        lFormat.OwnerElementCreatedManually = pOwnerElementCreatedManually
-        lFormat.CanEditTextStyle = pCanEditTextStyle
-        lFormat.CellFormatIsArtificiallyAttached = pCellFormatIsArtificiallyAttached
-        lFormat.isCellStyleFromCell = pIsCellStyleFromCell
-        lFormat.isTextStyleFromComponent = pIsTextStyleFromComponent
-        lFormat.IsTemporary = pIsTemporary
-        lFormat.UndoString = UndoString
         Return lFormat
     End Function
 

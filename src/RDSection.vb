@@ -595,7 +595,7 @@ Public Class RDSection
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property GetTypeofMe() As System.Type
+    Public Overrides ReadOnly Property GetTypeofMe() As System.Type
         Get
             Return GetType(RDSection)
         End Get
