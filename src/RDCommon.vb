@@ -494,14 +494,25 @@ Public Class RDCommon
 
                 Dim lFolder As String = Path.GetDirectoryName(lFile)
                 Dim lDiffFile As String = Path.Combine(lFolder, "DIFF.txt")
+                Dim lInitial As String = Path.Combine(lFolder, "INITIAL_REPORT.xml")
+                ' The current report is closed as on opening another one (asking to save it).
+                If File.Exists(lInitial) AndAlso RDReportCommon.Report IsNot Nothing Then
+                    If lTestMode Then
+                        RDReportCommon.Controller.CloseReport()
+                    ElseIf Not RDReportCommon.Controller.CloseReportWithSaveCheck() Then
+                        Exit Sub
+                    End If
+                End If
                 Dim lCalls As New ArrayList
                 Dim lResult As Boolean = True
                 Dim lInput As String = Log.Trace.Unit.InputString
                 mRunning = True
                 Log.Trace.UnitTestsMode = True
                 Try
-                    Dim lInitial As String = Path.Combine(lFolder, "INITIAL_REPORT.xml")
-                    If File.Exists(lInitial) Then RDReportCommon.Controller.Deserialize_Report(lInitial, lTrace.DocumentElement.GetAttribute("report"))
+                    If File.Exists(lInitial) Then
+                        RDReportCommon.Controller.Deserialize_Report(lInitial, lTrace.DocumentElement.GetAttribute("report"))
+                        RDReportCommon.Controller.RDControl.UpdateReportModelTree()
+                    End If
                     For Each lStep As XmlElement In lTrace.DocumentElement.SelectNodes("STEP")
                         Dim lInfo As XmlNode = lStep.SelectSingleNode("INFO")
                         Log.Trace.Unit.InputString = If(lInfo Is Nothing, "", lInfo.InnerText)
