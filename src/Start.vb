@@ -45,7 +45,7 @@ Module Start
         ElseIf lArgs("offline") IsNot Nothing Then
             lDesigner.Run(True)
         ElseIf lArgs("query") IsNot Nothing Then
-            lDesigner.Run(lArgs("query"), lArgs("infoprovider"))
+            lDesigner.Run(lArgs("query"), If(lArgs("infoprovider"), ""))
         ElseIf lArgs("queryview") IsNot Nothing Then
             lDesigner.Run(lArgs("queryview"))
         Else
