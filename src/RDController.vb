@@ -592,6 +592,8 @@ Public Class RDController
                 ' part is put back as input for the yes/no question below.
                 Dim aQueryParts As String() = Log.Trace.Unit.InputString.Split("\"c)
                 If aQueryParts.Length = 2 Then
+                    ' the menu passes no query: the selected block's, as LoadNewQuery takes it
+                    If iOldDataprovider Is Nothing Then iOldDataprovider = RDControl.MainDocument.CurrentSelection.GetCorrespondingBlock.Query
                     iOldDataprovider.QueryName = aQueryParts(0)
                     Log.Trace.Unit.InputString = aQueryParts(1)
                 Else

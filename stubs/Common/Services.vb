@@ -169,10 +169,11 @@ Namespace dramevel.bi.et.common
     End Class
 
     Public NotInheritable Class BExXMLShared
-        ''' <summary>The document as indented XML text (a declaration, if any, names UTF-16).</summary>
+        ''' <summary>The document as indented XML text (a declaration, if any, names UTF-16). Written
+        ''' as the document holds it: a default namespace set as a plain xmlns attribute is kept.</summary>
         Public Shared Function IndentString(ByVal iDocument As XmlDocument) As String
             Using lText As New StringWriter()
-                Using lWriter As XmlWriter = XmlWriter.Create(lText, New XmlWriterSettings With {.Indent = True, .OmitXmlDeclaration = Not TypeOf iDocument.FirstChild Is XmlDeclaration})
+                Using lWriter As New XmlTextWriter(lText) With {.Formatting = Formatting.Indented}
                     iDocument.Save(lWriter)
                 End Using
                 Return lText.ToString()
