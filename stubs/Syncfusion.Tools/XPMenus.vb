@@ -692,25 +692,37 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
         Private mStrip As ContextMenuStrip
 
         Public Sub New()
+            AddHandler mMarker.Popup, AddressOf MarkerPopup
         End Sub
 
         Public Sub New(ByVal iContainer As IContainer)
+            Me.New()
             If iContainer IsNot Nothing Then iContainer.Add(Me)
+        End Sub
+
+        ''' <summary>Stands in the control's ContextMenu while an XP menu is set: a program that sets the
+        ''' control's ContextMenu to Nothing drops the XP menu; showing it (ContextMenu.Show) shows the XP menu.</summary>
+        Private ReadOnly mMarker As New ContextMenu
+
+        Private Sub MarkerPopup(ByVal sender As Object, ByVal e As EventArgs)
+            ShowMenu(mMarker.SourceControl, Cursor.Position)
         End Sub
 
         Public Sub SetXPContextMenu(ByVal iControl As Control, ByVal iMenu As PopupMenu)
             If iControl Is Nothing Then Exit Sub
             If iMenu Is Nothing Then
                 mMenus.Remove(iControl)
+                If iControl.ContextMenu Is mMarker Then iControl.ContextMenu = Nothing
             Else
                 mMenus(iControl) = iMenu
+                iControl.ContextMenu = mMarker
                 Hook(iControl)
             End If
         End Sub
 
         Public Function GetXPContextMenu(ByVal iControl As Control) As PopupMenu
             Dim lMenu As PopupMenu = Nothing
-            If iControl IsNot Nothing Then mMenus.TryGetValue(iControl, lMenu)
+            If iControl IsNot Nothing AndAlso iControl.ContextMenu Is mMarker Then mMenus.TryGetValue(iControl, lMenu)
             Return lMenu
         End Function
 
@@ -745,12 +757,18 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
                 lOwner = lOwner.Parent
             End While
             If lOwner Is Nothing Then Exit Sub
-            Dim lMenu As PopupMenu = mMenus(lOwner)
+            ShowMenu(lOwner, lControl.PointToScreen(e.Location))
+        End Sub
+
+        ''' <summary>Shows the XP menu of iOwner unless the program dropped it (ContextMenu set to Nothing).</summary>
+        Private Sub ShowMenu(ByVal iOwner As Control, ByVal iScreenPoint As Point)
+            If iOwner Is Nothing OrElse iOwner.ContextMenu IsNot mMarker OrElse Not mMenus.ContainsKey(iOwner) Then Exit Sub
+            Dim lMenu As PopupMenu = mMenus(iOwner)
             If lMenu.ParentBarItem Is Nothing Then Exit Sub
             lMenu.ParentBarItem.OnPopup()
             If mStrip Is Nothing Then mStrip = New ContextMenuStrip()
             Fill(mStrip.Items, lMenu.ParentBarItem.Items, lMenu.ParentBarItem.SeparatorIndices, True)
-            If mStrip.Items.Count > 0 Then mStrip.Show(lControl.PointToScreen(e.Location))
+            If mStrip.Items.Count > 0 Then mStrip.Show(iScreenPoint)
         End Sub
     End Class
 
