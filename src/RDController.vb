@@ -785,10 +785,11 @@ Public Class RDController
         ' The report is named and described after the query. Without a query, the default
         ' new-report texts are used.
         If Not iQuery Is Nothing Then
+            ' the report's section finds its query in the collection by QueryID
+            RDReportCommon.addToQueryCollection(iQuery)
             mReport = New RDReport(Me, iQuery)
             mReport.TechName = iQuery.QueryName
             mReport.Description = iQuery.QueryText ' Query Text
-            RDReportCommon.addToQueryCollection(iQuery)
 
         Else
             mReport = New RDReport(Me, GetTextFromBW("415", "NEW_REPORT"), GetTextFromBW("414", "New Report"))

@@ -153,4 +153,121 @@ Public Class DataProviderTests
                                             Assert.AreSame(lQuery, LastBlock.Query)
                                         End Sub)
     End Sub
+    <Test>
+    Public Sub FieldCatalogListsEachDataProviderWithTipsAndMenus()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Log.Trace.Unit.InputString = "RD_SALES_STRUCT"
+                                            Click(Friendly(f, "cmdInsertSectionQuery"))
+                                            Dim lTree As RDTree = Friendly(Control, "trvwFieldCatalog")
+                                            Assert.AreEqual("Custom Fields,Query Fields,Text Elements,Filters,Variables,Report Fields", String.Join(",", (From lNode As TreeNodeAdv In lTree.Nodes Select lNode.Text)))
+                                            Assert.AreEqual(10, CatalogNode(2, 1).Nodes.Count, "text elements")
+                                            ' a filter per characteristic, none for a structure
+                                            Assert.AreEqual("< Material >,< Country >,< Calendar Year >", Catalog(3, 0))
+                                            Assert.AreEqual("< Calendar Year >", Catalog(3, 1))
+                                            Assert.AreEqual("< Calendar Year >", Catalog(4, 0))
+                                            Assert.AreEqual("", Catalog(4, 1))
+                                            Assert.AreEqual("< Page Number >,< Total Page Count >", Catalog(5))
+                                            ' the catalogue fields are bound to their data provider
+                                            Assert.AreEqual(2, CType(CatalogNode(3, 1).Nodes(0).Tag, RDCellComponent).CellContext.QueryID)
+                                            lTree.SelectedNode = CatalogNode(1, 0)
+                                            Assert.AreEqual("Enterprise Reporting Sample [KM_ENTERPRISEREPORTING]" & vbNewLine & "InfoProvider: RDSALES", lTree.ToolTipControl.Text)
+                                            Assert.IsFalse(Control.GetXPContextMenu(lTree).ParentBarItem.Items(0).Enabled, "no check of a dynamic data provider")
+                                            lTree.SelectedNode = CatalogNode(1, 1)
+                                            Assert.IsTrue(Control.GetXPContextMenu(lTree).ParentBarItem.Items(0).Enabled)
+                                            lTree.SelectedNode = CatalogNode(1, 1).Nodes(4)
+                                            Assert.AreEqual("Domestic", lTree.ToolTipControl.Text)
+                                            Assert.IsNull(Control.GetXPContextMenu(lTree), "a BW field has no menu")
+                                        End Sub)
+    End Sub
+
+    <Test>
+    Public Sub ChartGetsItsOwnDataProviderAndCanBeReassigned()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Click(Friendly(f, "cmdInsertSection"))
+                                            Dim lCell As RDCell = CType(CType(LastBlock.GetRows.GetByIndex(0), RDRow).getCells.GetByIndex(0), RDCell)
+                                            Control.MainDocument.MainPage.SelectElement(lCell)
+                                            Settle()
+                                            Click(Friendly(f, "cmdInsertChart"))
+                                            Dim lChart As RDCellComponent = CType(lCell.Components.GetByIndex(0), RDCellComponent)
+                                            RDGridGlobals.RaiseEventComponentClicked(lChart)
+                                            Settle()
+                                            Dim lPanel As Object = Friendly(Friendly(Control, "RdPropertyContainer"), "pPropertyControl")
+                                            Log.Trace.Unit.InputString = "RD_SALES_HIER"
+                                            CType(Friendly(lPanel, "cmdChangeDataProvider"), Button).PerformClick()
+                                            Settle()
+                                            Assert.AreEqual(2, RDReportCommon.QueryCollection.Count)
+                                            Assert.AreEqual(2, lChart.CellContext.QueryID)
+                                            Assert.AreEqual(2, RDReportCommon.Report.Blocks.Count, "no section for the chart's data provider")
+                                            lPanel = Friendly(Friendly(Control, "RdPropertyContainer"), "pPropertyControl")
+                                            CType(Friendly(lPanel, "cmbDataProvider"), ComboBox).SelectedIndex = 0
+                                            Assert.AreEqual(1, lChart.CellContext.QueryID)
+                                        End Sub)
+    End Sub
+    <Test>
+    Public Sub HierarchyFormattingChoiceDecidesTheRowPatterns()
+        NewStore(True)
+        RunDesigner(Sub(d) d.Run(), Sub(f)
+                                        ' unit-test mode shows no dialog: formatting by node types
+                                        AnswerDialog("RD_SALES_HIER")
+                                        Click(Friendly(f, "cmdInsertSectionQuery"))
+                                        Assert.AreEqual("RD_SALES_HIER(Group Level 0(Group Header 0(Headers(Row 1),Total(Row 1)),Group Level 1: Country(Detail Area(0COUNTRY,0HIER_NODE,REGIONS_Leaf,REGIONS_Rest))))", ReportTree(0, 4))
+                                        ' the user chooses the levels of the hierarchy
+                                        Dim lTimer As New System.Windows.Forms.Timer With {.Interval = 100}
+                                        AddHandler lTimer.Tick, Sub()
+                                                                    For Each lForm As Form In System.Windows.Forms.Application.OpenForms
+                                                                        If TypeOf lForm Is RDfHierarchyFormatting AndAlso lForm.Visible Then
+                                                                            lTimer.Stop()
+                                                                            CType(Friendly(lForm, "rdbHierLevel"), RadioButton).Checked = True
+                                                                            CType(Friendly(lForm, "btnOK"), Button).PerformClick()
+                                                                            Exit For
+                                                                        End If
+                                                                    Next
+                                                                End Sub
+                                        lTimer.Start()
+                                        AnswerDialog("RD_SALES_HIER")
+                                        Log.Trace.UnitTestsMode = False
+                                        Try
+                                            Click(Friendly(f, "cmdInsertSectionQuery"))
+                                        Finally
+                                            Log.Trace.UnitTestsMode = True
+                                            lTimer.Dispose()
+                                        End Try
+                                        Assert.IsTrue(CType(LastBlock.Query.RowDimensions(1), RDDimension).Hierarchy.UserOptionIsLevel)
+                                        Assert.AreEqual("RD_SALES_HIER(Group Level 0(Group Header 0(Headers(Row 1),Total(Row 1)),Group Level 1: Country(Detail Area(Level_1,Level_2,REGIONS_Leaf,REGIONS_Rest))))", ReportTree(1, 4))
+                                    End Sub)
+    End Sub
+    <Test>
+    Public Sub ADefinitionTheLayoutCannotUseIsRefused()
+        Dim lStore As String = NewStore()
+        Dim lDefinition As String = File.ReadAllText(Path.Combine(lStore, "Queries", "BICS_KM_ENTERPRISEREPORTING.xml"))
+        ' a characteristic next to the key figures on the columns
+        File.WriteAllText(Path.Combine(lStore, "Queries", "BICS_RD_TWO_COLUMNS.xml"), lDefinition.Replace("<COLUMNS>", "<COLUMNS><DIMENSION name=""0CALYEAR"" text=""Calendar Year""><IS_STRUCTURE>false</IS_STRUCTURE><PRESENTATIONS><PRESENTATION text=""Key"">DISPLAY_KEY</PRESENTATION></PRESENTATIONS><RESULT_SET><PRESENTATIONS><PRESENTATION>DISPLAY_KEY</PRESENTATION></PRESENTATIONS></RESULT_SET></DIMENSION>"))
+        ' no row dimension at all
+        File.WriteAllText(Path.Combine(lStore, "Queries", "BICS_RD_NO_ROWS.xml"), System.Text.RegularExpressions.Regex.Replace(lDefinition, "<ROWS>.*</ROWS>", "<ROWS />", System.Text.RegularExpressions.RegexOptions.Singleline))
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Log.Trace.Unit.InputString = "RD_TWO_COLUMNS"
+                                            Click(Friendly(f, "cmdInsertSectionQuery"))
+                                            StringAssert.Contains("Exactly 1 structure", Log.Trace.Unit.SomethingToSay)
+                                            Log.Trace.Unit.InputString = "RD_NO_ROWS"
+                                            Click(Friendly(f, "cmdInsertSectionQuery"))
+                                            StringAssert.Contains("characteristic or keyfigure", Log.Trace.Unit.SomethingToSay)
+                                            Assert.AreEqual(1, RDReportCommon.Report.Blocks.Count)
+                                            Assert.AreEqual(1, RDReportCommon.QueryCollection.Count)
+                                        End Sub)
+    End Sub
+
+    <Test>
+    Public Sub LoadQueryStartsAReportFromTheQuery()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            RDReportCommon.Controller.LoadQuery("RD_SALES_VIEW", True, True)
+                                            Settle()
+                                            Assert.AreEqual("RD_SALES_VIEW", RDReportCommon.Report.TechName)
+                                            Assert.AreEqual(1, RDReportCommon.QueryCollection.Count)
+                                            Assert.AreEqual("RD_SALES_VIEW", CType(RDReportCommon.Report.Blocks.GetByIndex(0), RDBlock).Query.QueryName)
+                                            Assert.AreEqual("Sales View [RD_SALES_VIEW]", CatalogNode(1, 0).Text)
+                                        End Sub)
+    End Sub
 End Class
