@@ -153,6 +153,7 @@ Public Class DataProviderTests
                                             Assert.AreSame(lQuery, LastBlock.Query)
                                         End Sub)
     End Sub
+
     <Test>
     Public Sub FieldCatalogListsEachDataProviderWithTipsAndMenus()
         NewStore()
@@ -205,6 +206,7 @@ Public Class DataProviderTests
                                             Assert.AreEqual(1, lChart.CellContext.QueryID)
                                         End Sub)
     End Sub
+
     <Test>
     Public Sub HierarchyFormattingChoiceDecidesTheRowPatterns()
         NewStore(True)
@@ -238,6 +240,7 @@ Public Class DataProviderTests
                                         Assert.AreEqual("RD_SALES_HIER(Group Level 0(Group Header 0(Headers(Row 1),Total(Row 1)),Group Level 1: Country(Detail Area(Level_1,Level_2,REGIONS_Leaf,REGIONS_Rest))))", ReportTree(1, 4))
                                     End Sub)
     End Sub
+
     <Test>
     Public Sub ADefinitionTheLayoutCannotUseIsRefused()
         Dim lStore As String = NewStore()
