@@ -592,6 +592,8 @@ Public Class RDController
                 ' part is put back as input for the yes/no question below.
                 Dim aQueryParts As String() = Log.Trace.Unit.InputString.Split("\"c)
                 If aQueryParts.Length = 2 Then
+                    ' the menu passes no query: the selected block's, as LoadNewQuery takes it
+                    If iOldDataprovider Is Nothing Then iOldDataprovider = RDControl.MainDocument.CurrentSelection.GetCorrespondingBlock.Query
                     iOldDataprovider.QueryName = aQueryParts(0)
                     Log.Trace.Unit.InputString = aQueryParts(1)
                 Else
@@ -783,10 +785,11 @@ Public Class RDController
         ' The report is named and described after the query. Without a query, the default
         ' new-report texts are used.
         If Not iQuery Is Nothing Then
+            ' the report's section finds its query in the collection by QueryID
+            RDReportCommon.addToQueryCollection(iQuery)
             mReport = New RDReport(Me, iQuery)
             mReport.TechName = iQuery.QueryName
             mReport.Description = iQuery.QueryText ' Query Text
-            RDReportCommon.addToQueryCollection(iQuery)
 
         Else
             mReport = New RDReport(Me, GetTextFromBW("415", "NEW_REPORT"), GetTextFromBW("414", "New Report"))
