@@ -516,7 +516,7 @@ Public Class RDGroup
                 If Not pFoot Is Nothing Then lFormat.AddFormat(pFoot.FormatForToolbarCommands)
                 If Not pDetails Is Nothing Then
                     For Each lEntry In pDetails
-                        lFormat.AddFormat(RDReportCommon.cRDSection(lEntry.Value).FormatForToolbarCommands)
+                        lFormat.AddFormat(CType(lEntry.Value, IRD_Element).FormatForToolbarCommands)
                     Next lEntry
 
                 End If

@@ -398,33 +398,33 @@ Public Class RDRange
         End Select
     End Sub
     ''' <summary>
-    ''' Horizontal internal lines are set as the Top border of rows 2..n and the Bottom border of
-    ''' rows 1..n-1, so the range's outer edges are left alone. With a single row, nothing happens.
-    ''' Vertical internal lines are delegated to each row.
+    ''' Internal lines go to the sides of the range's cells that do not lie on the range's edge:
+    ''' Top and Bottom give the horizontal lines, Left and Right the vertical ones. Cells outside
+    ''' the range keep their borders, and a single row (or column) gets no horizontal (or
+    ''' vertical) line.
     ''' </summary>
     Public Overrides Sub ApplyInternalBorders(ByVal iBorderType As RDReportCommon.eBorderOrientation, ByVal lStyle As RDCellStyle.eBorderStyle, ByVal lWidth As Integer, ByVal lColor As System.Drawing.Color, ByVal lPadding As Integer, Optional ByVal lUserDefinedBorderStyle As Boolean = True, Optional ByVal lUserDefinedBorderWidth As Boolean = True, Optional ByVal lUserDefinedBorderColor As Boolean = True, Optional ByVal lUserDefinedPadding As Boolean = True)
-        Dim lRows As RDRows = GetRows
-        Dim bo As RDReportCommon.eBorderOrientation = iBorderType
-        Select Case bo
-            Case RDReportCommon.eBorderOrientation.Left
-                For Each lRow As RDRow In lRows.Values
-                    lRow.ApplyInternalBorders(RDReportCommon.eBorderOrientation.Left, lStyle, lWidth, lColor, lPadding, lUserDefinedBorderStyle, lUserDefinedBorderWidth, lUserDefinedBorderColor, lUserDefinedPadding)
-                Next
-            Case RDReportCommon.eBorderOrientation.Right
-                For Each lRow As RDRow In lRows.Values
-                    lRow.ApplyInternalBorders(RDReportCommon.eBorderOrientation.Right, lStyle, lWidth, lColor, lPadding, lUserDefinedBorderStyle, lUserDefinedBorderWidth, lUserDefinedBorderColor, lUserDefinedPadding)
-                Next
-            Case RDReportCommon.eBorderOrientation.Top
-                For i As Integer = 2 To lRows.Count
-                    cRDRow(lRows(i)).ApplyOuterBorders(RDReportCommon.eBorderOrientation.Top, lStyle, lWidth, lColor, lPadding, lUserDefinedBorderStyle, lUserDefinedBorderWidth, lUserDefinedBorderColor, lUserDefinedPadding)
-                Next
-            Case RDReportCommon.eBorderOrientation.Bottom
-                For i As Integer = 1 To lRows.Count - 1
-                    cRDRow(lRows(i)).ApplyOuterBorders(RDReportCommon.eBorderOrientation.Bottom, lStyle, lWidth, lColor, lPadding, lUserDefinedBorderStyle, lUserDefinedBorderWidth, lUserDefinedBorderColor, lUserDefinedPadding)
-                Next
-            Case Else
-                Log.Trace.Fail("NI", "")
-        End Select
+        Dim lRange As RDCommon.GridCordinates = GetCoordinates
+        For Each mEnumKey As DictionaryEntry In GetChildCollection
+            Dim lCell As RDCell = cRDCell(mEnumKey.Value)
+            Dim lInside As Boolean
+            Select Case iBorderType
+                Case RDReportCommon.eBorderOrientation.Left
+                    lInside = lCell.GetCoordinates.Left > StartCoord(lRange.Left)
+                Case RDReportCommon.eBorderOrientation.Right
+                    lInside = lCell.GetCoordinates.Right < lRange.Right
+                Case RDReportCommon.eBorderOrientation.Top
+                    lInside = lCell.GetCoordinates.Top > StartCoord(lRange.Top)
+                Case RDReportCommon.eBorderOrientation.Bottom
+                    lInside = lCell.GetCoordinates.Bottom < lRange.Bottom
+                Case Else
+                    Log.Trace.Fail("NI", "")
+                    Exit Sub
+            End Select
+            If lInside Then
+                lCell.ApplyOuterBorders(iBorderType, lStyle, lWidth, lColor, lPadding, lUserDefinedBorderStyle, lUserDefinedBorderWidth, lUserDefinedBorderColor, lUserDefinedPadding)
+            End If
+        Next
     End Sub
 
     ''' <summary>
