@@ -978,18 +978,19 @@ Public Partial Class RDControl
     ''' <summary>
     ''' Moves every style onto the newly selected theme. SwitchTheme maps from the old semantic
     ''' style to the new one, so the previous theme must be passed in. Head styles follow
-    ''' ReportHeader1Cell, detail styles ReportDetailCell and foot styles WebTemplateCell; cell and
-    ''' text defaults of one area share the same pair.
+    ''' sbxHeaderRow, detail styles Input and foot styles sbxFooterRow, the semantic styles
+    ''' RDController.initStyles builds the defaults from; cell and text defaults of one area share
+    ''' the same pair.
     ''' </summary>
     Private Sub ApplyTheme(ByVal iOldTheme As BExTheme)
-        Dim myOldHeadSemCellStyle As BExSemanticStyle = iOldTheme.Styles(BExTheme.BExStyle.ReportHeader1Cell)
-        Dim myNewHeadSemCellStyle As BExSemanticStyle = RDReportCommon.userSelectedTheme.Styles(BExTheme.BExStyle.ReportHeader1Cell)
+        Dim myOldHeadSemCellStyle As BExSemanticStyle = iOldTheme.Styles(BExTheme.BExStyle.sbxHeaderRow)
+        Dim myNewHeadSemCellStyle As BExSemanticStyle = RDReportCommon.userSelectedTheme.Styles(BExTheme.BExStyle.sbxHeaderRow)
 
-        Dim myOldDetailSemCellStyle As BExSemanticStyle = iOldTheme.Styles(BExTheme.BExStyle.ReportDetailCell)
-        Dim myNewDetailSemCellStyle As BExSemanticStyle = RDReportCommon.userSelectedTheme.Styles(BExTheme.BExStyle.ReportDetailCell)
+        Dim myOldDetailSemCellStyle As BExSemanticStyle = iOldTheme.Styles(BExTheme.BExStyle.Input)
+        Dim myNewDetailSemCellStyle As BExSemanticStyle = RDReportCommon.userSelectedTheme.Styles(BExTheme.BExStyle.Input)
 
-        Dim myOldFootSemCellStyle As BExSemanticStyle = iOldTheme.Styles(BExTheme.BExStyle.WebTemplateCell)
-        Dim myNewFootSemCellStyle As BExSemanticStyle = RDReportCommon.userSelectedTheme.Styles(BExTheme.BExStyle.WebTemplateCell)
+        Dim myOldFootSemCellStyle As BExSemanticStyle = iOldTheme.Styles(BExTheme.BExStyle.sbxFooterRow)
+        Dim myNewFootSemCellStyle As BExSemanticStyle = RDReportCommon.userSelectedTheme.Styles(BExTheme.BExStyle.sbxFooterRow)
 
         RDReportCommon.DefaultHeadCellStyle.SwitchTheme(myOldHeadSemCellStyle, myNewHeadSemCellStyle)
         RDReportCommon.DefaultDetailCellStyle.SwitchTheme(myOldDetailSemCellStyle, myNewDetailSemCellStyle)
@@ -2970,7 +2971,7 @@ Public Partial Class RDControl
         lFormat.CheckIfAllowedAndInform()
 
         ' We can't pass the modified element since this element is reset to null in a delegate
-        RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Grid Or RDCommon.RedrawMode.Properties, lRDSelection, Nothing)
+        RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, Nothing)
     End Sub
 
     'BOLD, ITALIC, UNDERLINE
@@ -3011,7 +3012,7 @@ Public Partial Class RDControl
         End Select
         ' Format change could change the cell height.
         lFormat.CheckIfAllowedAndInform()
-        RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Grid Or RDCommon.RedrawMode.Properties, lRDSelection, Nothing)
+        RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, Nothing)
     End Sub
 
     Public Sub FormatColor(ByVal iCmdId As String)
@@ -3052,7 +3053,7 @@ Public Partial Class RDControl
 
             'Format change could change the cell height.
 
-            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Grid Or RDCommon.RedrawMode.Properties, lRDSelection, Nothing)
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, Nothing)
 
         Catch ex As Exception
             Debug.Exception(ex)
@@ -3072,7 +3073,7 @@ Public Partial Class RDControl
             CType(lFormat, RDFormat).UndoString = "Horizontal Alignment"
             CType(lFormat, RDFormat).HorizontalAlign = iHorizontalAlignment
 
-            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Grid Or RDCommon.RedrawMode.Properties, lRDSelection, Nothing)
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, Nothing)
         Catch ex As Exception
             Debug.Exception(ex)
         End Try
@@ -3090,7 +3091,7 @@ Public Partial Class RDControl
             lFormat.UndoString = "Vertical Alignment"
             lFormat.VerticalAlign = iVerticalAlignment
 
-            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Grid Or RDCommon.RedrawMode.Properties, lRDSelection, Nothing)
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, Nothing)
         Catch ex As Exception
             Debug.Exception(ex)
         End Try
@@ -3110,7 +3111,7 @@ Public Partial Class RDControl
                 Case Else
                     lRDSelection.ApplyOuterBorders(iBorderOrientation, RDCellStyle.eBorderStyle.Solid, 1, Color.Black, 0, True, True, True, True)
             End Select
-            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Grid Or RDCommon.RedrawMode.Properties, lRDSelection, Nothing)
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, Nothing)
         Catch ex As Exception
             Debug.Exception(ex)
         End Try

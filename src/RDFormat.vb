@@ -10,8 +10,9 @@ Imports dramevel.bi.et.common.appl
 ''' The format of a report element: a cell style and a text style, either of which may be
 ''' missing. An element's own format keeps the registered style objects, so changing a property
 ''' through a format changes the element. Formats merged in with AddFormat (multi-selections,
-''' rows, columns, catalogue entries) receive every change made through the pass-through
-''' properties, the borders and the context menu of this format.
+''' rows, columns, catalogue entries) and the elements named in ElementGuids receive every
+''' change made through the pass-through properties, the borders and the context menu of this
+''' format.
 ''' </summary>
 Public Class RDFormat
     Inherits RDbFormat
@@ -277,11 +278,16 @@ Public Class RDFormat
 #Region "Pass-through properties"
 
     ''' <summary>
-    ''' Runs iAction on every format merged in by AddFormat.
+    ''' Runs iAction on every format merged in by AddFormat and on the own format of every
+    ''' element named in ElementGuids (a format catalogue entry lists the elements using it).
     ''' </summary>
     Private Sub ForAddedFormats(ByVal iAction As Action(Of RDFormat))
         For Each lFormat As RDFormat In pAddedFormats
             iAction(lFormat)
+        Next
+        For Each lGuid As String In pElementGuids
+            Dim lElement As IRD_Element = TryCast(RDReportCommon.Elements(lGuid), IRD_Element)
+            If lElement IsNot Nothing Then iAction(lElement.Format)
         Next
     End Sub
 
