@@ -479,8 +479,8 @@ Partial Public Class RDfMain
 
 #Region "FillThemes()"
     ''' <summary>
-    ''' Adds every theme key to the theme combo and preselects the default theme. Items are appended
-    ''' to whatever the list already holds, because the list is not cleared first.
+    ''' Adds every theme key not yet listed to the theme combo and preselects the default theme; a
+    ''' designer started again in the same process lists each theme once.
     ''' </summary>
     Public Sub FillThemes()
         Try
@@ -492,7 +492,7 @@ Partial Public Class RDfMain
             Dim thmkey As String
             For Each thmkey In dramevel.bi.et.common.BExThemes.Themes
                 ' Entries keep the order in which BExThemes.Themes enumerates them.
-                cmdThemes.ChoiceList.Add(thmkey)
+                If Not cmdThemes.ChoiceList.Contains(thmkey) Then cmdThemes.ChoiceList.Add(thmkey)
             Next
             ' Set after the list is filled, so the default appears in the text box alongside the
             ' loaded choices.
