@@ -686,10 +686,11 @@ Public Partial Class RDControl
 
                     RDReportCommon.DragObject = CType(lRDFormat, RDFormat)
                     RDReportCommon.DragSource = RDReportCommon.eDragSource.FormatTree
-                    Me.sgrdFormat.DoDragDrop(CType(lRDFormat, RDFormat), DragDropEffects.Copy)
-                    ' DoDragDrop blocks until the drop ends. The flag is cleared afterwards so
-                    ' further moves with the button still down do not start a second drag.
+                    ' DoDragDrop blocks until the drop ends. The flag is cleared before, so
+                    ' further moves with the button still down (also those handled during the
+                    ' drag) do not start a second drag.
                     Me.pFormatCatlgMouseDown = False
+                    Me.sgrdFormat.DoDragDrop(CType(lRDFormat, RDFormat), DragDropEffects.Copy)
                     Me.sgrdFormat.ResetCurrentCellInfo()
                 End If
             End If
@@ -2942,7 +2943,7 @@ Public Partial Class RDControl
         Dim oldTheme As BExTheme = RDReportCommon.userSelectedTheme
         RDReportCommon.userSelectedTheme = BExThemes.Theme(iTheme)
         ApplyTheme(oldTheme)
-        mController_ElementChanged(RDCommon.RedrawMode.Formats Or RDCommon.RedrawMode.Properties, Nothing)
+        mController_ElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, Nothing)
     End Sub
 #End Region
 

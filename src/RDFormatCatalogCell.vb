@@ -888,7 +888,9 @@ Partial Public Class RDFormatCatalogCell
         If Format IsNot Nothing AndAlso mMouseDown = True Then
             ' DoDragDrop blocks until the drop completes. The format object itself is the drag
             ' data, offered only as a copy. Any move with the left button held starts the drag at
-            ' once, with no minimum drag distance.
+            ' once, with no minimum drag distance. The flag is cleared first, because moves during
+            ' the drag may reach this handler again and must not start a second drag.
+            mMouseDown = False
             DoDragDrop(Format, DragDropEffects.Copy)
         End If
         ' Cleared after every move, so one press starts at most one drag.

@@ -82,6 +82,12 @@ Public Class FormattingTests
         Return CType(Cell(f, r, c).Components(1), RDCellComponent).VisibleFormat.TextStyle
     End Function
 
+    ''' <summary>The background of a cell as the grid shows it (a corner of the cell's picture).</summary>
+    Private Shared Function ShownColor(ByVal f As RDfMain, ByVal r As Integer, ByVal c As Integer) As Color
+        Dim lPicture As Bitmap = CType(CType(FindGrid(f).GridControl1.Item(r, c).Control.Controls(0), PictureBox).Image, Bitmap)
+        Return lPicture.GetPixel(lPicture.Width - 3, 2)
+    End Function
+
     Private Shared Function GridMenu(ByVal f As RDfMain) As PopupMenu
         Return Ctl(f).GetXPContextMenu(FindGrid(f).GridControl1)
     End Function
@@ -422,6 +428,7 @@ Public Class FormattingTests
                                             lThemes.TextBoxValue = "Ocean"
                                             Click(lThemes)
                                             Assert.AreEqual(ColorTranslator.FromHtml("#006B8F").ToArgb, CellStyle(f, 1, 1).BackgroundColor.ToArgb)
+                                            Assert.AreEqual(ColorTranslator.FromHtml("#006B8F").ToArgb, ShownColor(f, 1, 1).ToArgb, "the grid is redrawn")
                                             Assert.AreEqual(Color.White.ToArgb, TextStyle(f, 1, 1).TextColor.ToArgb)
                                             Assert.AreEqual(ColorTranslator.FromHtml("#E0F4F9").ToArgb, CellStyle(f, 2, 1).BackgroundColor.ToArgb)
                                             Assert.AreEqual("Verdana", TextStyle(f, 2, 1).FontFamily)
