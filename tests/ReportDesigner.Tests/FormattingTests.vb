@@ -314,6 +314,8 @@ Public Class FormattingTests
                                             WhenShown(Of RDbFormatDialogForm)(
                                                 Sub(dlg)
                                                     Find(Of ComboBox)(dlg, "cmbVerticalAlignment").SelectedIndex = 2
+                                                    Find(Of ComboBox)(dlg, "cmbBorderStyleAll").SelectedIndex = 2
+                                                    Find(Of ComboBox)(dlg, "cmbBorderWidthAll").Text = "2"
                                                     Find(Of Button)(dlg, "btnApply").PerformClick()
                                                     Find(Of ComboBox)(dlg, "cmbVerticalAlignment").SelectedIndex = 1
                                                     Find(Of ComboBox)(dlg, "cmbPaddingSelectTop").Text = "-3"
@@ -341,6 +343,10 @@ Public Class FormattingTests
                                             Assert.IsTrue(lOpen, "a padding out of range keeps the dialog open")
                                             Assert.AreEqual(RDCellStyle.eVAlignVal.Bottom, CellStyle(f, 1, 4).VerticalAlign, "applied, then cancelled")
                                             Assert.AreEqual(3, CellStyle(f, 1, 4).PaddingTop)
+                                            Assert.AreEqual(RDCellStyle.eBorderStyle.Dashed, CellStyle(f, 1, 4).BorderStyleBottom)
+                                            Assert.AreEqual(2, CellStyle(f, 1, 4).BorderWidthTop)
+                                            Assert.AreEqual(RDCellStyle.eBorderStyle.Dashed, CellStyle(f, 1, 1).BorderStyleLead)
+                                            Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 1, 4).BorderStyleLead, "a row's inner sides keep their lines")
                                         End Sub)
     End Sub
 
