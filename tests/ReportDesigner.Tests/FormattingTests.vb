@@ -11,6 +11,12 @@ Public Class FormattingTests
 
 #Region "Helpers"
 
+    ''' <summary>Starts the designer offline on a fresh copy of the sample data and runs iBody in its window.</summary>
+    Private Shared Sub Offline(ByVal iBody As Action(Of RDfMain))
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), iBody)
+    End Sub
+
     ''' <summary>A control or bar item of a window or control, by its field name.</summary>
     Private Shared Function Part(ByVal iOwner As Object, ByVal iName As String) As Object
         Return iOwner.GetType.GetProperty(iName, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(iOwner, Nothing)
@@ -157,291 +163,282 @@ Public Class FormattingTests
 
     <Test>
     Public Sub FontFamilyAndSizeFromTheToolbarCombos()
-        NewStore()
-        RunDesigner(Sub(d) d.Run(True), Sub(f)
-                                            Dim lFont As ComboBoxBarItem = CType(Item(f, "cmdFont"), ComboBoxBarItem)
-                                            Dim lSize As ComboBoxBarItem = CType(Item(f, "cmdFontSize"), ComboBoxBarItem)
-                                            SelectRange(f, 2, 1, 2, 2)
-                                            lFont.TextBoxValue = "Courier New"
-                                            Click(lFont)
-                                            lSize.TextBoxValue = "12"
-                                            Click(lSize)
-                                            SelectRange(f, 0, 4, 3, 4)
-                                            lFont.TextBoxValue = "Verdana"
-                                            Click(lFont)
-                                            lSize.TextBoxValue = "abc"
-                                            Click(lSize)
-                                            Assert.AreEqual("Courier New", TextStyle(f, 2, 1).FontFamily)
-                                            Assert.AreEqual(12, TextStyle(f, 2, 2).FontSize)
-                                            Assert.AreEqual("Arial", TextStyle(f, 2, 3).FontFamily)
-                                            Assert.AreEqual("Verdana", TextStyle(f, 1, 4).FontFamily)
-                                            Assert.AreEqual("Verdana", TextStyle(f, 3, 4).FontFamily)
-                                            Assert.AreEqual(10, TextStyle(f, 3, 4).FontSize, "a size that is no number is ignored")
-                                            Assert.IsTrue(lFont.ChoiceList.Contains("Verdana"), "a typed font joins the list")
-                                        End Sub)
+        Offline(Sub(f)
+            Dim lFont As ComboBoxBarItem = CType(Item(f, "cmdFont"), ComboBoxBarItem)
+            Dim lSize As ComboBoxBarItem = CType(Item(f, "cmdFontSize"), ComboBoxBarItem)
+            SelectRange(f, 2, 1, 2, 2)
+            lFont.TextBoxValue = "Courier New"
+            Click(lFont)
+            lSize.TextBoxValue = "12"
+            Click(lSize)
+            SelectRange(f, 0, 4, 3, 4)
+            lFont.TextBoxValue = "Verdana"
+            Click(lFont)
+            lSize.TextBoxValue = "abc"
+            Click(lSize)
+            Assert.AreEqual("Courier New", TextStyle(f, 2, 1).FontFamily)
+            Assert.AreEqual(12, TextStyle(f, 2, 2).FontSize)
+            Assert.AreEqual("Arial", TextStyle(f, 2, 3).FontFamily)
+            Assert.AreEqual("Verdana", TextStyle(f, 1, 4).FontFamily)
+            Assert.AreEqual("Verdana", TextStyle(f, 3, 4).FontFamily)
+            Assert.AreEqual(10, TextStyle(f, 3, 4).FontSize, "a size that is no number is ignored")
+            Assert.IsTrue(lFont.ChoiceList.Contains("Verdana"), "a typed font joins the list")
+        End Sub)
     End Sub
 
     <Test>
     Public Sub BoldAndItalicToggleOnRowsAndCells()
-        NewStore()
-        RunDesigner(Sub(d) d.Run(True), Sub(f)
-                                            SelectRange(f, 2, 0, 2, 5)
-                                            Click(Item(f, "cmdBold"))
-                                            Click(Item(f, "cmdItalic"))
-                                            SelectRange(f, 3, 1, 3, 1)
-                                            Assert.IsTrue(Item(f, "cmdBold").Checked, "the footer is bold")
-                                            Click(Item(f, "cmdBold"))
-                                            For c As Integer = 1 To 5
-                                                Assert.AreEqual(RDTextStyle.eFontWeight.Bold, TextStyle(f, 2, c).FontWeight)
-                                                Assert.AreEqual(RDTextStyle.eFontStyle.Italic, TextStyle(f, 2, c).FontStyle)
-                                            Next
-                                            Assert.AreEqual(RDTextStyle.eFontWeight.Normal, TextStyle(f, 3, 1).FontWeight)
-                                            Assert.AreEqual(RDTextStyle.eFontWeight.Bold, TextStyle(f, 3, 3).FontWeight)
-                                        End Sub)
+        Offline(Sub(f)
+            SelectRange(f, 2, 0, 2, 5)
+            Click(Item(f, "cmdBold"))
+            Click(Item(f, "cmdItalic"))
+            SelectRange(f, 3, 1, 3, 1)
+            Assert.IsTrue(Item(f, "cmdBold").Checked, "the footer is bold")
+            Click(Item(f, "cmdBold"))
+            For c As Integer = 1 To 5
+                Assert.AreEqual(RDTextStyle.eFontWeight.Bold, TextStyle(f, 2, c).FontWeight)
+                Assert.AreEqual(RDTextStyle.eFontStyle.Italic, TextStyle(f, 2, c).FontStyle)
+            Next
+            Assert.AreEqual(RDTextStyle.eFontWeight.Normal, TextStyle(f, 3, 1).FontWeight)
+            Assert.AreEqual(RDTextStyle.eFontWeight.Bold, TextStyle(f, 3, 3).FontWeight)
+        End Sub)
     End Sub
 
     <Test>
     Public Sub AlignmentOnAColumnAndANonContiguousSelection()
-        NewStore()
-        RunDesigner(Sub(d) d.Run(True), Sub(f)
-                                            SelectRange(f, 0, 3, 3, 3)
-                                            Click(Item(f, "cmdAlignRight"))
-                                            Click(Item(f, "cmdAlignBottom"))
-                                            SelectRange(f, 1, 1, 1, 1)
-                                            Dim lSelection As RDSelection = SelectRange(f, 3, 5, 3, 5, True)
-                                            Assert.AreEqual(RDSelection.myType.NonContiguous, lSelection.Type)
-                                            Click(Item(f, "cmdAlignCenter"))
-                                            Click(Item(f, "cmdAlignTop"))
-                                            ' a field has no cell format: alignment is not offered for it
-                                            RDGridGlobals.RaiseEventComponentClicked(Cell(f, 2, 2).Components(1))
-                                            Settle()
-                                            Click(Item(f, "cmdAlignLeft"))
-                                            For r As Integer = 1 To 3
-                                                Assert.AreEqual(RDCellStyle.eHAlignVal.Right, CellStyle(f, r, 3).HorizontalAlign)
-                                                Assert.AreEqual(RDCellStyle.eVAlignVal.Bottom, CellStyle(f, r, 3).VerticalAlign)
-                                            Next
-                                            Assert.AreEqual(RDCellStyle.eHAlignVal.Center, CellStyle(f, 1, 1).HorizontalAlign)
-                                            Assert.AreEqual(RDCellStyle.eVAlignVal.Top, CellStyle(f, 3, 5).VerticalAlign)
-                                            Assert.AreEqual(RDCellStyle.eVAlignVal.Middle, CellStyle(f, 2, 5).VerticalAlign)
-                                            Assert.AreEqual(RDCellStyle.eHAlignVal.BeginOfLine, CellStyle(f, 2, 2).HorizontalAlign)
-                                        End Sub)
+        Offline(Sub(f)
+            SelectRange(f, 0, 3, 3, 3)
+            Click(Item(f, "cmdAlignRight"))
+            Click(Item(f, "cmdAlignBottom"))
+            SelectRange(f, 1, 1, 1, 1)
+            Dim lSelection As RDSelection = SelectRange(f, 3, 5, 3, 5, True)
+            Assert.AreEqual(RDSelection.myType.NonContiguous, lSelection.Type)
+            Click(Item(f, "cmdAlignCenter"))
+            Click(Item(f, "cmdAlignTop"))
+            ' a field has no cell format: alignment is not offered for it
+            RDGridGlobals.RaiseEventComponentClicked(Cell(f, 2, 2).Components(1))
+            Settle()
+            Click(Item(f, "cmdAlignLeft"))
+            For r As Integer = 1 To 3
+                Assert.AreEqual(RDCellStyle.eHAlignVal.Right, CellStyle(f, r, 3).HorizontalAlign)
+                Assert.AreEqual(RDCellStyle.eVAlignVal.Bottom, CellStyle(f, r, 3).VerticalAlign)
+            Next
+            Assert.AreEqual(RDCellStyle.eHAlignVal.Center, CellStyle(f, 1, 1).HorizontalAlign)
+            Assert.AreEqual(RDCellStyle.eVAlignVal.Top, CellStyle(f, 3, 5).VerticalAlign)
+            Assert.AreEqual(RDCellStyle.eVAlignVal.Middle, CellStyle(f, 2, 5).VerticalAlign)
+            Assert.AreEqual(RDCellStyle.eHAlignVal.BeginOfLine, CellStyle(f, 2, 2).HorizontalAlign)
+        End Sub)
     End Sub
 
     <Test>
     Public Sub ColoursFromTheDialogsRepaintTheToolbarSwatch()
-        NewStore()
-        RunDesigner(Sub(d) d.Run(True), Sub(f)
-                                            SelectRange(f, 2, 2, 2, 2)
-                                            PickColor(Item(f, "cmdFillColor"), "#FF0000")
-                                            SelectRange(f, 1, 1, 2, 3)
-                                            PickColor(Item(f, "cmdFontColor"), "#0000FF")
-                                            PickColor(Item(f, "cmdFillColor"), "")
-                                            SelectRange(f, 3, 0, 3, 5)
-                                            PickColor(MenuItem(GridMenu(f), "Text Format", "Text Background"), "#00FF00")
-                                            ' a field has no cell background: the command is not offered
-                                            RDGridGlobals.RaiseEventComponentClicked(Cell(f, 2, 3).Components(1))
-                                            Settle()
-                                            PickColor(Item(f, "cmdFillColor"), "#FFFF00")
-                                            SelectRange(f, 2, 2, 2, 2)
-                                            Dim lSwatch As New Bitmap(RDCommon.GlobalImageList.Images(Item(f, "cmdFillColor").ImageIndex))
-                                            Assert.AreEqual(Color.Red.ToArgb, lSwatch.GetPixel(lSwatch.Width \ 2, lSwatch.Height - 1).ToArgb)
-                                            Assert.AreEqual(Color.Red.ToArgb, CellStyle(f, 2, 2).BackgroundColor.ToArgb)
-                                            Assert.AreNotEqual(Color.Red.ToArgb, CellStyle(f, 2, 1).BackgroundColor.ToArgb, "a cancelled dialog changes nothing")
-                                            Assert.AreNotEqual(Color.Yellow.ToArgb, CellStyle(f, 2, 3).BackgroundColor.ToArgb)
-                                            Assert.AreEqual(Color.Blue.ToArgb, TextStyle(f, 2, 3).TextColor.ToArgb)
-                                            Assert.AreEqual(Color.Blue.ToArgb, TextStyle(f, 1, 1).TextColor.ToArgb)
-                                            Assert.AreEqual(Color.Lime.ToArgb, TextStyle(f, 3, 4).BackgroundColor.ToArgb)
-                                        End Sub)
+        Offline(Sub(f)
+            SelectRange(f, 2, 2, 2, 2)
+            PickColor(Item(f, "cmdFillColor"), "#FF0000")
+            SelectRange(f, 1, 1, 2, 3)
+            PickColor(Item(f, "cmdFontColor"), "#0000FF")
+            PickColor(Item(f, "cmdFillColor"), "")
+            SelectRange(f, 3, 0, 3, 5)
+            PickColor(MenuItem(GridMenu(f), "Text Format", "Text Background"), "#00FF00")
+            ' a field has no cell background: the command is not offered
+            RDGridGlobals.RaiseEventComponentClicked(Cell(f, 2, 3).Components(1))
+            Settle()
+            PickColor(Item(f, "cmdFillColor"), "#FFFF00")
+            SelectRange(f, 2, 2, 2, 2)
+            Dim lSwatch As New Bitmap(RDCommon.GlobalImageList.Images(Item(f, "cmdFillColor").ImageIndex))
+            Assert.AreEqual(Color.Red.ToArgb, lSwatch.GetPixel(lSwatch.Width \ 2, lSwatch.Height - 1).ToArgb)
+            Assert.AreEqual(Color.Red.ToArgb, CellStyle(f, 2, 2).BackgroundColor.ToArgb)
+            Assert.AreNotEqual(Color.Red.ToArgb, CellStyle(f, 2, 1).BackgroundColor.ToArgb, "a cancelled dialog changes nothing")
+            Assert.AreNotEqual(Color.Yellow.ToArgb, CellStyle(f, 2, 3).BackgroundColor.ToArgb)
+            Assert.AreEqual(Color.Blue.ToArgb, TextStyle(f, 2, 3).TextColor.ToArgb)
+            Assert.AreEqual(Color.Blue.ToArgb, TextStyle(f, 1, 1).TextColor.ToArgb)
+            Assert.AreEqual(Color.Lime.ToArgb, TextStyle(f, 3, 4).BackgroundColor.ToArgb)
+        End Sub)
     End Sub
 
     <Test>
     Public Sub BordersFromTheMenuTheDropDownAndTheContextMenu()
-        NewStore()
-        RunDesigner(Sub(d) d.Run(True), Sub(f)
-                                            SelectRange(f, 1, 2, 2, 3)
-                                            Click(Item(f, "cmdBorderAll"))
-                                            Assert.AreEqual(RDCellStyle.eBorderStyle.Solid, CellStyle(f, 1, 2).BorderStyleTop)
-                                            Assert.AreEqual(RDCellStyle.eBorderStyle.Solid, CellStyle(f, 2, 3).BorderStyleTrail)
-                                            Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 1, 2).BorderStyleTrail, "inner sides stay free")
-                                            Click(Item(f, "cmdBorderNone"))
-                                            Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 1, 2).BorderStyleTop)
-                                            ' the toolbar drop-down on the block
-                                            SelectRange(f, 0, 0, 3, 5)
-                                            GetType(RDfMain).GetMethod("DropDownBorder_Selected", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {Item(f, "cmdBorders"), EventArgs.Empty})
-                                            Find(Of Button)(CType(Item(f, "cmdBorders"), DropDownBarItem).PopupControlContainer, "BorderBottom").PerformClick()
-                                            Settle()
-                                            ' the context menu of a column
-                                            SelectRange(f, 0, 5, 3, 5)
-                                            MenuItem(GridMenu(f), "Cell Format", "Outer Borders", "Left").PerformClick()
-                                            Settle()
-                                            For c As Integer = 1 To 5
-                                                Assert.AreEqual(RDCellStyle.eBorderStyle.Solid, CellStyle(f, 3, c).BorderStyleBottom)
-                                                Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 2, c).BorderStyleBottom)
-                                            Next
-                                            For r As Integer = 1 To 3
-                                                Assert.AreEqual(RDCellStyle.eBorderStyle.Solid, CellStyle(f, r, 5).BorderStyleLead)
-                                            Next
-                                        End Sub)
+        Offline(Sub(f)
+            SelectRange(f, 1, 2, 2, 3)
+            Click(Item(f, "cmdBorderAll"))
+            Assert.AreEqual(RDCellStyle.eBorderStyle.Solid, CellStyle(f, 1, 2).BorderStyleTop)
+            Assert.AreEqual(RDCellStyle.eBorderStyle.Solid, CellStyle(f, 2, 3).BorderStyleTrail)
+            Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 1, 2).BorderStyleTrail, "inner sides stay free")
+            Click(Item(f, "cmdBorderNone"))
+            Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 1, 2).BorderStyleTop)
+            ' the toolbar drop-down on the block
+            SelectRange(f, 0, 0, 3, 5)
+            GetType(RDfMain).GetMethod("DropDownBorder_Selected", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {Item(f, "cmdBorders"), EventArgs.Empty})
+            Find(Of Button)(CType(Item(f, "cmdBorders"), DropDownBarItem).PopupControlContainer, "BorderBottom").PerformClick()
+            Settle()
+            ' the context menu of a column
+            SelectRange(f, 0, 5, 3, 5)
+            MenuItem(GridMenu(f), "Cell Format", "Outer Borders", "Left").PerformClick()
+            Settle()
+            For c As Integer = 1 To 5
+                Assert.AreEqual(RDCellStyle.eBorderStyle.Solid, CellStyle(f, 3, c).BorderStyleBottom)
+                Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 2, c).BorderStyleBottom)
+            Next
+            For r As Integer = 1 To 3
+                Assert.AreEqual(RDCellStyle.eBorderStyle.Solid, CellStyle(f, r, 5).BorderStyleLead)
+            Next
+        End Sub)
     End Sub
 
     <Test>
     Public Sub EditFormatDialogAppliesEveryTabToTheSelection()
-        NewStore()
-        RunDesigner(Sub(d) d.Run(True), Sub(f)
-                                            SelectRange(f, 2, 1, 3, 2)
-                                            WhenShown(Of RDbFormatDialogForm)(
-                                                Sub(dlg)
-                                                    Dim lTabs As TabControl = Find(Of TabControl)(dlg, "tabPage")
-                                                    Find(Of ComboBox)(dlg, "cmbHorizontalAlignment").SelectedIndex = 2
-                                                    Log.Trace.Unit.InputString = "#00FF00"
-                                                    Find(Of Button)(dlg, "btnCellBackgroundColorSelect").PerformClick()
-                                                    lTabs.SelectedTab = Find(Of TabPage)(dlg, "tabText")
-                                                    Log.Trace.Unit.InputString = "#0000FF"
-                                                    Find(Of Button)(dlg, "btnFontForegroundColorSelect").PerformClick()
-                                                    Log.Trace.Unit.InputString = ""
-                                                    Find(Of ListBox)(dlg, "lstTextStyle").SelectedIndex = 3
-                                                    Find(Of ListBox)(dlg, "lstTextSize").SelectedItem = "14"
-                                                    lTabs.SelectedTab = Find(Of TabPage)(dlg, "tabBorderSelect")
-                                                    Find(Of CheckBox)(dlg, "btnBorderVisibilityTop").Checked = True
-                                                    Find(Of CheckBox)(dlg, "btnBorderVisibilityHorizontal").Checked = True
-                                                    Find(Of ComboBox)(dlg, "cmbPaddingSelectLeft").Text = "2"
-                                                    Find(Of Button)(dlg, "btnOK").PerformClick()
-                                                End Sub)
-                                            Click(Item(f, "cmdEditFormat"))
-                                            ' a row: Apply, then a padding out of range keeps the dialog open, Cancel leaves
-                                            SelectRange(f, 1, 0, 1, 5)
-                                            Dim lSaid As String = "", lOpen As Boolean
-                                            WhenShown(Of RDbFormatDialogForm)(
-                                                Sub(dlg)
-                                                    Find(Of ComboBox)(dlg, "cmbVerticalAlignment").SelectedIndex = 2
-                                                    Find(Of ComboBox)(dlg, "cmbBorderStyleAll").SelectedIndex = 2
-                                                    Find(Of ComboBox)(dlg, "cmbBorderWidthAll").Text = "2"
-                                                    Find(Of Button)(dlg, "btnApply").PerformClick()
-                                                    Find(Of ComboBox)(dlg, "cmbVerticalAlignment").SelectedIndex = 1
-                                                    Find(Of ComboBox)(dlg, "cmbPaddingSelectTop").Text = "-3"
-                                                    Find(Of Button)(dlg, "btnOK").PerformClick()
-                                                    lSaid = Log.Trace.Unit.SomethingToSay
-                                                    lOpen = dlg.Visible
-                                                    Find(Of Button)(dlg, "btnCancel").PerformClick()
-                                                End Sub)
-                                            Click(Item(f, "cmdEditFormat"))
-                                            For Each lCell As Integer() In New Integer()() {New Integer() {2, 1}, New Integer() {3, 2}}
-                                                Assert.AreEqual(RDCellStyle.eHAlignVal.Center, CellStyle(f, lCell(0), lCell(1)).HorizontalAlign)
-                                                Assert.AreEqual(Color.Lime.ToArgb, CellStyle(f, lCell(0), lCell(1)).BackgroundColor.ToArgb)
-                                                Assert.AreEqual(Color.Blue.ToArgb, TextStyle(f, lCell(0), lCell(1)).TextColor.ToArgb)
-                                                Assert.AreEqual(RDTextStyle.eFontWeight.Bold, TextStyle(f, lCell(0), lCell(1)).FontWeight)
-                                                Assert.AreEqual(RDTextStyle.eFontStyle.Italic, TextStyle(f, lCell(0), lCell(1)).FontStyle)
-                                                Assert.AreEqual(14, TextStyle(f, lCell(0), lCell(1)).FontSize)
-                                                Assert.AreEqual(2, CellStyle(f, lCell(0), lCell(1)).PaddingLead)
-                                            Next
-                                            Assert.AreEqual(RDCellStyle.eBorderStyle.Solid, CellStyle(f, 2, 2).BorderStyleTop)
-                                            Assert.AreEqual(RDCellStyle.eBorderStyle.Solid, CellStyle(f, 2, 2).BorderStyleBottom, "internal line")
-                                            Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 3, 2).BorderStyleBottom)
-                                            Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 2, 3).BorderStyleBottom, "outside the selection")
-                                            Assert.AreEqual(6, CellStyle(f, 2, 3).PaddingLead)
-                                            StringAssert.Contains("Value must be an integer", lSaid)
-                                            Assert.IsTrue(lOpen, "a padding out of range keeps the dialog open")
-                                            Assert.AreEqual(RDCellStyle.eVAlignVal.Bottom, CellStyle(f, 1, 4).VerticalAlign, "applied, then cancelled")
-                                            Assert.AreEqual(3, CellStyle(f, 1, 4).PaddingTop)
-                                            Assert.AreEqual(RDCellStyle.eBorderStyle.Dashed, CellStyle(f, 1, 4).BorderStyleBottom)
-                                            Assert.AreEqual(2, CellStyle(f, 1, 4).BorderWidthTop)
-                                            Assert.AreEqual(RDCellStyle.eBorderStyle.Dashed, CellStyle(f, 1, 1).BorderStyleLead)
-                                            Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 1, 4).BorderStyleLead, "a row's inner sides keep their lines")
-                                        End Sub)
+        Offline(Sub(f)
+            SelectRange(f, 2, 1, 3, 2)
+            WhenShown(Of RDbFormatDialogForm)(
+                Sub(dlg)
+                    Dim lTabs As TabControl = Find(Of TabControl)(dlg, "tabPage")
+                    Find(Of ComboBox)(dlg, "cmbHorizontalAlignment").SelectedIndex = 2
+                    Log.Trace.Unit.InputString = "#00FF00"
+                    Find(Of Button)(dlg, "btnCellBackgroundColorSelect").PerformClick()
+                    lTabs.SelectedTab = Find(Of TabPage)(dlg, "tabText")
+                    Log.Trace.Unit.InputString = "#0000FF"
+                    Find(Of Button)(dlg, "btnFontForegroundColorSelect").PerformClick()
+                    Log.Trace.Unit.InputString = ""
+                    Find(Of ListBox)(dlg, "lstTextStyle").SelectedIndex = 3
+                    Find(Of ListBox)(dlg, "lstTextSize").SelectedItem = "14"
+                    lTabs.SelectedTab = Find(Of TabPage)(dlg, "tabBorderSelect")
+                    Find(Of CheckBox)(dlg, "btnBorderVisibilityTop").Checked = True
+                    Find(Of CheckBox)(dlg, "btnBorderVisibilityHorizontal").Checked = True
+                    Find(Of ComboBox)(dlg, "cmbPaddingSelectLeft").Text = "2"
+                    Find(Of Button)(dlg, "btnOK").PerformClick()
+                End Sub)
+            Click(Item(f, "cmdEditFormat"))
+            ' a row: Apply, then a padding out of range keeps the dialog open, Cancel leaves
+            SelectRange(f, 1, 0, 1, 5)
+            Dim lSaid As String = "", lOpen As Boolean
+            WhenShown(Of RDbFormatDialogForm)(
+                Sub(dlg)
+                    Find(Of ComboBox)(dlg, "cmbVerticalAlignment").SelectedIndex = 2
+                    Find(Of ComboBox)(dlg, "cmbBorderStyleAll").SelectedIndex = 2
+                    Find(Of ComboBox)(dlg, "cmbBorderWidthAll").Text = "2"
+                    Find(Of Button)(dlg, "btnApply").PerformClick()
+                    Find(Of ComboBox)(dlg, "cmbVerticalAlignment").SelectedIndex = 1
+                    Find(Of ComboBox)(dlg, "cmbPaddingSelectTop").Text = "-3"
+                    Find(Of Button)(dlg, "btnOK").PerformClick()
+                    lSaid = Log.Trace.Unit.SomethingToSay
+                    lOpen = dlg.Visible
+                    Find(Of Button)(dlg, "btnCancel").PerformClick()
+                End Sub)
+            Click(Item(f, "cmdEditFormat"))
+            For Each lCell As Integer() In New Integer()() {New Integer() {2, 1}, New Integer() {3, 2}}
+                Assert.AreEqual(RDCellStyle.eHAlignVal.Center, CellStyle(f, lCell(0), lCell(1)).HorizontalAlign)
+                Assert.AreEqual(Color.Lime.ToArgb, CellStyle(f, lCell(0), lCell(1)).BackgroundColor.ToArgb)
+                Assert.AreEqual(Color.Blue.ToArgb, TextStyle(f, lCell(0), lCell(1)).TextColor.ToArgb)
+                Assert.AreEqual(RDTextStyle.eFontWeight.Bold, TextStyle(f, lCell(0), lCell(1)).FontWeight)
+                Assert.AreEqual(RDTextStyle.eFontStyle.Italic, TextStyle(f, lCell(0), lCell(1)).FontStyle)
+                Assert.AreEqual(14, TextStyle(f, lCell(0), lCell(1)).FontSize)
+                Assert.AreEqual(2, CellStyle(f, lCell(0), lCell(1)).PaddingLead)
+            Next
+            Assert.AreEqual(RDCellStyle.eBorderStyle.Solid, CellStyle(f, 2, 2).BorderStyleTop)
+            Assert.AreEqual(RDCellStyle.eBorderStyle.Solid, CellStyle(f, 2, 2).BorderStyleBottom, "internal line")
+            Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 3, 2).BorderStyleBottom)
+            Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 2, 3).BorderStyleBottom, "outside the selection")
+            Assert.AreEqual(6, CellStyle(f, 2, 3).PaddingLead)
+            StringAssert.Contains("Value must be an integer", lSaid)
+            Assert.IsTrue(lOpen, "a padding out of range keeps the dialog open")
+            Assert.AreEqual(RDCellStyle.eVAlignVal.Bottom, CellStyle(f, 1, 4).VerticalAlign, "applied, then cancelled")
+            Assert.AreEqual(3, CellStyle(f, 1, 4).PaddingTop)
+            Assert.AreEqual(RDCellStyle.eBorderStyle.Dashed, CellStyle(f, 1, 4).BorderStyleBottom)
+            Assert.AreEqual(2, CellStyle(f, 1, 4).BorderWidthTop)
+            Assert.AreEqual(RDCellStyle.eBorderStyle.Dashed, CellStyle(f, 1, 1).BorderStyleLead)
+            Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 1, 4).BorderStyleLead, "a row's inner sides keep their lines")
+        End Sub)
     End Sub
 
     <Test>
     Public Sub CellAndTextFormatSubmenusOfTheContextMenus()
-        NewStore()
-        RunDesigner(Sub(d) d.Run(True), Sub(f)
-                                            ' a field: its menu offers its cell's format and its own text format
-                                            Dim lField As RDCellComponent = CType(Cell(f, 2, 3).Components(1), RDCellComponent)
-                                            PickColor(MenuItem(lField.getContextMenu, "Cell Format", "Background"), "#FF0000")
-                                            MenuItem(lField.getContextMenu, "Text Format", "Size", "14").PerformClick()
-                                            ' a cell, a row and the block
-                                            SelectRange(f, 1, 2, 1, 2)
-                                            MenuItem(GridMenu(f), "Cell Format", "Horizontal", "End Of Line").PerformClick()
-                                            SelectRange(f, 3, 0, 3, 5)
-                                            MenuItem(GridMenu(f), "Cell Format", "Vertical", "Bottom").PerformClick()
-                                            MenuItem(GridMenu(f), "Text Format", "Word Wrapping").PerformClick()
-                                            SelectRange(f, 0, 0, 3, 5)
-                                            MenuItem(GridMenu(f), "Text Format", "Italic").PerformClick()
-                                            Settle()
-                                            Assert.AreEqual(Color.Red.ToArgb, CellStyle(f, 2, 3).BackgroundColor.ToArgb)
-                                            Assert.AreEqual(14, TextStyle(f, 2, 3).FontSize)
-                                            Assert.AreEqual(10, TextStyle(f, 2, 4).FontSize)
-                                            Assert.AreEqual(RDCellStyle.eHAlignVal.EndOfLine, CellStyle(f, 1, 2).HorizontalAlign)
-                                            Assert.AreEqual(RDCellStyle.eVAlignVal.Bottom, CellStyle(f, 3, 5).VerticalAlign)
-                                            Assert.IsFalse(TextStyle(f, 3, 5).Wrapping)
-                                            Assert.AreEqual(RDTextStyle.eFontStyle.Italic, TextStyle(f, 1, 1).FontStyle)
-                                            Assert.AreEqual(RDTextStyle.eFontStyle.Italic, TextStyle(f, 2, 5).FontStyle)
-                                        End Sub)
+        Offline(Sub(f)
+            ' a field: its menu offers its cell's format and its own text format
+            Dim lField As RDCellComponent = CType(Cell(f, 2, 3).Components(1), RDCellComponent)
+            PickColor(MenuItem(lField.getContextMenu, "Cell Format", "Background"), "#FF0000")
+            MenuItem(lField.getContextMenu, "Text Format", "Size", "14").PerformClick()
+            ' a cell, a row and the block
+            SelectRange(f, 1, 2, 1, 2)
+            MenuItem(GridMenu(f), "Cell Format", "Horizontal", "End Of Line").PerformClick()
+            SelectRange(f, 3, 0, 3, 5)
+            MenuItem(GridMenu(f), "Cell Format", "Vertical", "Bottom").PerformClick()
+            MenuItem(GridMenu(f), "Text Format", "Word Wrapping").PerformClick()
+            SelectRange(f, 0, 0, 3, 5)
+            MenuItem(GridMenu(f), "Text Format", "Italic").PerformClick()
+            Settle()
+            Assert.AreEqual(Color.Red.ToArgb, CellStyle(f, 2, 3).BackgroundColor.ToArgb)
+            Assert.AreEqual(14, TextStyle(f, 2, 3).FontSize)
+            Assert.AreEqual(10, TextStyle(f, 2, 4).FontSize)
+            Assert.AreEqual(RDCellStyle.eHAlignVal.EndOfLine, CellStyle(f, 1, 2).HorizontalAlign)
+            Assert.AreEqual(RDCellStyle.eVAlignVal.Bottom, CellStyle(f, 3, 5).VerticalAlign)
+            Assert.IsFalse(TextStyle(f, 3, 5).Wrapping)
+            Assert.AreEqual(RDTextStyle.eFontStyle.Italic, TextStyle(f, 1, 1).FontStyle)
+            Assert.AreEqual(RDTextStyle.eFontStyle.Italic, TextStyle(f, 2, 5).FontStyle)
+        End Sub)
     End Sub
 
     <Test>
     Public Sub FormatCatalogueListsDragsAndEditsFormats()
-        NewStore()
-        RunDesigner(Sub(d) d.Run(True), Sub(f)
-                                            SelectRange(f, 2, 3, 2, 4)
-                                            Click(Item(f, "cmdBold"))
-                                            Dim lListed As SortedList = CType(GetType(RDControl).GetField("mHashtableForMergedFormats", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Ctl(f)), SortedList)
-                                            Assert.AreEqual(4, lListed.Count, "a toolbar command refreshes the catalogue")
-                                            Dim lFormats As List(Of RDFormat) = CatalogueFormats(f)
-                                            Assert.AreEqual(4, lFormats.Count, "three defaults and the new specific format")
-                                            Dim lSpecific As RDFormat = lFormats(3)
-                                            Assert.AreEqual(RDTextStyle.eFontWeight.Bold, lSpecific.FontWeight)
-                                            ' collapse and expand "Specific" (row 5) and "Defaults" (row 1)
-                                            MouseClick(Catalogue(f), 5, 2)
-                                            Assert.AreEqual(3, CatalogueFormats(f).Count)
-                                            MouseClick(Catalogue(f), 1, 2)
-                                            Assert.AreEqual(0, CatalogueFormats(f).Count)
-                                            MouseClick(Catalogue(f), 1, 2)
-                                            MouseClick(Catalogue(f), 2, 2)
-                                            lSpecific = CatalogueFormats(f)(3)
-                                            ' drag the bold format onto a cell, a row header, a column header and the corner
-                                            Dim lGrid As RDGrid = FindGrid(f)
-                                            For Each lTarget As Integer() In New Integer()() {New Integer() {1, 1}, New Integer() {3, 0}, New Integer() {0, 5}}
-                                                Dim lPoint As Point = lGrid.GridControl1.PointToScreen(PointOf(lGrid.GridControl1, lTarget(0), lTarget(1)))
-                                                Dim lArgs As New DragEventArgs(New DataObject(lSpecific), 1, lPoint.X, lPoint.Y, DragDropEffects.Copy, DragDropEffects.Copy)
-                                                GetType(Control).GetMethod("OnDragDrop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(lGrid.GridControl1, New Object() {lArgs})
-                                                Settle()
-                                            Next
-                                            Assert.AreEqual(RDTextStyle.eFontWeight.Bold, TextStyle(f, 1, 1).FontWeight)
-                                            Assert.AreEqual(CellStyle(f, 2, 3).BackgroundColor, CellStyle(f, 1, 1).BackgroundColor)
-                                            Assert.AreEqual(RDTextStyle.eFontWeight.Bold, TextStyle(f, 2, 5).FontWeight)
-                                            Assert.AreEqual(CellStyle(f, 2, 3).BackgroundColor, CellStyle(f, 3, 2).BackgroundColor)
-                                            Assert.AreEqual(RDTextStyle.eFontWeight.Normal, TextStyle(f, 2, 1).FontWeight)
-                                            ' edit the catalogue format through its menu: every cell using it changes
-                                            CatalogueFormats(f)
-                                            Dim lEntry As RDFormatCatalogCell = CType(Catalogue(f).Item(6, 4).Control, RDFormatCatalogCell)
-                                            PickColor(MenuItem(Ctl(f).GetXPContextMenu(lEntry), "Cell Format", "Background"), "#FF0000")
-                                            For Each lCell As Integer() In New Integer()() {New Integer() {2, 3}, New Integer() {1, 1}, New Integer() {3, 4}}
-                                                Assert.AreEqual(Color.Red.ToArgb, CellStyle(f, lCell(0), lCell(1)).BackgroundColor.ToArgb)
-                                            Next
-                                            Assert.AreNotEqual(Color.Red.ToArgb, CellStyle(f, 2, 1).BackgroundColor.ToArgb)
-                                            Assert.AreEqual(Color.Red.ToArgb, CatalogueFormats(f)(3).BackgroundColor.ToArgb)
-                                        End Sub)
+        Offline(Sub(f)
+            SelectRange(f, 2, 3, 2, 4)
+            Click(Item(f, "cmdBold"))
+            Dim lListed As SortedList = CType(GetType(RDControl).GetField("mHashtableForMergedFormats", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Ctl(f)), SortedList)
+            Assert.AreEqual(4, lListed.Count, "a toolbar command refreshes the catalogue")
+            Dim lFormats As List(Of RDFormat) = CatalogueFormats(f)
+            Assert.AreEqual(4, lFormats.Count, "three defaults and the new specific format")
+            Dim lSpecific As RDFormat = lFormats(3)
+            Assert.AreEqual(RDTextStyle.eFontWeight.Bold, lSpecific.FontWeight)
+            ' collapse and expand "Specific" (row 5) and "Defaults" (row 1)
+            MouseClick(Catalogue(f), 5, 2)
+            Assert.AreEqual(3, CatalogueFormats(f).Count)
+            MouseClick(Catalogue(f), 1, 2)
+            Assert.AreEqual(0, CatalogueFormats(f).Count)
+            MouseClick(Catalogue(f), 1, 2)
+            MouseClick(Catalogue(f), 2, 2)
+            lSpecific = CatalogueFormats(f)(3)
+            ' drag the bold format onto a cell, a row header, a column header and the corner
+            Dim lGrid As RDGrid = FindGrid(f)
+            For Each lTarget As Integer() In New Integer()() {New Integer() {1, 1}, New Integer() {3, 0}, New Integer() {0, 5}}
+                Dim lPoint As Point = lGrid.GridControl1.PointToScreen(PointOf(lGrid.GridControl1, lTarget(0), lTarget(1)))
+                Dim lArgs As New DragEventArgs(New DataObject(lSpecific), 1, lPoint.X, lPoint.Y, DragDropEffects.Copy, DragDropEffects.Copy)
+                GetType(Control).GetMethod("OnDragDrop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(lGrid.GridControl1, New Object() {lArgs})
+                Settle()
+            Next
+            Assert.AreEqual(RDTextStyle.eFontWeight.Bold, TextStyle(f, 1, 1).FontWeight)
+            Assert.AreEqual(CellStyle(f, 2, 3).BackgroundColor, CellStyle(f, 1, 1).BackgroundColor)
+            Assert.AreEqual(RDTextStyle.eFontWeight.Bold, TextStyle(f, 2, 5).FontWeight)
+            Assert.AreEqual(CellStyle(f, 2, 3).BackgroundColor, CellStyle(f, 3, 2).BackgroundColor)
+            Assert.AreEqual(RDTextStyle.eFontWeight.Normal, TextStyle(f, 2, 1).FontWeight)
+            ' edit the catalogue format through its menu: every cell using it changes
+            CatalogueFormats(f)
+            Dim lEntry As RDFormatCatalogCell = CType(Catalogue(f).Item(6, 4).Control, RDFormatCatalogCell)
+            PickColor(MenuItem(Ctl(f).GetXPContextMenu(lEntry), "Cell Format", "Background"), "#FF0000")
+            For Each lCell As Integer() In New Integer()() {New Integer() {2, 3}, New Integer() {1, 1}, New Integer() {3, 4}}
+                Assert.AreEqual(Color.Red.ToArgb, CellStyle(f, lCell(0), lCell(1)).BackgroundColor.ToArgb)
+            Next
+            Assert.AreNotEqual(Color.Red.ToArgb, CellStyle(f, 2, 1).BackgroundColor.ToArgb)
+            Assert.AreEqual(Color.Red.ToArgb, CatalogueFormats(f)(3).BackgroundColor.ToArgb)
+        End Sub)
     End Sub
 
     <Test>
     Public Sub SwitchThemeOfflineFromTheThemesFile()
-        NewStore()
-        RunDesigner(Sub(d) d.Run(True), Sub(f)
-                                            Dim lThemes As ComboBoxBarItem = CType(Item(f, "cmdThemes"), ComboBoxBarItem)
-                                            CollectionAssert.AreEqual(New String() {"Standard", "Ocean"}, lThemes.ChoiceList)
-                                            SelectRange(f, 2, 2, 2, 2)
-                                            PickColor(Item(f, "cmdFillColor"), "#FF0000")
-                                            lThemes.TextBoxValue = "Ocean"
-                                            Click(lThemes)
-                                            Assert.AreEqual(ColorTranslator.FromHtml("#006B8F").ToArgb, CellStyle(f, 1, 1).BackgroundColor.ToArgb)
-                                            Assert.AreEqual(ColorTranslator.FromHtml("#006B8F").ToArgb, ShownColor(f, 1, 1).ToArgb, "the grid is redrawn")
-                                            Assert.AreEqual(Color.White.ToArgb, TextStyle(f, 1, 1).TextColor.ToArgb)
-                                            Assert.AreEqual(ColorTranslator.FromHtml("#E0F4F9").ToArgb, CellStyle(f, 2, 1).BackgroundColor.ToArgb)
-                                            Assert.AreEqual("Verdana", TextStyle(f, 2, 1).FontFamily)
-                                            Assert.AreEqual(ColorTranslator.FromHtml("#CCE8F0").ToArgb, CellStyle(f, 3, 1).BackgroundColor.ToArgb)
-                                            Assert.AreEqual(Color.Red.ToArgb, CellStyle(f, 2, 2).BackgroundColor.ToArgb, "a colour of the user stays")
-                                            Assert.IsTrue(CatalogueFormats(f).Exists(Function(x) x.BackgroundColor.ToArgb = ColorTranslator.FromHtml("#006B8F").ToArgb), "the catalogue shows the new defaults")
-                                        End Sub)
+        Offline(Sub(f)
+            Dim lThemes As ComboBoxBarItem = CType(Item(f, "cmdThemes"), ComboBoxBarItem)
+            CollectionAssert.AreEqual(New String() {"Standard", "Ocean"}, lThemes.ChoiceList)
+            SelectRange(f, 2, 2, 2, 2)
+            PickColor(Item(f, "cmdFillColor"), "#FF0000")
+            lThemes.TextBoxValue = "Ocean"
+            Click(lThemes)
+            Assert.AreEqual(ColorTranslator.FromHtml("#006B8F").ToArgb, CellStyle(f, 1, 1).BackgroundColor.ToArgb)
+            Assert.AreEqual(ColorTranslator.FromHtml("#006B8F").ToArgb, ShownColor(f, 1, 1).ToArgb, "the grid is redrawn")
+            Assert.AreEqual(Color.White.ToArgb, TextStyle(f, 1, 1).TextColor.ToArgb)
+            Assert.AreEqual(ColorTranslator.FromHtml("#E0F4F9").ToArgb, CellStyle(f, 2, 1).BackgroundColor.ToArgb)
+            Assert.AreEqual("Verdana", TextStyle(f, 2, 1).FontFamily)
+            Assert.AreEqual(ColorTranslator.FromHtml("#CCE8F0").ToArgb, CellStyle(f, 3, 1).BackgroundColor.ToArgb)
+            Assert.AreEqual(Color.Red.ToArgb, CellStyle(f, 2, 2).BackgroundColor.ToArgb, "a colour of the user stays")
+            Assert.IsTrue(CatalogueFormats(f).Exists(Function(x) x.BackgroundColor.ToArgb = ColorTranslator.FromHtml("#006B8F").ToArgb), "the catalogue shows the new defaults")
+        End Sub)
     End Sub
 
     <Test>
@@ -450,13 +447,13 @@ Public Class FormattingTests
         Dim lFile As String = Path.Combine(lStore, "BExThemes.xml")
         File.WriteAllText(lFile, File.ReadAllText(lFile).Replace("""Ocean""", """Sand""").Replace("#006B8F", "#C2B280"))
         RunDesigner(Sub(d) d.Run("RD_SALES_HIER", "RDSALES"), Sub(f)
-                                                                   Dim lThemes As ComboBoxBarItem = CType(Item(f, "cmdThemes"), ComboBoxBarItem)
-                                                                   CollectionAssert.Contains(lThemes.ChoiceList, "Sand")
-                                                                   lThemes.TextBoxValue = "Sand"
-                                                                   Click(lThemes)
-                                                                   Assert.AreEqual("Sand", RDReportCommon.userSelectedTheme.Name)
-                                                                   Assert.AreEqual(ColorTranslator.FromHtml("#C2B280").ToArgb, CellStyle(f, 1, 1).BackgroundColor.ToArgb)
-                                                               End Sub)
+            Dim lThemes As ComboBoxBarItem = CType(Item(f, "cmdThemes"), ComboBoxBarItem)
+            CollectionAssert.Contains(lThemes.ChoiceList, "Sand")
+            lThemes.TextBoxValue = "Sand"
+            Click(lThemes)
+            Assert.AreEqual("Sand", RDReportCommon.userSelectedTheme.Name)
+            Assert.AreEqual(ColorTranslator.FromHtml("#C2B280").ToArgb, CellStyle(f, 1, 1).BackgroundColor.ToArgb)
+        End Sub)
     End Sub
 
 #End Region
@@ -465,94 +462,92 @@ Public Class FormattingTests
 
     <Test>
     Public Sub MergedVisibleAndToolbarFormats()
-        NewStore()
-        RunDesigner(Sub(d) d.Run(True), Sub(f)
-                                            SelectRange(f, 2, 3, 2, 3)
-                                            PickColor(Item(f, "cmdFillColor"), "#FF0000")
-                                            Dim lRow As RDRow = RDReportCommon.cRDRow(FindGrid(f).Rows(2))
-                                            ' a row has no format of its own: it shows its section's, the toolbar its first cell's
-                                            Assert.IsNull(lRow.OwnFormat)
-                                            Assert.AreEqual(CellStyle(f, 2, 1).BackgroundColor, lRow.VisibleFormat.BackgroundColor)
-                                            SelectRange(f, 2, 3, 2, 5)
-                                            Assert.AreEqual(Color.Red.ToArgb, Ctl(f).MainDocument.CurrentSelection.ToolbarFormat(False).BackgroundColor.ToArgb, "a range shows its first cell")
-                                            ' a field shows its cell's cell style with its own text style
-                                            Dim lField As RDCellComponent = CType(Cell(f, 2, 3).Components(1), RDCellComponent)
-                                            Assert.AreEqual(Color.Red.ToArgb, lField.VisibleFormat.BackgroundColor.ToArgb)
-                                            ' merging keeps only what the user set on the cell; the rest comes from its parents
-                                            Dim lSection As IRD_Element = lRow.Parent.Parent
-                                            lSection.OwnFormat.BackgroundColor = Color.Green
-                                            lSection.OwnFormat.TextColor = Color.Green
-                                            Assert.AreEqual(Color.Red.ToArgb, Cell(f, 2, 3).MergedFormat.BackgroundColor.ToArgb)
-                                            Assert.AreEqual(Color.Green.ToArgb, Cell(f, 2, 3).MergedFormat.TextColor.ToArgb)
-                                            Assert.AreEqual(Color.Red.ToArgb, Cell(f, 2, 3).VisibleFormat.BackgroundColor.ToArgb)
-                                            Assert.AreNotEqual(Color.Green.ToArgb, Cell(f, 2, 3).VisibleFormat.TextColor.ToArgb, "formats are not merged on screen")
-                                            ' a cell never formatted has no format of its own and shows its parents'
-                                            Assert.AreEqual(Color.Green.ToArgb, Cell(f, 2, 2).VisibleFormat.BackgroundColor.ToArgb)
-                                        End Sub)
+        Offline(Sub(f)
+            SelectRange(f, 2, 3, 2, 3)
+            PickColor(Item(f, "cmdFillColor"), "#FF0000")
+            Dim lRow As RDRow = RDReportCommon.cRDRow(FindGrid(f).Rows(2))
+            ' a row has no format of its own: it shows its section's, the toolbar its first cell's
+            Assert.IsNull(lRow.OwnFormat)
+            Assert.AreEqual(CellStyle(f, 2, 1).BackgroundColor, lRow.VisibleFormat.BackgroundColor)
+            SelectRange(f, 2, 3, 2, 5)
+            Assert.AreEqual(Color.Red.ToArgb, Ctl(f).MainDocument.CurrentSelection.ToolbarFormat(False).BackgroundColor.ToArgb, "a range shows its first cell")
+            ' a field shows its cell's cell style with its own text style
+            Dim lField As RDCellComponent = CType(Cell(f, 2, 3).Components(1), RDCellComponent)
+            Assert.AreEqual(Color.Red.ToArgb, lField.VisibleFormat.BackgroundColor.ToArgb)
+            ' merging keeps only what the user set on the cell; the rest comes from its parents
+            Dim lSection As IRD_Element = lRow.Parent.Parent
+            lSection.OwnFormat.BackgroundColor = Color.Green
+            lSection.OwnFormat.TextColor = Color.Green
+            Assert.AreEqual(Color.Red.ToArgb, Cell(f, 2, 3).MergedFormat.BackgroundColor.ToArgb)
+            Assert.AreEqual(Color.Green.ToArgb, Cell(f, 2, 3).MergedFormat.TextColor.ToArgb)
+            Assert.AreEqual(Color.Red.ToArgb, Cell(f, 2, 3).VisibleFormat.BackgroundColor.ToArgb)
+            Assert.AreNotEqual(Color.Green.ToArgb, Cell(f, 2, 3).VisibleFormat.TextColor.ToArgb, "formats are not merged on screen")
+            ' a cell never formatted has no format of its own and shows its parents'
+            Assert.AreEqual(Color.Green.ToArgb, Cell(f, 2, 2).VisibleFormat.BackgroundColor.ToArgb)
+        End Sub)
     End Sub
 
     <Test>
     Public Sub BorderOrientationOfOuterAndInternalBorders()
-        NewStore()
-        RunDesigner(Sub(d) d.Run(True), Sub(f)
-                                            Dim lRange As RDRange = CType(SelectRange(f, 1, 2, 3, 4).RDElement, RDRange)
-                                            lRange.ApplyOuterBorders(RDReportCommon.eBorderOrientation.Right, RDCellStyle.eBorderStyle.Dotted, 2, Color.Blue, 1)
-                                            lRange.ApplyInternalBorders(RDReportCommon.eBorderOrientation.Top, RDCellStyle.eBorderStyle.Dashed, 3, Color.Red, 4)
-                                            lRange.ApplyInternalBorders(RDReportCommon.eBorderOrientation.Left, RDCellStyle.eBorderStyle.Solid, 1, Color.Black, 0)
-                                            For r As Integer = 1 To 3
-                                                Assert.AreEqual(RDCellStyle.eBorderStyle.Dotted, CellStyle(f, r, 4).BorderStyleTrail)
-                                                Assert.AreEqual(2, CellStyle(f, r, 4).BorderWidthTrail)
-                                                Assert.AreEqual(1, CellStyle(f, r, 4).PaddingTrail)
-                                                Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, r, 3).BorderStyleTrail)
-                                                Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, r, 2).BorderStyleLead)
-                                                Assert.AreEqual(RDCellStyle.eBorderStyle.Solid, CellStyle(f, r, 3).BorderStyleLead)
-                                                Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, r, 5).BorderStyleLead)
-                                            Next
-                                            Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 1, 3).BorderStyleTop)
-                                            Assert.AreEqual(RDCellStyle.eBorderStyle.Dashed, CellStyle(f, 2, 3).BorderStyleTop)
-                                            Assert.AreEqual(Color.Red, CellStyle(f, 3, 4).BorderColorTop)
-                                            Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 2, 1).BorderStyleTop)
-                                            Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 2, 5).BorderStyleTop)
-                                            ' None on a cell style clears all four sides, All sets them
-                                            Dim lStyle As RDCellStyle = CellStyle(f, 2, 3)
-                                            lStyle.SetBorder(RDReportCommon.eBorderOrientation.None)
-                                            Assert.AreEqual("None None None None", String.Join(" ", lStyle.BorderStyleTop, lStyle.BorderStyleBottom, lStyle.BorderStyleLead, lStyle.BorderStyleTrail))
-                                            lStyle.DefineBorder(RDReportCommon.eBorderOrientation.All, RDCellStyle.eBorderStyle.Dotted, 2, Color.Black, 0, True, False, False, False)
-                                            Assert.AreEqual("Dotted Dotted Dotted Dotted", String.Join(" ", lStyle.BorderStyleTop, lStyle.BorderStyleBottom, lStyle.BorderStyleLead, lStyle.BorderStyleTrail))
-                                            Assert.AreEqual(3, lStyle.BorderWidthTop, "only the flagged parts are written")
-                                        End Sub)
+        Offline(Sub(f)
+            Dim lRange As RDRange = CType(SelectRange(f, 1, 2, 3, 4).RDElement, RDRange)
+            lRange.ApplyOuterBorders(RDReportCommon.eBorderOrientation.Right, RDCellStyle.eBorderStyle.Dotted, 2, Color.Blue, 1)
+            lRange.ApplyInternalBorders(RDReportCommon.eBorderOrientation.Top, RDCellStyle.eBorderStyle.Dashed, 3, Color.Red, 4)
+            lRange.ApplyInternalBorders(RDReportCommon.eBorderOrientation.Left, RDCellStyle.eBorderStyle.Solid, 1, Color.Black, 0)
+            For r As Integer = 1 To 3
+                Assert.AreEqual(RDCellStyle.eBorderStyle.Dotted, CellStyle(f, r, 4).BorderStyleTrail)
+                Assert.AreEqual(2, CellStyle(f, r, 4).BorderWidthTrail)
+                Assert.AreEqual(1, CellStyle(f, r, 4).PaddingTrail)
+                Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, r, 3).BorderStyleTrail)
+                Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, r, 2).BorderStyleLead)
+                Assert.AreEqual(RDCellStyle.eBorderStyle.Solid, CellStyle(f, r, 3).BorderStyleLead)
+                Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, r, 5).BorderStyleLead)
+            Next
+            Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 1, 3).BorderStyleTop)
+            Assert.AreEqual(RDCellStyle.eBorderStyle.Dashed, CellStyle(f, 2, 3).BorderStyleTop)
+            Assert.AreEqual(Color.Red, CellStyle(f, 3, 4).BorderColorTop)
+            Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 2, 1).BorderStyleTop)
+            Assert.AreEqual(RDCellStyle.eBorderStyle.None, CellStyle(f, 2, 5).BorderStyleTop)
+            ' None on a cell style clears all four sides, All sets them
+            Dim lStyle As RDCellStyle = CellStyle(f, 2, 3)
+            lStyle.SetBorder(RDReportCommon.eBorderOrientation.None)
+            Assert.AreEqual("None None None None", String.Join(" ", lStyle.BorderStyleTop, lStyle.BorderStyleBottom, lStyle.BorderStyleLead, lStyle.BorderStyleTrail))
+            lStyle.DefineBorder(RDReportCommon.eBorderOrientation.All, RDCellStyle.eBorderStyle.Dotted, 2, Color.Black, 0, True, False, False, False)
+            Assert.AreEqual("Dotted Dotted Dotted Dotted", String.Join(" ", lStyle.BorderStyleTop, lStyle.BorderStyleBottom, lStyle.BorderStyleLead, lStyle.BorderStyleTrail))
+            Assert.AreEqual(3, lStyle.BorderWidthTop, "only the flagged parts are written")
+        End Sub)
     End Sub
 
     <Test>
     Public Sub FormatsSerializeIntoTheReportXmlAndLoadBack()
         Dim lStore As String = NewStore()
         RunDesigner(Sub(d) d.Run(True), Sub(f)
-                                            SelectRange(f, 2, 3, 2, 3)
-                                            PickColor(Item(f, "cmdFillColor"), "#FF0000")
-                                            Click(Item(f, "cmdBold"))
-                                            Click(Item(f, "cmdBorderAll"))
-                                            Dim lDoc As XmlDocument = RDReportCommon.Controller.SerializeReport
-                                            Dim lCell As XmlNode = lDoc.SelectSingleNode("//Cell[Guid='" & Cell(f, 2, 3).Guid & "']")
-                                            Dim lStyle As XmlElement = CType(lCell.SelectSingleNode("CellStyle"), XmlElement)
-                                            Assert.AreEqual(lStyle.SelectSingleNode("Guid").InnerText, lCell.SelectSingleNode("Format").InnerText)
-                                            Assert.AreEqual("Red", lStyle.GetAttribute("bgc"))
-                                            Assert.AreEqual("Solid", lStyle.GetAttribute("bst"))
-                                            Assert.AreEqual(RDReportCommon.DefaultDetailCellStyle.Guid, lStyle.SelectSingleNode("DefSt").InnerText)
-                                            Assert.IsFalse(lStyle.HasAttribute("va"), "values equal to the default style are left out")
-                                            Assert.AreEqual("Bold", CType(lCell.SelectSingleNode("Component/TextStyle"), XmlElement).GetAttribute("fw"))
-                                            Dim lFile As String = Path.Combine(lStore, "formats.xml")
-                                            lDoc.Save(lFile)
-                                            Ctl(f).loadReportFromFile(lFile)
-                                            Settle()
-                                            Assert.AreEqual(Color.Red.ToArgb, CellStyle(f, 2, 3).BackgroundColor.ToArgb)
-                                            Assert.AreEqual(RDCellStyle.eBorderStyle.Solid, CellStyle(f, 2, 3).BorderStyleLead)
-                                            Assert.AreEqual(RDTextStyle.eFontWeight.Bold, TextStyle(f, 2, 3).FontWeight)
-                                            Assert.AreEqual(RDTextStyle.eFontWeight.Normal, TextStyle(f, 2, 2).FontWeight)
-                                            ' a format element carries both styles
-                                            Dim lFormat As New RDFormat
-                                            lFormat.Deserialize(Cell(f, 2, 3).VisibleFormat.Serialize)
-                                            Assert.AreEqual(Cell(f, 2, 3).VisibleFormat.ToString, lFormat.ToString)
-                                        End Sub)
+            SelectRange(f, 2, 3, 2, 3)
+            PickColor(Item(f, "cmdFillColor"), "#FF0000")
+            Click(Item(f, "cmdBold"))
+            Click(Item(f, "cmdBorderAll"))
+            Dim lDoc As XmlDocument = RDReportCommon.Controller.SerializeReport
+            Dim lCell As XmlNode = lDoc.SelectSingleNode("//Cell[Guid='" & Cell(f, 2, 3).Guid & "']")
+            Dim lStyle As XmlElement = CType(lCell.SelectSingleNode("CellStyle"), XmlElement)
+            Assert.AreEqual(lStyle.SelectSingleNode("Guid").InnerText, lCell.SelectSingleNode("Format").InnerText)
+            Assert.AreEqual("Red", lStyle.GetAttribute("bgc"))
+            Assert.AreEqual("Solid", lStyle.GetAttribute("bst"))
+            Assert.AreEqual(RDReportCommon.DefaultDetailCellStyle.Guid, lStyle.SelectSingleNode("DefSt").InnerText)
+            Assert.IsFalse(lStyle.HasAttribute("va"), "values equal to the default style are left out")
+            Assert.AreEqual("Bold", CType(lCell.SelectSingleNode("Component/TextStyle"), XmlElement).GetAttribute("fw"))
+            Dim lFile As String = Path.Combine(lStore, "formats.xml")
+            lDoc.Save(lFile)
+            Ctl(f).loadReportFromFile(lFile)
+            Settle()
+            Assert.AreEqual(Color.Red.ToArgb, CellStyle(f, 2, 3).BackgroundColor.ToArgb)
+            Assert.AreEqual(RDCellStyle.eBorderStyle.Solid, CellStyle(f, 2, 3).BorderStyleLead)
+            Assert.AreEqual(RDTextStyle.eFontWeight.Bold, TextStyle(f, 2, 3).FontWeight)
+            Assert.AreEqual(RDTextStyle.eFontWeight.Normal, TextStyle(f, 2, 2).FontWeight)
+            ' a format element carries both styles
+            Dim lFormat As New RDFormat
+            lFormat.Deserialize(Cell(f, 2, 3).VisibleFormat.Serialize)
+            Assert.AreEqual(Cell(f, 2, 3).VisibleFormat.ToString, lFormat.ToString)
+        End Sub)
     End Sub
 
 #End Region
