@@ -796,15 +796,16 @@ Public Class RDCell
 
     ''' <summary>
     ''' Writes a report XML cell with its cell style and components. A merge master spans its
-    ''' rows and columns; its followers are covered and not written.
+    ''' rows and columns with the size of the whole merged area; its followers are covered and
+    ''' not written.
     ''' </summary>
     Public Overrides Sub Append_XML(ByVal lVersion As RDReportCommon.RIVersion, ByVal iParentNode As XmlElement)
         If isMergedFollow Then Exit Sub
 
         Dim lCellNode As XmlElement = RDReportCommon.RIXMLDocument.CreateElement("cell")
         lCellNode.SetAttribute("name", pGuid)
-        lCellNode.SetAttribute("width", pWidth.ToString)
-        lCellNode.SetAttribute("height", pHeight.ToString)
+        lCellNode.SetAttribute("width", MergedWidth.ToString)
+        lCellNode.SetAttribute("height", MergedHeight.ToString)
         If isMergedMaster Then
             lCellNode.SetAttribute("colspan", (pMergeCoordinates.Right - pMergeCoordinates.Left + 1).ToString)
             lCellNode.SetAttribute("rowspan", (pMergeCoordinates.Bottom - pMergeCoordinates.Top + 1).ToString)

@@ -605,7 +605,7 @@ Public Class RDColumn
             pContextMenu.ParentBarItem.Items.Add(l)
 
             lItem = New Syncfusion.Windows.Forms.Tools.XPMenus.BarItem
-            lItem.Text = GetTextFromBW("405") & "..."
+            lItem.Text = GetTextFromBW("405", "Width") & "..."
             AddHandler lItem.Click, AddressOf ContextMenu_SetWidth
             pContextMenu.ParentBarItem.Items.Add(lItem)
 
@@ -615,7 +615,7 @@ Public Class RDColumn
         'MergeCommand
         If CanMerge Then
             lItem = New Syncfusion.Windows.Forms.Tools.XPMenus.BarItem
-            lItem.Text = GetTextFromBW("266")
+            lItem.Text = GetTextFromBW("266", "Merge Cells")
             lItem.ImageList = GlobalImageList
             lItem.ImageIndex = 181
             AddHandler lItem.Click, AddressOf Me.MergeColumn
@@ -628,22 +628,22 @@ Public Class RDColumn
         lMenuInsertColumn = New Syncfusion.Windows.Forms.Tools.XPMenus.ParentBarItem
 
         If DebugMode Then
-            lMenuInsertColumn.Text = GetTextFromBW("250") 'Insert
+            lMenuInsertColumn.Text = GetTextFromBW("250", "Insert") 'Insert
             pContextMenu.ParentBarItem.Items.Add(lMenuInsertColumn)
 
             lItem = New Syncfusion.Windows.Forms.Tools.XPMenus.BarItem
-            lItem.Text = GetTextFromBW("006") & " " & GetTextFromBW("039") 'Column (left)
+            lItem.Text = GetTextFromBW("006", "Insert Column") & " " & GetTextFromBW("039", "(left)") 'Column (left)
             AddHandler lItem.Click, AddressOf Me.InsertColumnLeft
             lMenuInsertColumn.Items.Add(lItem)
 
             lItem = New Syncfusion.Windows.Forms.Tools.XPMenus.BarItem
-            lItem.Text = GetTextFromBW("006") & " " & GetTextFromBW("040") 'Column (right)
+            lItem.Text = GetTextFromBW("006", "Insert Column") & " " & GetTextFromBW("040", "(right)") 'Column (right)
             AddHandler lItem.Click, AddressOf Me.InsertColumnRight
             lMenuInsertColumn.Items.Add(lItem)
         End If
 
         lItem = New Syncfusion.Windows.Forms.Tools.XPMenus.BarItem
-        lItem.Text = GetTextFromBW("228") & " ..."
+        lItem.Text = GetTextFromBW("228", "Insert Columns") & " ..."
         AddHandler lItem.Click, AddressOf Me.InsertColumns
         ' Without debug mode there is no Insert submenu. The dialog entry then sits at the top
         ' level of the menu.
@@ -655,21 +655,21 @@ Public Class RDColumn
         End If
         'fatcolumnwidth
         lItem = New Syncfusion.Windows.Forms.Tools.XPMenus.BarItem
-        lItem.Text = GetTextFromBW("800")
+        lItem.Text = GetTextFromBW("800", "Fit Width to Page")
         AddHandler lItem.Click, AddressOf ContextMenu_FitWidthToPageMargins
         pContextMenu.ParentBarItem.Items.Add(lItem)
         pContextMenu.ParentBarItem.Items.Add(New Syncfusion.Windows.Forms.Tools.XPMenus.BarItem("-"))
 
 
         lItem = New Syncfusion.Windows.Forms.Tools.XPMenus.BarItem
-        lItem.Text = GetTextFromBW("008")
+        lItem.Text = GetTextFromBW("008", "Delete Column")
         lItem.ImageList = GlobalImageList
         lItem.ImageIndex = 10
         AddHandler lItem.Click, AddressOf ContextMenuDeleteColumn
         pContextMenu.ParentBarItem.Items.Add(lItem)
 
         lItem = New Syncfusion.Windows.Forms.Tools.XPMenus.BarItem
-        lItem.Text = GetTextFromBW("456") & "..."
+        lItem.Text = GetTextFromBW("456", "Delete Contents") & "..."
         AddHandler lItem.Click, AddressOf ContextMenuDeleteContent_Event
         pContextMenu.ParentBarItem.Items.Add(lItem)
 
