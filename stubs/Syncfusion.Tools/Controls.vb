@@ -192,6 +192,16 @@ Namespace Syncfusion.Windows.Forms.Tools
         Inherits NumericUpDown
         Public Property BorderColor() As Color
         Public Property ThemesEnabled() As Boolean
+
+        ''' <summary>
+        ''' Mono docks the value's text box first, over the whole box and under the spin buttons, so a
+        ''' right-aligned value is hidden; the text box is moved to the front to be docked last.
+        ''' </summary>
+        Public Sub New()
+            For Each lChild As Control In Controls.Cast(Of Control).ToArray()
+                If TypeOf lChild Is TextBox Then Controls.SetChildIndex(lChild, 0)
+            Next
+        End Sub
     End Class
 
     ''' <summary>
