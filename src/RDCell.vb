@@ -511,7 +511,7 @@ Public Class RDCell
 
     ''' <summary>
     ''' Makes the cell part of the merge of iMaster. Called with itself first, the cell becomes
-    ''' the master; every further cell widens the master's rectangle.
+    ''' the master; every further cell widens the rectangle of the master and its followers.
     ''' </summary>
     Public Sub SetMerged(ByVal iMaster As RDCell)
         If iMaster Is Me Then
@@ -523,6 +523,11 @@ Public Class RDCell
             lRect.Left = Math.Min(lRect.Left, GetCoordinates.Left)
             lRect.Bottom = Math.Max(lRect.Bottom, GetCoordinates.Bottom)
             lRect.Right = Math.Max(lRect.Right, GetCoordinates.Right)
+            If GetRowPattern() IsNot Nothing Then
+                For Each lCell As RDCell In GetRowPattern.GetCells.Values
+                    If lCell.FollowsMaster(iMaster) Then lCell.pMergeCoordinates = lRect
+                Next
+            End If
             iMaster.pMergeCoordinates = lRect
             pMergeType = eMergeType.Follow
             pMergeCoordinates = lRect
