@@ -1685,6 +1685,17 @@ Public MustInherit Class RDbElement
         ' SetPositionInCollection run.
         Me.PositionInCollection = lNextIndex
 
+        ' The rows or columns in between move as well; once the block has its new coordinates,
+        ' merges there follow them.
+        If Not TypeOf Me Is RDBlock Then
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.None, Me.GetCorrespondingBlock)
+            Dim lRowpatterns As New RDRowpatterns
+            For Each lRow As RDRow In Me.GetCorrespondingBlock.GetRows.Values
+                If Not lRowpatterns.ContainsValue(lRow.GetRowPattern) Then lRowpatterns.Add(lRow.GetRowPattern)
+            Next
+            lRowpatterns.UpdateMergeInformation()
+        End If
+
         ' Blocks redraw without a block argument, and all other elements pass their block. A
         ' call from the properties grid also refreshes the properties view.
         If TypeOf Me Is RDBlock Then

@@ -515,6 +515,25 @@ Public Class SectionTests
     End Sub
 
     <Test>
+    Public Sub MergesMoveWithThePatternsInBetween()
+        Offline(Sub(f)
+            SelectIn(1, 2, 2, 2, 2)
+            Log.Trace.Unit.InputString = "Helmet\M02"
+            Click(Cmd(f, "cmdInsertRule"))
+            SelectIn(1, 2, 2, 2, 2)
+            Log.Trace.Unit.InputString = "Bike\M01"
+            Click(Cmd(f, "cmdInsertRule"))
+            SelectIn(1, 3, 2, 3, 3)
+            Click(Cmd(f, "cmdMergeCells"))
+            ' Bike moves to the end, Helmet and its merged cells go up one row
+            SetValue(ShowPanel(Of RDPropertyRowPattern)(Pattern(1, 2)), "numPosition", 3)
+            Assert.AreEqual("Helmet", Pattern(1, 2).Name)
+            Assert.AreEqual("R2C2:R2C3", CType(Cells(1).CoveredRanges(0), GridRangeInfo).Info)
+            Assert.AreEqual("130,260*2x1,130,130", ShapePart(1))
+        End Sub)
+    End Sub
+
+    <Test>
     Public Sub DefaultRowPatternRefillsAnEmptySection()
         Offline(Sub(f)
             Dim lSection As RDSection = CType(Pattern(1, 2).Parent, RDSection)
