@@ -511,7 +511,7 @@ Public Class RDCell
 
     ''' <summary>
     ''' Makes the cell part of the merge of iMaster. Called with itself first, the cell becomes
-    ''' the master; every further cell widens the master's rectangle.
+    ''' the master; every further cell widens the rectangle of the master and its followers.
     ''' </summary>
     Public Sub SetMerged(ByVal iMaster As RDCell)
         If iMaster Is Me Then
@@ -523,6 +523,11 @@ Public Class RDCell
             lRect.Left = Math.Min(lRect.Left, GetCoordinates.Left)
             lRect.Bottom = Math.Max(lRect.Bottom, GetCoordinates.Bottom)
             lRect.Right = Math.Max(lRect.Right, GetCoordinates.Right)
+            If GetRowPattern() IsNot Nothing Then
+                For Each lCell As RDCell In GetRowPattern.GetCells.Values
+                    If lCell.FollowsMaster(iMaster) Then lCell.pMergeCoordinates = lRect
+                Next
+            End If
             iMaster.pMergeCoordinates = lRect
             pMergeType = eMergeType.Follow
             pMergeCoordinates = lRect
@@ -796,15 +801,16 @@ Public Class RDCell
 
     ''' <summary>
     ''' Writes a report XML cell with its cell style and components. A merge master spans its
-    ''' rows and columns; its followers are covered and not written.
+    ''' rows and columns with the size of the whole merged area; its followers are covered and
+    ''' not written.
     ''' </summary>
     Public Overrides Sub Append_XML(ByVal lVersion As RDReportCommon.RIVersion, ByVal iParentNode As XmlElement)
         If isMergedFollow Then Exit Sub
 
         Dim lCellNode As XmlElement = RDReportCommon.RIXMLDocument.CreateElement("cell")
         lCellNode.SetAttribute("name", pGuid)
-        lCellNode.SetAttribute("width", pWidth.ToString)
-        lCellNode.SetAttribute("height", pHeight.ToString)
+        lCellNode.SetAttribute("width", MergedWidth.ToString)
+        lCellNode.SetAttribute("height", MergedHeight.ToString)
         If isMergedMaster Then
             lCellNode.SetAttribute("colspan", (pMergeCoordinates.Right - pMergeCoordinates.Left + 1).ToString)
             lCellNode.SetAttribute("rowspan", (pMergeCoordinates.Bottom - pMergeCoordinates.Top + 1).ToString)
