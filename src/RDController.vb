@@ -1326,7 +1326,7 @@ Public Class RDController
             End If
             InitReport()
             lReportName = lOpenFileDialog.FileName
-            lReportName = Right(lReportName, Len(lReportName) - InStrRev(lReportName, "\"))
+            lReportName = Right(lReportName, Len(lReportName) - InStrRev(lReportName, IO.Path.DirectorySeparatorChar))
             ' Example: ...\Reports\R1.xml gives the name R1.
             lReportName = Mid(lReportName, 1, Len(lReportName) - Len(".xml"))
             Deserialize_Report(lOpenFileDialog.FileName, lReportName)

@@ -166,7 +166,8 @@ Namespace dramevel.bi.et.BExOpenSaveServices
         End Sub
 
         ''' <summary>Deletes an enterprise report from the store. With iWithChecks it is deleted only when
-        ''' the user is authorized, nothing uses it (unless iIgnoreWhereUsed) and no other user locks it.</summary>
+        ''' the user is authorized, nothing uses it (unless iIgnoreWhereUsed) and no other user locks it;
+        ''' otherwise the failed checks are shown.</summary>
         Public Function DeleteObject(ByVal iType As BExObjectType, ByVal iTechName As String, Optional ByVal iOwner As Form = Nothing, Optional ByVal iTitle As String = "",
                                      Optional ByVal iWithChecks As Boolean = True, Optional ByVal iIgnoreWhereUsed As Boolean = False, Optional ByVal iCaption As String = "",
                                      Optional ByRef eMessages As BExMessages = Nothing) As OSDeleteResult Implements IOSServicesProvider.DeleteObject
@@ -187,7 +188,11 @@ Namespace dramevel.bi.et.BExOpenSaveServices
             If Not lCheck.Authorized Then eMessages.Add("E", "No authorization to delete " & iTechName)
             If lCheck.WhereUsedList.Count > 0 Then eMessages.Add(If(iIgnoreWhereUsed, "W", "E"), iTechName & " is used in " & String.Join(", ", lCheck.WhereUsedList))
             If lCheck.ObjLockedByUser Then eMessages.Add("E", iTechName & " is locked by user " & lOther)
-            If iWithChecks AndAlso Not (lCheck.Authorized AndAlso Not lCheck.ObjLockedByUser AndAlso (iIgnoreWhereUsed OrElse lCheck.WhereUsedList.Count = 0)) Then Return lResult
+            If iWithChecks AndAlso Not (lCheck.Authorized AndAlso Not lCheck.ObjLockedByUser AndAlso (iIgnoreWhereUsed OrElse lCheck.WhereUsedList.Count = 0)) Then
+                ' The checks that refuse the deletion are shown to the user here, not by the caller.
+                BExMessageGlobal.BExMsgBox(eMessages, iTechName & " was not deleted", iCaption, iOwner, False, iTitle, False)
+                Return lResult
+            End If
 
             File.Delete(ReportFile(iTechName))
             SetLock(iTechName, "ERPT", False)
