@@ -1325,8 +1325,8 @@ Public Class RDController
                 mReport = Nothing
             End If
             InitReport()
-            lReportName = lOpenFileDialog.FileName
-            lReportName = Right(lReportName, Len(lReportName) - InStrRev(lReportName, IO.Path.DirectorySeparatorChar))
+            lReportName = lOpenFileDialog.FileName.Replace("/", "\")
+            lReportName = Right(lReportName, Len(lReportName) - InStrRev(lReportName, "\"))
             ' Example: ...\Reports\R1.xml gives the name R1.
             lReportName = Mid(lReportName, 1, Len(lReportName) - Len(".xml"))
             Deserialize_Report(lOpenFileDialog.FileName, lReportName)

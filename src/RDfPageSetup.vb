@@ -235,6 +235,7 @@ Partial Public Class RDfPageSetup
                 With cPageSetup
 
                     .Name = CType(Me.cmbPaperSize.SelectedItem, RDReportCommon.RDPageSetup).Name
+                    .Unit = Me.mCurrentUnit
                     .Height = Me.RecalculateValueInPixel(Me.numHeight.Value)
                     .Width = Me.RecalculateValueInPixel(Me.numWidth.Value)
 

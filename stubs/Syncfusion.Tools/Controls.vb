@@ -192,6 +192,17 @@ Namespace Syncfusion.Windows.Forms.Tools
         Inherits NumericUpDown
         Public Property BorderColor() As Color
         Public Property ThemesEnabled() As Boolean
+
+        Public Sub New()
+            ' Mono docks the text box over the whole control and the spin buttons over its right
+            ' part, which hides right-aligned values; laid out last, the text box fills what the
+            ' buttons leave.
+            Dim lText As Control = Nothing
+            For Each lChild As Control In Controls
+                If TypeOf lChild Is TextBox Then lText = lChild
+            Next
+            If lText IsNot Nothing Then lText.BringToFront()
+        End Sub
     End Class
 
     ''' <summary>
