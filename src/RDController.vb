@@ -1328,7 +1328,7 @@ Public Class RDController
                 mReport = Nothing
             End If
             InitReport()
-            lReportName = lOpenFileDialog.FileName
+            lReportName = lOpenFileDialog.FileName.Replace("/", "\")
             lReportName = Right(lReportName, Len(lReportName) - InStrRev(lReportName, "\"))
             ' Example: ...\Reports\R1.xml gives the name R1.
             lReportName = Mid(lReportName, 1, Len(lReportName) - Len(".xml"))

@@ -172,6 +172,8 @@ Namespace dramevel.bi.et.common
         ''' <summary>The document as indented XML text (a declaration, if any, names UTF-16). Written
         ''' as the document holds it: a default namespace set as a plain xmlns attribute is kept.</summary>
         Public Shared Function IndentString(ByVal iDocument As XmlDocument) As String
+            ' A text writer, as XmlDocument.Save(file) uses: it takes a default namespace set as a plain
+            ' "xmlns" attribute, which the checking XmlWriter.Create writer refuses.
             Using lText As New StringWriter()
                 Using lWriter As New XmlTextWriter(lText) With {.Formatting = Formatting.Indented}
                     iDocument.Save(lWriter)
