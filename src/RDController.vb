@@ -805,8 +805,11 @@ Public Class RDController
     Public Sub CloseReport()
         Log.Push(Log.Level.Trace, "Close Report")
 
+        ' The host's results are captured on every path, offline and when the unlock fails too.
+        RaiseEvent BeforeReportClose(Report.TechName)
+
         ' Online, the backend lock is released first; a new report holds none. When the unlock
-        ' fails, the report stays open and BeforeReportClose is not raised.
+        ' fails, the report stays open.
         If Not Offline Then
             Dim lUnlocked As Boolean
             If Report.IsNew Then
@@ -819,7 +822,6 @@ Public Class RDController
             End If
 
             If lUnlocked Then
-                RaiseEvent BeforeReportClose(Report.TechName)
                 Report.Clear()
                 InitReport()
             Else

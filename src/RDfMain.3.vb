@@ -479,8 +479,7 @@ Partial Public Class RDfMain
 
 #Region "FillThemes()"
     ''' <summary>
-    ''' Adds every theme key to the theme combo and preselects the default theme. Items are appended
-    ''' to whatever the list already holds, because the list is not cleared first.
+    ''' Fills the theme combo with every theme key and preselects the default theme.
     ''' </summary>
     Public Sub FillThemes()
         Try
@@ -490,6 +489,7 @@ Partial Public Class RDfMain
                 Return
             End If
             Dim thmkey As String
+            cmdThemes.ChoiceList.Clear()
             For Each thmkey In dramevel.bi.et.common.BExThemes.Themes
                 ' Entries keep the order in which BExThemes.Themes enumerates them.
                 cmdThemes.ChoiceList.Add(thmkey)
