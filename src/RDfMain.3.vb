@@ -479,8 +479,7 @@ Partial Public Class RDfMain
 
 #Region "FillThemes()"
     ''' <summary>
-    ''' Adds every theme key not yet listed to the theme combo and preselects the default theme; a
-    ''' designer started again in the same process lists each theme once.
+    ''' Fills the theme combo with every theme key and preselects the default theme.
     ''' </summary>
     Public Sub FillThemes()
         Try
@@ -490,9 +489,10 @@ Partial Public Class RDfMain
                 Return
             End If
             Dim thmkey As String
+            cmdThemes.ChoiceList.Clear()
             For Each thmkey In dramevel.bi.et.common.BExThemes.Themes
                 ' Entries keep the order in which BExThemes.Themes enumerates them.
-                If Not cmdThemes.ChoiceList.Contains(thmkey) Then cmdThemes.ChoiceList.Add(thmkey)
+                cmdThemes.ChoiceList.Add(thmkey)
             Next
             ' Set after the list is filled, so the default appears in the text box alongside the
             ' loaded choices.
