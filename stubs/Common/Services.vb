@@ -171,8 +171,10 @@ Namespace dramevel.bi.et.common
     Public NotInheritable Class BExXMLShared
         ''' <summary>The document as indented XML text (a declaration, if any, names UTF-16).</summary>
         Public Shared Function IndentString(ByVal iDocument As XmlDocument) As String
+            ' A text writer, as XmlDocument.Save(file) uses: it takes a default namespace set as a plain
+            ' "xmlns" attribute, which the checking XmlWriter.Create writer refuses.
             Using lText As New StringWriter()
-                Using lWriter As XmlWriter = XmlWriter.Create(lText, New XmlWriterSettings With {.Indent = True, .OmitXmlDeclaration = Not TypeOf iDocument.FirstChild Is XmlDeclaration})
+                Using lWriter As New XmlTextWriter(lText) With {.Formatting = Formatting.Indented}
                     iDocument.Save(lWriter)
                 End Using
                 Return lText.ToString()
