@@ -366,17 +366,18 @@ Public Class RDCommon
         End Function
 
         ''' <summary>
-        ''' Records every click on the items of the context menus built while recording: the kind
+        ''' Records every click made while recording on the items of the context menus: the kind
         ''' and coordinates of the element, the texts of the item (and its submenus), and the
-        ''' dialog answers given during the click (AddTraceInfo).
+        ''' dialog answers given during the click (AddTraceInfo). Menus register when they are
+        ''' built, so menus built once before the recording (grid, page) are recorded too.
         ''' </summary>
         Public Class Recorder
             Private Shared mRecord As Boolean
             Private Shared mTrace As XmlDocument
             Private Shared mInitialReport As String
             Private Shared mInfos As New ArrayList
-            ' menu item -> {kind, block, row, col, item texts...}
-            Private Shared mItems As New Hashtable
+            ' menu item -> {kind, block, row, col, item texts...}; an entry goes with its menu item
+            Private Shared ReadOnly mItems As New System.Runtime.CompilerServices.ConditionalWeakTable(Of BarItem, String())
 
             ''' <summary>Switching it on starts a new trace from the current report.</summary>
             Public Shared Property RecordTrace() As Boolean
@@ -387,7 +388,6 @@ Public Class RDCommon
                     If value AndAlso Not mRecord Then
                         mTrace = New XmlDocument
                         mTrace.AppendChild(mTrace.CreateElement("TRACE"))
-                        mItems.Clear()
                         mInfos.Clear()
                         mInitialReport = Nothing
                         If RDReportCommon.Report IsNot Nothing Then
@@ -406,7 +406,7 @@ Public Class RDCommon
 
             ''' <summary>Records the clicks on the items of iMenu for the element given by kind and coordinates.</summary>
             Public Shared Sub AddTraceListener(ByVal iMenu As PopupMenu, ByVal iKind As String, ByVal iBlock As String, ByVal iRow As String, ByVal iCol As String)
-                If Not mRecord OrElse iMenu Is Nothing OrElse iMenu.ParentBarItem Is Nothing Then Exit Sub
+                If iMenu Is Nothing OrElse iMenu.ParentBarItem Is Nothing Then Exit Sub
                 Listen(iMenu.ParentBarItem, New String() {iKind, iBlock, iRow, iCol})
             End Sub
 
@@ -420,15 +420,17 @@ Public Class RDCommon
                         Listen(CType(lItem, ParentBarItem), lPath)
                     Else
                         ' A menu built again for the same items only gets the new coordinates.
-                        If Not mItems.ContainsKey(lItem) Then AddHandler lItem.Click, AddressOf ItemClicked
-                        mItems(lItem) = lPath
+                        Dim lOld() As String = Nothing
+                        If mItems.TryGetValue(lItem, lOld) Then mItems.Remove(lItem) Else AddHandler lItem.Click, AddressOf ItemClicked
+                        mItems.Add(lItem, lPath)
                     End If
                 Next
             End Sub
 
             ' Runs after the item's own handler, so the answers of its dialogs are already there.
             Private Shared Sub ItemClicked(ByVal sender As Object, ByVal e As EventArgs)
-                Dim lPath() As String = CType(mItems(sender), String())
+                Dim lPath() As String = Nothing
+                mItems.TryGetValue(CType(sender, BarItem), lPath)
                 If Not mRecord OrElse lPath Is Nothing Then Exit Sub
                 Dim lStep As XmlElement = mTrace.CreateElement("STEP")
                 lStep.SetAttribute("kind", lPath(0))
@@ -456,7 +458,6 @@ Public Class RDCommon
                 mTrace.Save(Path.Combine(lFolder, lName & ".trc"))
                 Log.Push(Log.Level.Info, "Trace written: " & lFolder)
                 mTrace = Nothing
-                mItems.Clear()
                 mInfos.Clear()
             End Sub
         End Class
@@ -627,6 +628,8 @@ Public Class RDCommon
                                (iKind = "GROUP" AndAlso TypeOf iElement Is RDGroup) OrElse (iKind = "SECTION" AndAlso TypeOf iElement Is RDSection) Then
                                 Return iElement.GetCorrespondingBlock.PositionInCollection.ToString & "|" & iElement.GetCoordinates.Top.ToString & "|X"
                             End If
+                        Case "CELL"
+                            If TypeOf iElement Is RDCell Then Return iElement.GetCorrespondingBlock.PositionInCollection.ToString & "|" & iElement.GetCoordinates.Top.ToString & "|" & iElement.GetCoordinates.Left.ToString
                         Case "COMPONENT"
                             If TypeOf iElement Is RDCellComponent Then
                                 Dim lComponent As RDCellComponent = CType(iElement, RDCellComponent)

@@ -440,6 +440,7 @@ Public Class RDController
                 If Not SelectDataprovider(lQueryName, lQueryText, lIsQueryView) Then
                     Return Nothing
                 Else
+                    RDCommon.Trace.Recorder.AddTraceInfo(lQueryName)
                     lQuery = New RDQuery(lQueryName, lQueryText, lIsQueryView)
                 End If
             Else

@@ -92,6 +92,8 @@ Partial Public Class frmInsertRowsCols
     Private Sub btnOK_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnOK.Click
         ' Only Cancel gets its DialogResult from the designer, so OK must set it here.
         Me.DialogResult = DialogResult.OK
+        ' A trace keeps the answer in the form ProcessOffline reads, e.g. "3\below".
+        RDCommon.Trace.Recorder.AddTraceInfo(CInt(numNumber.Value) & "\" & Direction.ToString.ToLower)
     End Sub
 
     Private Sub btnCancel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnCancel.Click
@@ -126,6 +128,7 @@ Partial Public Class frmInsertRowsCols
                 Throw New Exception("wrong usage direction! , should be 'left or right or above or belove'")
 
         End Select
+        RDCommon.Trace.Recorder.AddTraceInfo(Log.Trace.Unit.InputString)
 
 
     End Sub

@@ -43,13 +43,28 @@ Partial Public Class frmTraceReport
 
 #Region " Winapi \ Functions "
 
-    Private Declare Function ShellExecute Lib "shell32" Alias _
-    "ShellExecuteA" (ByVal hWnd As Integer, ByVal iOperation As String, _
-    ByVal iFile As String, ByVal iParameters As String, ByVal iDirectory As String, ByVal iShowCmd As Short) As Integer
-
+    ''' <summary>
+    ''' Opens the file or URL with the program the desktop associates with it. The quotes
+    ''' around a path are dropped: the file name is passed as one argument anyway.
+    ''' </summary>
     Private Shared Function LaunchWebBrowser(ByVal iUrl As String) As Boolean
-        Const SW_SHOWNORMAL As Short = 1
-        Return ShellExecute(0, "open", iUrl, "", "", SW_SHOWNORMAL) = 0
+        Try
+            Process.Start(New ProcessStartInfo(iUrl.Trim(""""c)) With {.UseShellExecute = True})
+            Return True
+        Catch ex As Exception
+            BExAppLog.Trace.Exception(ex, "Cannot open " & iUrl)
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Folder of the trace runner's script veriexec.bat and its expected outputs (verioutputref\):
+    ''' the app setting TRACE_RUNNER_DIR, else the Traces folder of the offline folder.
+    ''' </summary>
+    Private Shared Function TraceRunnerDir() As String
+        Dim lDir As String = System.Configuration.ConfigurationManager.AppSettings("TRACE_RUNNER_DIR")
+        If String.IsNullOrEmpty(lDir) Then lDir = RDCommon.TempPath & "Traces"
+        Return lDir.TrimEnd("\"c, "/"c)
     End Function
 
 #End Region
@@ -126,7 +141,7 @@ Partial Public Class frmTraceReport
             BExFileServices.ExecuteBatchFN("p4", "add """ & Me.mTraceFolder & "\INITIAL_REPORT_RD.xml""", True, 5000)
             BExFileServices.ExecuteBatchFN("p4", "edit """ & Me.mTraceFolder & "\INITIAL_REPORT_RI.xml""", True, 5000)
             BExFileServices.ExecuteBatchFN("p4", "add """ & Me.mTraceFolder & "\INITIAL_REPORT_RI.xml""", True, 5000)
-            Dim lVeriexecFile As String = "P:\700_SP_COR\dramevel.bi.et.ReportDesigner\_Test\RDTraceRunner\bin\veriexec.bat"
+            Dim lVeriexecFile As String = TraceRunnerDir() & "\veriexec.bat"
             Dim lScript As String = BExFileServices.FileToStringFN(lVeriexecFile)
             ' The match is by file name only. A trace of the same name in another folder counts as
             ' already listed, and repeated check-ins add no duplicate line.
@@ -140,7 +155,7 @@ Partial Public Class frmTraceReport
             End If
             ' One file per trace name, overwritten on each check-in with "OK: " plus the trace
             ' path.
-            Dim lVerioutputrefFile As String = "P:\700_SP_COR\dramevel.bi.et.ReportDesigner\_Test\RDTraceRunner\bin\verioutputref\" & Me.mTraceFile & ".txt"
+            Dim lVerioutputrefFile As String = TraceRunnerDir() & "\verioutputref\" & Me.mTraceFile & ".txt"
             BExFileServices.ExecuteBatchFN("p4", "edit """ & lVerioutputrefFile & """", True, 5000)
             BExFileServices.StringToFileFN(lVerioutputrefFile, "OK: " & Me.mTraceFolder & "\" & Me.mTraceFile & ".trc")
             BExFileServices.ExecuteBatchFN("p4", "add """ & lVerioutputrefFile & """", True, 5000)

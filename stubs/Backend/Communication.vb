@@ -205,10 +205,14 @@ Namespace dramevel.bi.et.Communication
 
         ''' <summary>The URL of the online documentation of a topic; CommunicationError when not connected.</summary>
         Public Shared Function GetDocuUrl(ByVal iTopic As BExTopic, ByVal iAnchor As String, Optional ByVal iOwner As Object = Nothing) As String
-            Dim lUrl As String = BuildUrl("docu", "topic=" & iTopic.ToString & If(String.IsNullOrEmpty(iAnchor), "", "&anchor=" & Uri.EscapeDataString(iAnchor)))
-            LogLaunch(lUrl)
-            Return lUrl
+            Return BuildUrl("docu", "topic=" & iTopic.ToString & If(String.IsNullOrEmpty(iAnchor), "", "&anchor=" & Uri.EscapeDataString(iAnchor)))
         End Function
+
+        ''' <summary>Logs the URL and opens it in the browser when BACKEND_OPEN_BROWSER is "true".</summary>
+        Public Shared Sub LaunchURLInBrowser(ByVal iUrl As String)
+            LogLaunch(iUrl)
+            If String.Equals(Setting("BACKEND_OPEN_BROWSER"), "true", StringComparison.OrdinalIgnoreCase) Then Process.Start(iUrl)
+        End Sub
 
         Private Shared Sub Launch(ByVal iService As String, ByVal iType As BExObjectType, ByVal iTechName As String, ByVal iUrlParams As String,
                                   ByRef eRetCode As Integer, ByRef eRetString As String, ByRef eMessages As RSWAD.BICS_PROV_T_MESSAGE, ByRef eException As Exception)
@@ -217,8 +221,7 @@ Namespace dramevel.bi.et.Communication
                 If Not String.IsNullOrEmpty(iTechName) Then lQuery &= "&object=" & Uri.EscapeDataString(iTechName)
                 If Not String.IsNullOrEmpty(iUrlParams) Then lQuery &= "&" & iUrlParams
                 Dim lUrl As String = BuildUrl(iService, lQuery)
-                LogLaunch(lUrl)
-                If String.Equals(Setting("BACKEND_OPEN_BROWSER"), "true", StringComparison.OrdinalIgnoreCase) Then Process.Start(lUrl)
+                LaunchURLInBrowser(lUrl)
                 eRetCode = 0
                 eRetString = lUrl
             Catch ex As Exception

@@ -32,7 +32,7 @@ Namespace BExControls
         Private Shared ReadOnly cNames As String() = {"Report Designer"}
 
         ''' <summary>Shows the about dialog of the application: its name, the file version
-        ''' information and iText (e.g. the backend version). The last three arguments are not used.</summary>
+        ''' information, iText and the backend's release and logon. The last three arguments are not used.</summary>
         Public Shared Sub ShowAboutBox(ByVal iApp As BExApps, ByVal iInfo As FileVersionInfo, ByVal iText As String,
                                        ByVal iOwner As Object, ByVal iImage As Object, ByVal iExtra As Object)
             Dim lText As String = cNames(iApp)
@@ -42,6 +42,9 @@ Namespace BExControls
                          vbCrLf & iInfo.CompanyName & " " & iInfo.LegalCopyright
             End If
             If iText <> "" Then lText &= vbCrLf & vbCrLf & iText
+            Dim lServer As Global.dramevel.bi.et.Communication.BExSAPConnection = Global.dramevel.bi.et.Communication.CommunicationFactory.SAPConnection
+            lText &= vbCrLf & vbCrLf & If(lServer Is Nothing, "Backend: not connected",
+                                           "Backend release " & lServer.ServerVersion & ", user " & lServer.User & ", language " & lServer.BWLanguage)
             If Log.Trace.UnitTestsMode Then
                 Log.Trace.Unit.SomethingToSay = "ABOUT: " & lText
                 Exit Sub

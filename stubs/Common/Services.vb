@@ -51,12 +51,15 @@ Namespace dramevel.bi.et.common
     End Class
 
     Public NotInheritable Class BExDirectoryServices
-        ''' <summary>The paths of the files in iDirectory matching iPattern; at most iMax of them (0: all).</summary>
+        ''' <summary>The paths of the files in iDirectory matching iPattern; at most iMax of them (0: all).
+        ''' The paths come with backslashes, as the callers build and take paths apart with them.</summary>
         Public Shared Function GetFiles(ByVal iDirectory As String, ByVal iPattern As String, ByVal iRecursive As Boolean, ByVal iMax As Integer) As ArrayList
             Dim lResult As New ArrayList
             Dim lDir As String = BExFileServices.NativePath(iDirectory)
             If Not Directory.Exists(lDir) Then Return lResult
-            lResult.AddRange(Directory.GetFiles(lDir, iPattern, If(iRecursive, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly)))
+            For Each lFile As String In Directory.GetFiles(lDir, iPattern, If(iRecursive, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly))
+                lResult.Add(lFile.Replace(Path.DirectorySeparatorChar, "\"c))
+            Next
             If iMax > 0 AndAlso lResult.Count > iMax Then lResult.RemoveRange(iMax, lResult.Count - iMax)
             Return lResult
         End Function

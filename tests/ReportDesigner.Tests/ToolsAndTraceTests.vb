@@ -1,0 +1,186 @@
+Imports System.IO
+Imports System.Xml
+Imports dramevel.bi.et.Communication
+Imports dramevel.bi.et.common.appl
+Imports Syncfusion.Windows.Forms.Tools.XPMenus
+
+''' <summary>Jobs T22-T30 (launched tools) and R73-R75 (trace record/replay, unit-test channel).</summary>
+<TestFixture>
+Public Class ToolsAndTraceTests
+
+    Private mStore As String
+
+    ''' <summary>Saves the new report as iName through Report > Save (answering the stand-in's save-as dialog).</summary>
+    Private Shared Sub SaveAs(ByVal f As RDfMain, ByVal iName As String)
+        Dim lAnswer As EventHandler = Sub(s, e)
+                                          Dim lForm As Form = CType(s, Form)
+                                          lForm.Controls.Find("txtTechName", True)(0).Text = iName
+                                          lForm.Controls.Find("txtText", True)(0).Text = iName & " text"
+                                          CType(lForm.Controls.Find("btnOK", True)(0), Button).PerformClick()
+                                      End Sub
+        AddHandler StandInDialogs.DialogShown, lAnswer
+        Try
+            Click(f.cmdSave)
+        Finally
+            RemoveHandler StandInDialogs.DialogShown, lAnswer
+        End Try
+    End Sub
+
+    ''' <summary>The launches the backend stand-in recorded (the part after user and time).</summary>
+    Private Function Launched() As String()
+        Dim lFile As String = Path.Combine(mStore, "Backend", "launched.log")
+        If Not File.Exists(lFile) Then Return New String() {}
+        Return Array.ConvertAll(File.ReadAllLines(lFile), Function(l) l.Split(ControlChars.Tab)(2))
+    End Function
+
+    ''' <summary>The item of a context menu reached through the given texts.</summary>
+    Private Shared Function Item(ByVal iMenu As PopupMenu, ParamArray iTexts() As String) As BarItem
+        Dim lItems As BarItems = iMenu.ParentBarItem.Items
+        Dim lFound As BarItem = Nothing
+        For Each lText As String In iTexts
+            lFound = Nothing
+            For Each lItem As BarItem In lItems
+                If lItem.Text = lText Then lFound = lItem
+            Next
+            If TypeOf lFound Is ParentBarItem Then lItems = CType(lFound, ParentBarItem).Items
+        Next
+        Return lFound
+    End Function
+
+    ''' <summary>The element of the given type at the given row (and column) of the first section.</summary>
+    Private Shared Function Element(Of T As RDbElement)(ByVal iTop As Integer, Optional ByVal iLeft As Integer = 0) As T
+        For Each lElement As Object In RDReportCommon.Elements.Values
+            If TypeOf lElement Is T Then
+                Dim lTyped As T = CType(lElement, T)
+                If lTyped.GetCorrespondingBlock IsNot Nothing AndAlso lTyped.GetCorrespondingBlock.PositionInCollection = 1 AndAlso
+                   lTyped.GetCoordinates.Top = iTop AndAlso (iLeft = 0 OrElse lTyped.GetCoordinates.Left = iLeft) Then Return lTyped
+            End If
+        Next
+        Return Nothing
+    End Function
+
+    Private Shared Function RowCount() As Integer
+        Return RDReportCommon.cRDBlock(RDReportCommon.Report.getDynamicBlocks.Item(1)).GetRows.Count
+    End Function
+
+    ' T22: an unsaved report is refused (error 934); once saved, its URL goes to the browser.
+    <Test>
+    Public Sub ExecuteLaunchesTheSavedReport()
+        mStore = NewStore(True)
+        Dim lSay As String = ""
+        RunDesigner(Sub(d) d.Run(), Sub(f)
+                                        Log.Trace.Unit.InputString = "NO"
+                                        Click(f.cmdExecute)
+                                        lSay = Log.Trace.Unit.SomethingToSay
+                                        Assert.AreEqual(0, Launched.Length)
+                                        SaveAs(f, "RD_TOOLS1")
+                                        Click(f.cmdExecute)
+                                        Click(f.cmdExecute)
+                                    End Sub)
+        StringAssert.Contains("not yet been saved", lSay)
+        Assert.AreEqual(2, Launched.Length)
+        StringAssert.Contains("/bw/launch?type=BiReport3&object=RD_TOOLS1&VARIABLE_SCREEN=X&DUMMY=", Launched(0))
+        Assert.AreNotEqual(Launched(0), Launched(1))
+    End Sub
+
+    ' T23: the print version is the PDF export of the saved report, landscape when the page is.
+    <Test>
+    Public Sub PrintVersionExportsPdf()
+        mStore = NewStore(True)
+        RunDesigner(Sub(d) d.Run(), Sub(f)
+                                        SaveAs(f, "RD_TOOLS2")
+                                        Click(f.cmdPrintPreview)
+                                        RDReportCommon.Report.PageSetup.PageOrientation = RDReportCommon.eOrientation.Landscape
+                                        Click(f.cmdPrintPreview)
+                                    End Sub)
+        StringAssert.Contains("object=RD_TOOLS2&BI_COMMAND_1-BI_COMMAND_TYPE=EXPORT&", Launched(0))
+        StringAssert.DoesNotContain("LANDSCAPE", Launched(0))
+        StringAssert.Contains("&BI_COMMAND_1-PAPER_ORIENTATION=LANDSCAPE", Launched(1))
+    End Sub
+
+    ' T24: publishing "into role" puts the report into the user's favourites.
+    <Test>
+    Public Sub PublishIntoRoleAddsAFavourite()
+        mStore = NewStore(True)
+        RunDesigner(Sub(d) d.Run(), Sub(f)
+                                        SaveAs(f, "RD_TOOLS3")
+                                        Click(f.cmdPublishToRole)
+                                    End Sub)
+        Dim lDoc As New XmlDocument
+        lDoc.Load(Path.Combine(mStore, "Backend", "Favorites.xml"))
+        Dim lEntry As XmlElement = CType(lDoc.SelectSingleNode("//ENTRY[@name='RD_TOOLS3']"), XmlElement)
+        Assert.AreEqual("MyFavorites", lEntry.GetAttribute("folder"))
+        Assert.AreEqual("RD_TOOLS3 text", lEntry.GetAttribute("text"))
+    End Sub
+
+    ' T25, T26: the portal export starts the broadcaster's wizard; the broadcaster itself starts plain.
+    <Test>
+    Public Sub PublishIntoPortalAndBroadcasterLaunchTheBroadcaster()
+        mStore = NewStore(True)
+        RunDesigner(Sub(d) d.Run(), Sub(f)
+                                        SaveAs(f, "RD_TOOLS4")
+                                        Click(f.cmdPublishToPCD)
+                                        Click(f.cmdLaunchBroadcaster)
+                                    End Sub)
+        StringAssert.Contains("/bw/broadcaster?type=BiReport3&object=RD_TOOLS4&START_WIZARD=X&DISTRIBUTION_TYPE=PCD_EXPORT&", Launched(0))
+        StringAssert.Contains("/bw/broadcaster?type=BiReport3&object=RD_TOOLS4&sap-language=", Launched(1))
+    End Sub
+
+    ' T27: the query designer opens the query of the report's data provider.
+    <Test>
+    Public Sub QueryDesignerOpensTheQuery()
+        mStore = NewStore(True)
+        RunDesigner(Sub(d) d.Run("RD_SALES_HIER", "RDSALES"), Sub(f) Click(f.cmdLaunchQueryDesigner))
+        Assert.AreEqual(New String() {"QUERY_DESIGNER query=RD_SALES_HIER"}, Launched)
+    End Sub
+
+    ' T28: the web analyzer gets the query view as a query view.
+    <Test>
+    Public Sub WebAnalyzerOpensTheQueryView()
+        mStore = NewStore(True)
+        RunDesigner(Sub(d) d.Run("RD_SALES_VIEW"), Sub(f) Click(f.cmdLaunchWebAnalyzer))
+        StringAssert.Contains("/bw/launch?type=QueryView&object=RD_SALES_VIEW&", Launched(0))
+    End Sub
+
+    ' T29: help opens the documentation URL through the launcher; offline there is none (error 723).
+    <Test>
+    Public Sub OnlineHelpOpensTheDocumentation()
+        mStore = NewStore(True)
+        RunDesigner(Sub(d) d.Run(), Sub(f) Click(f.cmdShowDocumentation))
+        StringAssert.Contains("/bw/docu?topic=RD_ReportDesigner", Launched(0))
+    End Sub
+
+    ' T30: the about box names the front end's version and the backend's release.
+    <Test>
+    Public Sub AboutBoxShowsBothVersions()
+        mStore = NewStore(True)
+        Dim lSay As String = ""
+        RunDesigner(Sub(d) d.Run(), Sub(f)
+                                        Click(f.cmdShowAboutBox)
+                                        lSay = Log.Trace.Unit.SomethingToSay
+                                    End Sub)
+        StringAssert.Contains("Version " & FileVersionInfo.GetVersionInfo(GetType(RDbReportDesigner).Assembly.Location).FileVersion, lSay)
+        StringAssert.Contains("Backend release 70118", lSay)
+    End Sub
+
+    ' R73: clicks on context menus while recording go to the trace file with their dialog answers.
+    <Test>
+    Public Sub RecordWritesTheTrace()
+        mStore = NewStore()
+        Dim lRows As Integer
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Click(f.cmdStartTrace)
+                                            Log.Trace.Unit.InputString = "2\below"
+                                            Item(Element(Of RDRow)(2).getContextMenu, "Insert Rows...").PerformClick()
+                                            Click(f.cmdStopTrace)
+                                            lRows = RowCount()
+                                        End Sub)
+        Dim lTrace As String = Directory.GetFiles(Path.Combine(mStore, "Traces"), "*.trc", SearchOption.AllDirectories)(0)
+        Dim lStep As XmlElement = CType(New XmlDocument With {.InnerXml = File.ReadAllText(lTrace)}.SelectSingleNode("TRACE/STEP"), XmlElement)
+        Assert.AreEqual("ROW|1|2", lStep.GetAttribute("kind") & "|" & lStep.GetAttribute("block") & "|" & lStep.GetAttribute("row"))
+        Assert.AreEqual("Insert Rows...", lStep("ITEM").InnerText)
+        Assert.AreEqual("2\below", lStep("INFO").InnerText)
+        StringAssert.Contains("<Row", File.ReadAllText(Path.Combine(Path.GetDirectoryName(lTrace), "REFERENCES", "REPORT.xml")))
+        Assert.Greater(lRows, 2)
+    End Sub
+End Class
