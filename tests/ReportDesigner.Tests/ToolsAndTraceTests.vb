@@ -170,17 +170,104 @@ Public Class ToolsAndTraceTests
         Dim lRows As Integer
         RunDesigner(Sub(d) d.Run(True), Sub(f)
                                             Click(f.cmdStartTrace)
+                                            ' the page's menu was built before the recording started
+                                            Item(f.RDControl.GetXPContextMenu(f.RDControl.MainDocument.MainPage), "Insert Report Section").PerformClick()
                                             Log.Trace.Unit.InputString = "2\below"
                                             Item(Element(Of RDRow)(2).getContextMenu, "Insert Rows...").PerformClick()
                                             Click(f.cmdStopTrace)
                                             lRows = RowCount()
                                         End Sub)
         Dim lTrace As String = Directory.GetFiles(Path.Combine(mStore, "Traces"), "*.trc", SearchOption.AllDirectories)(0)
-        Dim lStep As XmlElement = CType(New XmlDocument With {.InnerXml = File.ReadAllText(lTrace)}.SelectSingleNode("TRACE/STEP"), XmlElement)
+        Dim lSteps As XmlNodeList = New XmlDocument With {.InnerXml = File.ReadAllText(lTrace)}.SelectNodes("TRACE/STEP")
+        Assert.AreEqual("PAGE", CType(lSteps(0), XmlElement).GetAttribute("kind"))
+        Dim lStep As XmlElement = CType(lSteps(1), XmlElement)
         Assert.AreEqual("ROW|1|2", lStep.GetAttribute("kind") & "|" & lStep.GetAttribute("block") & "|" & lStep.GetAttribute("row"))
         Assert.AreEqual("Insert Rows...", lStep("ITEM").InnerText)
         Assert.AreEqual("2\below", lStep("INFO").InnerText)
         StringAssert.Contains("<Row", File.ReadAllText(Path.Combine(Path.GetDirectoryName(lTrace), "REFERENCES", "REPORT.xml")))
         Assert.Greater(lRows, 2)
+    End Sub
+
+    ''' <summary>Records inserting two rows below row 2 and emptying cell (2,1); returns the trace file.</summary>
+    Private Function RecordTwoSteps(ByVal f As RDfMain) As String
+        Click(f.cmdStartTrace)
+        Log.Trace.Unit.InputString = "2\below"
+        Item(Element(Of RDRow)(2).getContextMenu, "Insert Rows...").PerformClick()
+        Log.Trace.Unit.InputString = "YES"
+        Item(Element(Of RDCell)(2, 1).getContextMenu, "Delete Contents...").PerformClick()
+        Click(f.cmdStopTrace)
+        Return Directory.GetFiles(Path.Combine(mStore, "Traces"), "*.trc", SearchOption.AllDirectories)(0)
+    End Function
+
+    ' R74: the replay starts from the recorded report, repeats the steps and gets the same report.
+    <Test>
+    Public Sub ReplayGivesTheRecordedReport()
+        mStore = NewStore()
+        Dim lSay As String = ""
+        Dim lRows(1) As Integer
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Dim lTrace As String = RecordTwoSteps(f)
+                                            lRows(0) = RowCount()
+                                            Log.Trace.Unit.InputString = lTrace
+                                            Click(f.cmdRunTrace)
+                                            lSay = Log.Trace.Unit.SomethingToSay
+                                            lRows(1) = RowCount()
+                                        End Sub)
+        StringAssert.StartsWith("TRACE OK", lSay)
+        Assert.AreEqual(lRows(0), lRows(1))
+        Dim lFolder As String = Directory.GetDirectories(Path.Combine(mStore, "Traces"))(0)
+        Assert.AreEqual(File.ReadAllText(Path.Combine(lFolder, "REFERENCES", "REPORT.xml")), File.ReadAllText(Path.Combine(lFolder, "OUTPUT", "REPORT.xml")))
+    End Sub
+
+    ' R74: a replay that differs from the reference is reported with its differences; the trace
+    ' report's "Update References" then takes the new output as reference.
+    <Test>
+    Public Sub ReplayReportsDifferencesAndUpdatesReferences()
+        mStore = NewStore()
+        Dim lSay As String = ""
+        Dim lFolder As String = ""
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Dim lTrace As String = RecordTwoSteps(f)
+                                            lFolder = Path.GetDirectoryName(lTrace)
+                                            Dim lDoc As New XmlDocument
+                                            lDoc.Load(lTrace)
+                                            lDoc.SelectSingleNode("TRACE/STEP/INFO").InnerText = "1\below"
+                                            lDoc.Save(lTrace)
+                                            Log.Trace.Unit.InputString = lTrace
+                                            Click(f.cmdRunTrace)
+                                            lSay = Log.Trace.Unit.SomethingToSay
+                                        End Sub)
+        StringAssert.StartsWith("TRACE NOT OK", lSay)
+        StringAssert.StartsWith("line ", File.ReadAllText(Path.Combine(lFolder, "DIFF.txt")))
+        Using lForm As New frmTraceReport
+            lForm.FinalizeTest(lFolder, Path.GetFileName(lFolder), Path.Combine(lFolder, "DIFF.txt"), False)
+            GetType(frmTraceReport).GetMethod("lblUpdaterefs_LinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lForm, New Object() {Nothing, Nothing})
+        End Using
+        Assert.AreEqual(File.ReadAllText(Path.Combine(lFolder, "OUTPUT", "REPORT.xml")), File.ReadAllText(Path.Combine(lFolder, "REFERENCES", "REPORT.xml")))
+    End Sub
+
+    ' R75: in unit-test mode the dialogs take their answers from the input channel and say their
+    ' messages on it: "count\direction" for the insert dialog (a malformed one inserts nothing),
+    ' "NO" for a question.
+    <Test>
+    Public Sub UnitTestChannelAnswersTheDialogs()
+        NewStore()
+        Dim lRows(2) As Integer
+        Dim lSay As String = ""
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            lRows(0) = RowCount()
+                                            Log.Trace.Unit.InputString = "3\above"
+                                            Item(Element(Of RDRow)(2).getContextMenu, "Insert Rows...").PerformClick()
+                                            lRows(1) = RowCount()
+                                            Log.Trace.Unit.InputString = "3"
+                                            Item(Element(Of RDRow)(2).getContextMenu, "Insert Rows...").PerformClick()
+                                            lRows(2) = RowCount()
+                                            Log.Trace.Unit.InputString = "NO"
+                                            Item(Element(Of RDCell)(2, 1).getContextMenu, "Delete Contents...").PerformClick()
+                                            lSay = Log.Trace.Unit.SomethingToSay
+                                        End Sub)
+        Assert.AreEqual(lRows(0) + 3, lRows(1))
+        Assert.AreEqual(lRows(1), lRows(2))
+        StringAssert.StartsWith("QUESTION-YES-NO: ", lSay)
     End Sub
 End Class
