@@ -126,12 +126,24 @@ Public Class ToolsAndTraceTests
         StringAssert.Contains("/bw/broadcaster?type=BiReport3&object=RD_TOOLS4&sap-language=", Launched(1))
     End Sub
 
-    ' T27: the query designer opens the query of the report's data provider.
+    ' T27: the query designer opens the query of the report's data provider; where it is not
+    ' installed, error 602 says so.
     <Test>
     Public Sub QueryDesignerOpensTheQuery()
         mStore = NewStore(True)
-        RunDesigner(Sub(d) d.Run("RD_SALES_HIER", "RDSALES"), Sub(f) Click(f.cmdLaunchQueryDesigner))
+        Dim lSay As String = ""
+        RunDesigner(Sub(d) d.Run("RD_SALES_HIER", "RDSALES"), Sub(f)
+                                                                  Click(f.cmdLaunchQueryDesigner)
+                                                                  Environment.SetEnvironmentVariable("RD_QUERY_DESIGNER_DIR", Path.Combine(mStore, "none"))
+                                                                  Try
+                                                                      Click(f.cmdLaunchQueryDesigner)
+                                                                  Finally
+                                                                      Environment.SetEnvironmentVariable("RD_QUERY_DESIGNER_DIR", Nothing)
+                                                                  End Try
+                                                                  lSay = Log.Trace.Unit.SomethingToSay
+                                                              End Sub)
         Assert.AreEqual(New String() {"QUERY_DESIGNER query=RD_SALES_HIER"}, Launched)
+        StringAssert.Contains("not installed", lSay)
     End Sub
 
     ' T28: the web analyzer gets the query view as a query view.
