@@ -341,7 +341,7 @@ Partial Public Class RDfMain
                     ' shown to the user; other failures reach the outer handler and are only
                     ' logged.
                     Try
-                        BExURLServices.LaunchURLInBrowser(BExURLServices.GetDocuUrl(BExURLServices.BExTopic.RD_ReportDesigner, "", Nothing))
+                        System.Diagnostics.Process.Start(BExURLServices.GetDocuUrl(BExURLServices.BExTopic.RD_ReportDesigner, "", Nothing))
                     Catch ex As BExURLServices.CommunicationError
                         Message.Error("", RDCommon.GetTextFromBW("723", "Error in help command", "", "", "", ""))
                     End Try

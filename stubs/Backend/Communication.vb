@@ -203,13 +203,16 @@ Namespace dramevel.bi.et.Communication
             Launch("broadcaster", iType, iTechName, iUrlParams, eRetCode, eRetString, eMessages, eException)
         End Sub
 
-        ''' <summary>The URL of the online documentation of a topic; CommunicationError when not connected.</summary>
+        ''' <summary>The URL of the online documentation of a topic, recorded in the launch log as the caller
+        ''' hands it to the system's browser; CommunicationError when not connected.</summary>
         Public Shared Function GetDocuUrl(ByVal iTopic As BExTopic, ByVal iAnchor As String, Optional ByVal iOwner As Object = Nothing) As String
-            Return BuildUrl("docu", "topic=" & iTopic.ToString & If(String.IsNullOrEmpty(iAnchor), "", "&anchor=" & Uri.EscapeDataString(iAnchor)))
+            Dim lUrl As String = BuildUrl("docu", "topic=" & iTopic.ToString & If(String.IsNullOrEmpty(iAnchor), "", "&anchor=" & Uri.EscapeDataString(iAnchor)))
+            LogLaunch(lUrl)
+            Return lUrl
         End Function
 
         ''' <summary>Logs the URL and opens it in the browser when BACKEND_OPEN_BROWSER is "true".</summary>
-        Public Shared Sub LaunchURLInBrowser(ByVal iUrl As String)
+        Private Shared Sub LaunchURLInBrowser(ByVal iUrl As String)
             LogLaunch(iUrl)
             If String.Equals(Setting("BACKEND_OPEN_BROWSER"), "true", StringComparison.OrdinalIgnoreCase) Then Process.Start(iUrl)
         End Sub
