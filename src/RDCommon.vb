@@ -24,7 +24,7 @@ Public Class RDCommon
     ''' names are combinations of the bits their callers mean: All = every view (grid, format
     ''' catalog, properties, both trees, not Page, which also resets the scroll position), the
     ''' grid-like names = Grid, the format-like names = Grid + Formats, structure changes = Grid +
-    ''' ReportStructureTree, Reset = Grid without marking the report modified.
+    ''' ReportStructureTree, Reset = Grid and ReportLoad = All without marking the report modified.
     ''' </summary>
     <Flags()> Public Enum RedrawMode As Integer
         None = 0
@@ -58,7 +58,7 @@ Public Class RDCommon
         All = Grid Or Formats Or Properties Or AllTrees
         CommandExecute = All
         EndToEnd = All
-        ReportLoad = All
+        ReportLoad = All Or OnlySelectionChanged
 
         CellWithComponents = Grid
         doDataToScreen = Grid

@@ -101,12 +101,13 @@ Public Class RDThreadController
     '*******************************************************************************************************
 #Region " Formats- Thread "
     ''' <summary>
-    ''' Resets the stop flags before starting, so the same controller can start a new worker after
-    ''' Stop. A second call without Stop starts a second worker that polls the same flags.
+    ''' Resets the stop and suspend flags before starting, so the same controller can start a new
+    ''' worker after Stop (an exit suspends the workers before it stops them). A second call without Stop starts a second worker that polls the same flags.
     ''' </summary>
     Public Sub InitFormatsThread()
         mInterruptFormats = False
         mInterruptFormatsConfirmed = False
+        mSuspendFormats = False
         mFormatsThread = New Thread(AddressOf RunFormatsUpdate)
         mFormatsThread.Name = "ReportDesigner Formats"
         ' Background thread, so it cannot keep the process alive after the main form closes.
@@ -175,6 +176,7 @@ Public Class RDThreadController
     Public Sub InitPropertiesThread()
         mInterruptProperties = False
         mInterruptPropertiesConfirmed = False
+        mSuspendProperties = False
         mPropertiesThread = New Thread(AddressOf RunPropertiesUpdate)
         mPropertiesThread.Name = "ReportDesigner Properties"
         mPropertiesThread.IsBackground = True
@@ -227,6 +229,7 @@ Public Class RDThreadController
     Public Sub InitTreesThread()
         mInterruptTrees = False
         mInterruptTreesConfirmed = False
+        mSuspendTrees = False
         mTreesThread = New Thread(AddressOf RunTreesUpdate)
         mTreesThread.Name = "ReportDesigner Trees"
         mTreesThread.IsBackground = True
@@ -283,6 +286,7 @@ Public Class RDThreadController
     Public Sub InitOnElementChangedThread()
         mInterruptOnElementChanged = False
         mInterruptOnElementChangedConfirmed = False
+        mSuspendOnElementChanged = False
         mOnElementChangedThread = New Thread(AddressOf RunOnElementChanged1)
         mOnElementChangedThread.Name = "ReportDesigner OnElementChanged 1"
         mOnElementChangedThread.IsBackground = True

@@ -54,7 +54,7 @@ Public Class HostApiTests
                                                                       lQuery = RDReportCommon.getFromQueryCollection(1).QueryName
                                                                       lHeight = RDReportCommon.Report.PageSetup.HeightPixel
                                                                       lWidth = RDReportCommon.Report.PageSetup.WidthPixel
-                                                                      Log.Trace.Unit.InputString = "NO"
+                                                                      Assert.IsFalse(RDReportCommon.Report.IsModified)
                                                                   End Sub)
         Assert.AreEqual("RD_SALES_STRUCT", lQuery)
         Assert.AreEqual("HOSTREP", lDesigner.ReportName)
