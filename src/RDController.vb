@@ -565,8 +565,9 @@ Public Class RDController
         If lOpenFileDialog.ShowDialog(RDReportCommon.Controller.RDControl) = DialogResult.OK Then
             RDReportCommon.Controller.RDControl.Refresh()
             Dim i As Integer
-            i = InStr(lOpenFileDialog.FileName, "Queries\")
-            eQueryName = Mid(lOpenFileDialog.FileName, i + Len("Queries\") + Len("BICS_"))
+            Dim lFileName As String = lOpenFileDialog.FileName.Replace("/", "\")
+            i = InStr(lFileName, "Queries\")
+            eQueryName = Mid(lFileName, i + Len("Queries\") + Len("BICS_"))
             eQueryName = Left(eQueryName, Len(eQueryName) - Len(".xml"))
             Return True
         Else

@@ -10,6 +10,7 @@ Imports dramevel.bi.et.common.appl
 ''' body on the UI thread once the main window shows.
 ''' </summary>
 Public Module TestHost
+    Private mStore As String
 
     ''' <summary>
     ''' Copies the sample data into a new temporary folder and points the backend store and the
@@ -17,9 +18,11 @@ Public Module TestHost
     ''' Log.Trace.Unit.InputString (several answers separated by "\").
     ''' </summary>
     Public Function NewStore(Optional ByVal iOnline As Boolean = False) As String
+        If mStore IsNot Nothing AndAlso Directory.Exists(mStore) Then Directory.Delete(mStore, True)
         Dim lSource As String = Path.Combine(Path.GetDirectoryName(GetType(TestHost).Assembly.Location), "SampleData")
         Dim lTarget As String = Path.Combine(Path.GetTempPath(), "rdtest_" & Guid.NewGuid().ToString("N"))
         CopyFolder(lSource, lTarget)
+        mStore = lTarget
         CommunicationFactory.StoreFolder = lTarget
         RDCommon.TempPath = lTarget & Path.DirectorySeparatorChar
         RDCommon.Offline = Not iOnline
