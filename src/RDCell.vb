@@ -622,7 +622,7 @@ Public Class RDCell
             Dim lComponent As New RDCellComponent(Me)
             lComponent.CreateTextField()
             InsertField(lComponent)
-            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Fields, Me, Nothing)
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Fields, Me, CreateComponentCommand(lComponent, RDCommon.GetTextFromBW("252", "Text")))
             RaiseEventActivate()
             RaiseEventEditText(lComponent)
         Catch ex As Exception
@@ -641,9 +641,9 @@ Public Class RDCell
             Dim lCellChanged As Boolean = False
             lComponent.SelectImageFromMime(lCellChanged)
             If lCellChanged Then
-                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.CellWithComponents Or RDCommon.RedrawMode.ComponentsTree, GetCorrespondingBlock, Nothing)
+                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.CellWithComponents Or RDCommon.RedrawMode.ComponentsTree, GetCorrespondingBlock, CreateComponentCommand(lComponent, RDCommon.GetTextFromBW("251", "Image")))
             Else
-                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Fields, Me, Nothing)
+                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Fields, Me, CreateComponentCommand(lComponent, RDCommon.GetTextFromBW("251", "Image")))
             End If
         Catch ex As Exception
             Log.Trace.Exception(ex, Nothing)
@@ -655,15 +655,23 @@ Public Class RDCell
             Dim lComponent As New RDCellComponent(Me)
             lComponent.CreateChartField()
             InsertField(lComponent)
-            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Fields, Me, Nothing)
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Fields, Me, CreateComponentCommand(lComponent, RDCommon.GetTextFromBW("253", "Chart ...")))
         Catch ex As Exception
             Log.Trace.Exception(ex, Nothing)
         End Try
     End Sub
 
     ''' <summary>
-    ''' Removes the component from the cell and from the report's lists; with iRedraw the grid
-    ''' and the component tree are redrawn.
+    ''' The undo command of a component inserted into this cell: undo takes it out again, redo
+    ''' puts it back.
+    ''' </summary>
+    Friend Function CreateComponentCommand(ByVal iComponent As RDCellComponent, ByVal iOperation As String) As RDCommandObject
+        Return New RDCommandObject(Me, iOperation, "RemoveComponentFromCollection", "InsertField", New RDCommand.CreateComponent(iComponent).GetParams)
+    End Function
+
+    ''' <summary>
+    ''' Removes the component from the cell and from the report's lists; with iRedraw (a user's
+    ''' delete) the grid and the component tree are redrawn and the delete can be undone.
     ''' </summary>
     Public Sub DeleteField(ByVal iComponent As RDCellComponent, ByVal iRedraw As Boolean)
         Try
@@ -673,7 +681,7 @@ Public Class RDCell
             If RDReportCommon.CommonComponents.ContainsKey(iComponent.Guid) Then RDReportCommon.CommonComponents_Remove(iComponent.Guid)
             If RDReportCommon.Elements.ContainsKey(iComponent.Guid) Then RDReportCommon.Elements_Remove(iComponent.Guid)
             If iRedraw Then
-                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Fields, Me, Nothing)
+                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Fields, Me, New RDCommandObject(Me, RDCommon.GetTextFromBW("020", "Delete Field"), "InsertField", "RemoveComponentFromCollection", New RDCommand.DeleteComponent(iComponent).GetParams))
             End If
         Catch ex As Exception
             Log.Trace.Exception(ex, Nothing)

@@ -584,12 +584,15 @@ Partial Public Class RDCellButtonBar
             ' = False and does nothing.
             pTextbox.Visible = False
             If lComp IsNot Nothing Then
+                ' A changed text can be undone.
+                Dim lCommand As RDCommandObject = Nothing
+                If lComp.DisplayString <> pTextbox.Text Then lCommand = New RDCommandObject(lComp, RDCommon.GetTextFromBW("252", "Text"), "set_DisplayString", "set_DisplayString", New RDCommand.SetDisplayString(lComp.DisplayString, pTextbox.Text).GetParams)
                 lComp.DisplayString = pTextbox.Text
                 lComp.Parent = pCell
                 ' Events are restored before OnElementChanged so that the change notification is
                 ' not suppressed.
                 RDCommon.SuppressEvents = lsave
-                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.ComponentsTree, pCell, Nothing)
+                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.ComponentsTree, pCell, lCommand)
                 RaiseEvent EditingFinished()
             Else
                 RDCommon.SuppressEvents = lsave

@@ -346,6 +346,11 @@ Public Class RDColumn
         End Set
     End Property
 
+    ''' <summary>The undo command of a width change of this column (undone through Width).</summary>
+    Friend Function SetWidthCommand(ByVal iNewWidth As Integer) As RDCommandObject
+        Return New RDCommandObject(Me, RDCommon.GetTextFromBW("405", "Width"), "set_Width", "set_Width", New RDCommand.SetColumnWidth(Width, iNewWidth).GetParams)
+    End Function
+
     Public Overrides Property Width() As Integer
         Get
             If pCells.Count > 0 Then

@@ -24,7 +24,8 @@ Public Class RDCommon
     ''' names are combinations of the bits their callers mean: All = every view (grid, format
     ''' catalog, properties, both trees, not Page, which also resets the scroll position), the
     ''' grid-like names = Grid, the format-like names = Grid + Formats, structure changes = Grid +
-    ''' ReportStructureTree, Reset = Grid without marking the report modified.
+    ''' ReportStructureTree, Reset and Modus (a cell label taking the selection) = Grid without
+    ''' marking the report modified or clearing the clipboard.
     ''' </summary>
     <Flags()> Public Enum RedrawMode As Integer
         None = 0
@@ -69,7 +70,7 @@ Public Class RDCommon
         GridControlAndRuler = Grid
         GridLength = Grid
         Layout = Grid
-        Modus = Grid
+        Modus = Grid Or OnlySelectionChanged
         rdmColumnWidthChange = Grid
         RedrawAllContent = Grid
         RedrawRows = Grid

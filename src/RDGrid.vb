@@ -778,7 +778,7 @@ Partial Public Class RDGrid
                     lCell.InsertComponent(lComponent, True)
                     RDCommon.SuppressEvents = False
                     lCell.RaiseEventCellSelected()
-                    RDReportCommon.OnElementChanged(RDCommon.RedrawMode.FillData, lCell, Nothing)
+                    RDReportCommon.OnElementChanged(RDCommon.RedrawMode.FillData, lCell, lCell.CreateComponentCommand(lComponent, lComponent.DisplayString))
                 Else
                     ' A component dropped back on its own cell changes nothing. Move takes it out
                     ' of the old cell. Copy, Link or any other effect inserts a clone and leaves
@@ -809,6 +809,12 @@ Partial Public Class RDGrid
 
             ElseIf TypeOf (lDragableObject) Is RDFormat Then
                 Dim lFormat As RDFormat = RDReportCommon.cRDFormat(lDragableObject)
+                ' A format dropped on a single cell can be undone.
+                Dim lCommand As RDCommandObject = Nothing
+                If TypeOf lTarget Is RDSelection AndAlso TypeOf CType(lTarget, RDSelection).RDElement Is RDCell Then
+                    Dim lFormatCell As RDCell = RDReportCommon.cRDCell(CType(lTarget, RDSelection).RDElement)
+                    lCommand = New RDCommandObject(lFormatCell, RDCommon.GetTextFromBW("413", "Format"), "set_Format", "set_Format", New RDCommand.SetFormat(lFormatCell.Format, lFormat).GetParams)
+                End If
                 ' The format applies to the whole target, for example a full row when dropped on a
                 ' row header.
                 lTarget.Format = lFormat
@@ -822,7 +828,7 @@ Partial Public Class RDGrid
                 End If
                 Me.OnCurrentSelectionChanged()
 
-                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Style, pCurSelection, Nothing)
+                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Style, pCurSelection, lCommand)
             Else
                 Log.Debug.Fail("Other Object to drop?", "")
             End If
@@ -860,6 +866,8 @@ Partial Public Class RDGrid
             For i As Integer = e.From To e.To
                 lColumn = New RDColumn(Rows, i)
                 If lColumn.Width <> l_width Then
+                    ' Events are suppressed here, so this only hands on the undo command.
+                    RDReportCommon.OnElementChanged(RDCommon.RedrawMode.None, lColumn, lColumn.SetWidthCommand(l_width))
                     lColumn.Width = l_width
                     lChange = True
                 End If
@@ -935,6 +943,7 @@ Partial Public Class RDGrid
                 ' Grid row i maps to Rows(i), as laid out by UpdateView.
                 lRow = CType(Rows(i), RDRow)
                 If lRow.Height <> l_height Then
+                    RDReportCommon.OnElementChanged(RDCommon.RedrawMode.None, lRow, lRow.SetHeightCommand(l_height))
                     lRow.Height = l_height
                     lChange = True
                 End If

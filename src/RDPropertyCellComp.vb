@@ -215,9 +215,11 @@ Partial Public Class RDPropertyCellComp
 
         Dim lComp As RDCellComponent = CType(pRDbElement, RDCellComponent)
         Dim hasSuccessfully As Boolean = False
+        Dim lCommand As RDCommandObject = Nothing
         Select Case lComp.Type
             Case RDCellComponent.eComponentType.CustomText
                 If pRDbElement.DisplayString <> txtText.Text Then
+                    lCommand = New RDCommandObject(pRDbElement, RDCommon.GetTextFromBW("252", "Text"), "set_DisplayString", "set_DisplayString", New RDCommand.SetDisplayString(pRDbElement.DisplayString, txtText.Text).GetParams)
                     pRDbElement.DisplayString = txtText.Text
                 Else
                     Return
@@ -242,7 +244,7 @@ Partial Public Class RDPropertyCellComp
         If hasSuccessfully Then
             RDReportCommon.OnElementChanged(RDCommon.RedrawMode.doFormattingCRGeneration Or RDCommon.RedrawMode.doDataToScreen, lComp.GetCorrespondingBlock, Nothing)
         Else
-            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.doDataToScreen, lComp, Nothing)
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.doDataToScreen, lComp, lCommand)
         End If
     End Sub
 

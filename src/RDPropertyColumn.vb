@@ -44,9 +44,10 @@ Partial Public Class RDPropertyColumn
 
     Private Sub numWidth_ValueChanged1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles numWidth.ValueChanged
         If InitializingJustNow Then Exit Sub
+        Dim lCommand As RDCommandObject = CType(pRDbElement, RDColumn).SetWidthCommand(CInt(Me.numWidth.Value))
         CType(pRDbElement, RDColumn).Width = CInt(Me.numWidth.Value)
         ' The whole block is redrawn, not just the column.
-        RDReportCommon.OnElementChanged(RDCommon.RedrawMode.rdmColumnWidthChange, Me.pRDbElement.GetCorrespondingBlock, Nothing)
+        RDReportCommon.OnElementChanged(RDCommon.RedrawMode.rdmColumnWidthChange, Me.pRDbElement.GetCorrespondingBlock, lCommand)
     End Sub
 
 #End Region

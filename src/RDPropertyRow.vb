@@ -46,8 +46,9 @@ Partial Public Class RDPropertyRow
             Return
         End If
 
+        Dim lCommand As RDCommandObject = RDReportCommon.cRDRow(Me.pRDbElement).SetHeightCommand(Convert.ToInt32(Me.numHeight.Value))
         RDReportCommon.cRDRow(Me.pRDbElement).Height = Convert.ToInt32(Me.numHeight.Value)
-        RDReportCommon.OnElementChanged(RDCommon.RedrawMode.RedrawRows, Me.pRDbElement.GetCorrespondingBlock, Nothing)
+        RDReportCommon.OnElementChanged(RDCommon.RedrawMode.RedrawRows, Me.pRDbElement.GetCorrespondingBlock, lCommand)
     End Sub
 
 #End Region

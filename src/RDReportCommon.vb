@@ -753,6 +753,8 @@ Public Class RDReportCommon
         pVersion = 0
         'must reset the catalog cache! if not, RD does not work correctly w/o restart
         RDControl.pCatalogCellCache = New Hashtable
+        ' The commands of the previous report cannot be undone in the next one.
+        RDUndoFrameWork.Clear()
 
     End Sub
 

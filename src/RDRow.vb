@@ -717,6 +717,19 @@ Public Class RDRow
         End Set
     End Property
 
+    ''' <summary>
+    ''' Undo and redo target of RDCommand.SetRowHeight. iFromEvent would tell that the grid shows
+    ''' the height already; undo and redo pass False and redraw afterwards.
+    ''' </summary>
+    Public Sub SetHeight(ByVal iHeight As Integer, ByVal iFromEvent As Boolean)
+        Height = iHeight
+    End Sub
+
+    ''' <summary>The undo command of a height change of this row.</summary>
+    Friend Function SetHeightCommand(ByVal iNewHeight As Integer) As RDCommandObject
+        Return New RDCommandObject(Me, RDCommon.GetTextFromBW("406", "Height"), "SetHeight", "SetHeight", New RDCommand.SetRowHeight(Height, iNewHeight).GetParams)
+    End Function
+
     Public Overrides Property Width() As Integer
         Get
             ' Sum of the cell widths, which is 0 for an empty row.
@@ -1017,8 +1030,9 @@ Public Class RDRow
             End If
 
             If Me.Height <> lValue Then
+                Dim lCommand As RDCommandObject = SetHeightCommand(lValue)
                 Me.Height = lValue
-                RDReportCommon.OnElementChanged(RedrawMode.HEIGHT_REDRAW, GetCorrespondingBlock, Nothing)
+                RDReportCommon.OnElementChanged(RedrawMode.HEIGHT_REDRAW, GetCorrespondingBlock, lCommand)
             End If
 
 

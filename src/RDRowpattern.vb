@@ -1150,6 +1150,8 @@ Public Class RDRowpattern
             ' New rows here are named "Row" without a number, unlike the rows from the create
             ' methods.
             lNewRow.Name = RDCommon.GetTextFromBW("015", "Row") 'Row
+            ' The undo command keeps a copy of the new row for its redo.
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.None, Me, New RDCommandObject(Me, RDCommon.GetTextFromBW("003", "Insert Row"), "DeleteRow", "RestoreRow", New RDCommand.InsertRow(RDReportCommon.cRDRow(lNewRow.Clone(True))).GetParams))
         Else 'copy from clipbord
             lNewRow = iRow
             pRow_Coll.Add(iRow.PositionInCollection, lNewRow)
@@ -1198,6 +1200,11 @@ Public Class RDRowpattern
         Dim lLastSuppressEvents As Boolean = RDCommon.SuppressEvents
         RDCommon.SuppressEvents = True
 
+        ' The undo command keeps a copy of the row; the last row takes its pattern along and
+        ' cannot be put back.
+        If pRow_Coll.Count > 1 Then
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.None, Me, New RDCommandObject(Me, RDCommon.GetTextFromBW("771", "Delete Row"), "RestoreRow", "DeleteRow", New RDCommand.DeleteRow(RDReportCommon.cRDRow(iRdRow.Clone(True))).GetParams))
+        End If
         DeleteRow(iRdRow.PositionInCollection)
         If pRow_Coll.Count = 0 Then
             RDReportCommon.cRDSection(Parent).DeleteRowPattern(Me)
@@ -1225,6 +1232,17 @@ Public Class RDRowpattern
             RDReportCommon.OnElementChanged(RDCommon.RedrawMode.OnDeleteRow Or RDCommon.RedrawMode.OnInsertRow Or RDCommon.RedrawMode.OnDeleteColumn, GetCorrespondingBlock)
 
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Undo and redo target of RDCommand.InsertRow and RDCommand.DeleteRow: puts a new copy of
+    ''' iRow, the copy the command took of the row, back at the row's position.
+    ''' </summary>
+    Public Sub RestoreRow(ByVal iRow As RDRow)
+        Dim lLastSuppressEvents As Boolean = RDCommon.SuppressEvents
+        RDCommon.SuppressEvents = True
+        pRow_Coll.InsertAt(iRow.Clone(True), iRow.PositionInCollection)
+        UpdateMergesAndFireChange(lLastSuppressEvents)
     End Sub
 
     Public Sub InsertColumn(ByVal iColumn As Integer, Optional ByVal iLocation As RDReportCommon.InsertDirection = RDReportCommon.InsertDirection.Right)

@@ -32,6 +32,13 @@ Public Class RDUndoFrameWork
         RDReportCommon.OnUndoStackChanged()
     End Sub
 
+    ''' <summary>Drops both stacks (a new report starts).</summary>
+    Public Shared Sub Clear()
+        pUndoList.Clear()
+        pRedoList.Clear()
+        RDReportCommon.OnUndoStackChanged()
+    End Sub
+
     ''' <summary>Undoes the newest command and moves it to the redo stack.</summary>
     Public Shared Sub UnDo()
         If pUndoList.Count = 0 Then Exit Sub
@@ -52,6 +59,10 @@ Public Class RDUndoFrameWork
         RDReportCommon.OnUndoStackChanged()
     End Sub
 
+    ''' <summary>
+    ''' The element methods a command calls change the model only, so the report is redrawn
+    ''' afterwards.
+    ''' </summary>
     Private Shared Sub Run(ByVal iCommand As RDCommandObject, ByVal iUndo As Boolean)
         pRunning = True
         Try
@@ -65,5 +76,6 @@ Public Class RDUndoFrameWork
         Finally
             pRunning = False
         End Try
+        If RDReportCommon.Report IsNot Nothing Then RDReportCommon.OnElementChanged(RDCommon.RedrawMode.All, Nothing, Nothing)
     End Sub
 End Class

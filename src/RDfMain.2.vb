@@ -542,7 +542,8 @@ Partial Public Class RDfMain
     End Sub
 
     ''' <summary>
-    ''' An element that is not an RDSelection is treated as no selection for the remaining commands.
+    ''' For an element that is not an RDSelection (a changed block, cell, ...) the remaining
+    ''' commands follow the current selection, which the change keeps.
     ''' </summary>
     Private Sub RDControl_ElementChanged(ByVal iElement As IRD_Element) Handles RDControl.ElementChanged
         Try
@@ -551,7 +552,7 @@ Partial Public Class RDfMain
             If TypeOf iElement Is RDSelection Then
                 SetCommandStatus(RDReportCommon.cRDSelection(iElement))
             Else
-                SetCommandStatus(Nothing)
+                SetCommandStatus(Me.RDControl.MainDocument.CurrentSelection)
             End If
         Catch ex As Exception
             Log.Debug.Exception(ex)

@@ -166,9 +166,9 @@ Partial Class RDfMain
 		Me.tlbStandard.BarStyle = CType(((Syncfusion.Windows.Forms.Tools.XPMenus.BarStyle.DrawDragBorder Or Syncfusion.Windows.Forms.Tools.XPMenus.BarStyle.RotateWhenVertical) _
 		            Or Syncfusion.Windows.Forms.Tools.XPMenus.BarStyle.Visible), Syncfusion.Windows.Forms.Tools.XPMenus.BarStyle)
 		Me.tlbStandard.Caption = "Standard"
-		Me.tlbStandard.Items.AddRange(New Syncfusion.Windows.Forms.Tools.XPMenus.BarItem() {Me.cmdNew, Me.cmdOpen, Me.cmdSave, Me.cmdInsertSectionQuery, Me.cmdExecute, Me.cmdPrintPreview})
+		Me.tlbStandard.Items.AddRange(New Syncfusion.Windows.Forms.Tools.XPMenus.BarItem() {Me.cmdNew, Me.cmdOpen, Me.cmdSave, Me.cmdUndo, Me.cmdRedo, Me.cmdInsertSectionQuery, Me.cmdExecute, Me.cmdPrintPreview})
 		Me.tlbStandard.Manager = Me.ctlMainFrameBarManager
-		Me.tlbStandard.SeparatorIndices.AddRange(New Integer() {3, 4})
+		Me.tlbStandard.SeparatorIndices.AddRange(New Integer() {3, 5, 6})
 		'
 		'cmdNew
 		'

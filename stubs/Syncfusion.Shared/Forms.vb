@@ -39,6 +39,9 @@ Namespace Syncfusion.Windows.Forms
 
         Public Sub ShowPopup(ByVal iScreenLocation As Point)
             HidePopup(PopupCloseType.Canceled)
+            ' A container placed on a form by a designer leaves it, and its place, for the drop-down.
+            If Parent IsNot Nothing Then Parent.Controls.Remove(Me)
+            Location = Point.Empty
             Dim lHost As New ToolStripControlHost(Me)
             lHost.Margin = Padding.Empty
             lHost.Padding = Padding.Empty

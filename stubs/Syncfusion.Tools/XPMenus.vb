@@ -271,13 +271,21 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
                 Exit Sub
             End If
             iView.ToolTipText = If(mTooltip <> "", mTooltip, mText)
-            If TypeOf iView Is ToolStripButton Then
-                CType(iView, ToolStripButton).Checked = mChecked
-                iView.DisplayStyle = If(iView.Image Is Nothing, ToolStripItemDisplayStyle.Text, ToolStripItemDisplayStyle.Image)
-            ElseIf iView.Image IsNot Nothing Then
-                iView.DisplayStyle = ToolStripItemDisplayStyle.Image
-            End If
+            If TypeOf iView Is ToolStripButton Then CType(iView, ToolStripButton).Checked = mChecked
+            ' Without art (no image or a blank placeholder) a toolbar button shows its text.
+            iView.DisplayStyle = If(IsBlank(iView.Image), ToolStripItemDisplayStyle.Text, ToolStripItemDisplayStyle.Image)
         End Sub
+
+        Private Shared Function IsBlank(ByVal iImage As Image) As Boolean
+            Dim lBitmap As Bitmap = TryCast(iImage, Bitmap)
+            If lBitmap Is Nothing Then Return iImage Is Nothing
+            For x As Integer = 0 To lBitmap.Width - 1
+                For y As Integer = 0 To lBitmap.Height - 1
+                    If lBitmap.GetPixel(x, y).A <> 0 Then Return False
+                Next
+            Next
+            Return True
+        End Function
     End Class
 
     ''' <summary>A pull-down menu or submenu; raises Popup just before it opens.</summary>
