@@ -169,8 +169,9 @@ Public Partial Class RDControl
             mMainDocument.CurrentSelection = Nothing
             RaiseEvent NewReport()
             ' BlockingThread makes this full redraw run synchronously even when threads are
-            ' enabled, so the trees are complete before the ruler unit is set.
-            mController_ElementChanged(RDCommon.RedrawMode.AllTrees Or RDCommon.RedrawMode.Grid Or RDCommon.RedrawMode.Properties Or RDCommon.RedrawMode.BlockingThread, Nothing)
+            ' enabled, so the trees are complete before the ruler unit is set. Page lays the page
+            ' out after the report's page setup.
+            mController_ElementChanged(RDCommon.RedrawMode.AllTrees Or RDCommon.RedrawMode.Grid Or RDCommon.RedrawMode.Properties Or RDCommon.RedrawMode.Page Or RDCommon.RedrawMode.BlockingThread, Nothing)
 
             Dim mUnit As RDRulerControl.enumScaleMode
 

@@ -915,6 +915,12 @@ Public Class RDReport
             lBlock.setCoordinates(1, 1)
         Next
 
+        ' The grid repository finds the elements by these coordinates (group-level bar).
+        RDGridRepository.Clear()
+        For Each lElement As IRD_Element In RDReportCommon.Elements.Values
+            RDGridRepository.addItem(lElement, lElement.GetCoordinates)
+        Next
+
     End Sub
 
     Public Sub UndoStackChangedHandler()
