@@ -646,19 +646,21 @@ Public Class RDReportCommon
             Exit Sub
         End If
 
-        'this is a high frequency event, therefor don't remove the handler in Dispose 
-        'but use default access to it ()
-        RaiseEvent ElementChanged(iRedrawNeccessary, iElement, iCommand)
-
         ' RedrawMode is tested as bit flags. None and anything carrying OnlySelectionChanged leave
         ' the report unmodified and the clipboard intact. A Grid redraw resets the clipboard
-        ' unless PasteEventDoNotClearClipboard is also set.
+        ' unless PasteEventDoNotClearClipboard is also set; this happens before the views and
+        ' commands are updated, so Paste shows the emptied clipboard.
         If (iRedrawNeccessary <> RDCommon.RedrawMode.None) AndAlso Not ((iRedrawNeccessary And RDCommon.RedrawMode.OnlySelectionChanged) = RDCommon.RedrawMode.OnlySelectionChanged) Then
             If (iRedrawNeccessary And RDCommon.RedrawMode.Grid) = RDCommon.RedrawMode.Grid And Not ((iRedrawNeccessary And RDCommon.RedrawMode.PasteEventDoNotClearClipboard) = RDCommon.RedrawMode.PasteEventDoNotClearClipboard) Then 'Allow CrossCopy #1308340
                 RDClipBoard.Reset()
             End If
             Report.IsModified = True
         End If
+
+        'this is a high frequency event, therefor don't remove the handler in Dispose 
+        'but use default access to it ()
+        RaiseEvent ElementChanged(iRedrawNeccessary, iElement, iCommand)
+
         mSecurityCounterForEvents = mSecurityCounterForEvents - 1
     End Sub
 

@@ -1,0 +1,302 @@
+Imports System.Reflection
+Imports dramevel.bi.et.common.appl
+Imports Syncfusion.Windows.Forms.Tools
+Imports Syncfusion.Windows.Forms.Tools.XPMenus
+
+''' <summary>Jobs K56, K72, V66-V71: clipboard, undo, views, selection, property panels, status bar, ruler, keys.</summary>
+<TestFixture>
+Public Class ViewAndEditTests
+
+#Region "Helpers"
+    ''' <summary>A Friend member (control, bar item, field) of the program's classes.</summary>
+    Private Shared Function Friendly(ByVal iObject As Object, ByVal iName As String) As Object
+        Dim lFlags As BindingFlags = BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic
+        Dim lProperty As PropertyInfo = iObject.GetType.GetProperty(iName, lFlags)
+        If lProperty IsNot Nothing Then Return lProperty.GetValue(iObject, Nothing)
+        Return iObject.GetType.GetField(iName, lFlags).GetValue(iObject)
+    End Function
+
+    ''' <summary>Calls a non-public method (an event handler or On... method) as its event does.</summary>
+    Private Shared Sub Raise(ByVal iObject As Object, ByVal iMethod As String, ByVal ParamArray iArgs() As Object)
+        Dim lType As Type = iObject.GetType
+        While lType.GetMethod(iMethod, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.DeclaredOnly) Is Nothing
+            lType = lType.BaseType
+        End While
+        lType.GetMethod(iMethod, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.DeclaredOnly).Invoke(iObject, iArgs)
+        Settle(200)
+    End Sub
+
+    Private Shared Function Item(ByVal iForm As RDfMain, ByVal iName As String) As BarItem
+        Return CType(Friendly(iForm, iName), BarItem)
+    End Function
+
+    Private Shared ReadOnly Property Control() As RDControl
+        Get
+            Return RDReportCommon.Controller.RDControl
+        End Get
+    End Property
+
+    ''' <summary>Cell iCol of row iRow of the first section (rows: 1 header, 2 detail, 3 result).</summary>
+    Private Shared Function Cell(ByVal iRow As Integer, ByVal iCol As Integer) As RDCell
+        Dim lBlock As RDBlock = CType(RDReportCommon.Report.Blocks.GetByIndex(0), RDBlock)
+        Return RDReportCommon.cRDCell(RDReportCommon.cRDRow(lBlock.GetRows(iRow)).getCells(iCol))
+    End Function
+
+    ''' <summary>Selects an element as a click on its node in the report structure tree does.</summary>
+    Private Shared Sub Pick(ByVal iElement As IRD_Element)
+        Control.UpdateReportModelTree()
+        CType(Friendly(Control, "trvwReport"), RDTreeEnhanced).SelectedNode = iElement.GetTreenode
+        Settle(200)
+    End Sub
+
+    ''' <summary>Clicks the entry of an element's context menu whose text starts with iText.</summary>
+    Private Shared Sub ContextClick(ByVal iElement As IRD_Element, ByVal iText As String)
+        Dim lFound As BarItem = FindItem(iElement.getContextMenu.ParentBarItem, iText)
+        Assert.IsNotNull(lFound, iText)
+        lFound.PerformClick()
+        Settle(200)
+    End Sub
+
+    Private Shared Function FindItem(ByVal iParent As ParentBarItem, ByVal iText As String) As BarItem
+        For Each lItem As BarItem In iParent.Items
+            If lItem.Text.StartsWith(iText) Then Return lItem
+            If TypeOf lItem Is ParentBarItem Then
+                Dim lFound As BarItem = FindItem(CType(lItem, ParentBarItem), iText)
+                If lFound IsNot Nothing Then Return lFound
+            End If
+        Next
+        Return Nothing
+    End Function
+
+    Private Shared Function Texts(ByVal iCell As RDCell) As String
+        Dim lTexts As New List(Of String)
+        For Each lComponent As RDCellComponent In CType(iCell.GetChildCollection, SortedList).Values
+            lTexts.Add(lComponent.DisplayString)
+        Next
+        Return String.Join(",", lTexts)
+    End Function
+#End Region
+
+#Region "K56 Clipboard"
+    <Test>
+    Public Sub CopyAndPasteACellThroughTheEditMenu()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Pick(Cell(2, 1))
+                                            Click(Item(f, "cmdCopy"))
+                                            Pick(Cell(2, 2))
+                                            Assert.IsTrue(Item(f, "cmdPaste").Enabled)
+                                            Click(Item(f, "cmdPaste"))
+                                            Assert.AreEqual("Material.Key", Texts(Cell(2, 1)))
+                                            Assert.AreEqual("Material.Text,Material.Key", Texts(Cell(2, 2)))
+                                            ' the paste redraws the grid, which empties the clipboard
+                                            Assert.IsTrue(RDClipBoard.isEmpty)
+                                            Assert.IsFalse(Item(f, "cmdPaste").Enabled)
+                                        End Sub)
+    End Sub
+
+    <Test>
+    Public Sub CutFromTheContextMenuMovesWhereCopyKeeps()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            ContextClick(Cell(2, 3), "Cut")
+                                            Assert.IsTrue(RDClipBoard.IsCutMode)
+                                            ContextClick(Cell(2, 5), "Paste Contents")
+                                            Assert.AreEqual("", Texts(Cell(2, 3)))
+                                            Assert.AreEqual("Costs,Revenue", Texts(Cell(2, 5)))
+                                            ContextClick(Cell(2, 4), "Copy")
+                                            Assert.IsFalse(RDClipBoard.IsCutMode)
+                                            ContextClick(Cell(2, 3), "Paste")
+                                            Assert.AreEqual("Quantity", Texts(Cell(2, 4)))
+                                            Assert.AreEqual("Quantity", Texts(Cell(2, 3)))
+                                        End Sub)
+    End Sub
+
+    <Test>
+    Public Sub PastingAFieldWhereTheCellRefusesItChangesNothing()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Pick(Cell(2, 1))
+                                            Click(Item(f, "cmdCopy"))
+                                            Pick(Cell(1, 2))
+                                            Click(Item(f, "cmdPaste"))
+                                            StringAssert.Contains("Could not paste all fields", Log.Trace.Unit.SomethingToSay)
+                                            Assert.AreEqual("", Texts(Cell(1, 2)))
+                                        End Sub)
+    End Sub
+
+    <Test>
+    Public Sub ACellClickKeepsTheClipboardAndAGridRedrawEmptiesIt()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Pick(Cell(2, 1))
+                                            Click(Item(f, "cmdCopy"))
+                                            RDReportCommon.Report.IsModified = False
+                                            ' what a click on the cell's picture does
+                                            Cell(2, 2).RaiseEventCellSelected()
+                                            Settle(200)
+                                            Assert.IsFalse(RDClipBoard.isEmpty)
+                                            Assert.IsFalse(RDReportCommon.Report.IsModified)
+                                            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Grid, Nothing)
+                                            Assert.IsTrue(RDClipBoard.isEmpty)
+                                        End Sub)
+    End Sub
+#End Region
+
+#Region "K72 Undo"
+    <Test>
+    Public Sub UndoAndRedoAnInsertedText()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Assert.IsFalse(Item(f, "cmdUndo").Enabled)
+                                            Pick(Cell(1, 2))
+                                            Click(Item(f, "cmdInsertText"))
+                                            Assert.AreEqual(1, Cell(1, 2).GetChildCollection.Count)
+                                            Click(Item(f, "cmdUndo"))
+                                            Assert.AreEqual(0, Cell(1, 2).GetChildCollection.Count)
+                                            Assert.IsFalse(Item(f, "cmdUndo").Enabled)
+                                            Assert.IsTrue(Item(f, "cmdRedo").Enabled)
+                                            Click(Item(f, "cmdRedo"))
+                                            Assert.AreEqual(1, Cell(1, 2).GetChildCollection.Count)
+                                        End Sub)
+    End Sub
+
+    <Test>
+    Public Sub UndoWithAnEmptyStackDoesNothing()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            RDUndoFrameWork.UnDo()
+                                            RDUndoFrameWork.Redo()
+                                            Assert.AreEqual(0, RDUndoFrameWork.UndoList.Count + RDUndoFrameWork.RedoList.Count)
+                                            Assert.AreEqual("Material.Key", Texts(Cell(2, 1)))
+                                        End Sub)
+    End Sub
+
+    <Test>
+    Public Sub TheUndoListUndoesTheNewestStepsFirst()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Dim lRow As RDRow = RDReportCommon.cRDRow(Cell(2, 1).Parent)
+                                            Dim lHeight As Integer = lRow.Height
+                                            GridClick(2, 0)
+                                            Dim lBox As NumericUpDown = CType(Friendly(PropertyPanel(), "numHeight"), NumericUpDown)
+                                            lBox.Value = 40
+                                            lBox.Value = 50
+                                            Log.Trace.Unit.InputString = "2\below"
+                                            ContextClick(lRow, "Insert Rows")
+                                            Dim lRows As Integer = lRow.GetCorrespondingBlock.GetRows.Count
+                                            Assert.AreEqual(4, RDUndoFrameWork.UndoList.Count)
+                                            ' the drop-down of Undo lists the steps; releasing the mouse on the third undoes three
+                                            Raise(f, "DropDownUndoRedo_Selected", Item(f, "cmdUndo"), EventArgs.Empty)
+                                            Dim lList As ListBox = CType(Friendly(f, "ctlUndoListbox"), ListBox)
+                                            Assert.AreEqual(4, lList.Items.Count)
+                                            Dim lPoint As Point = lList.GetItemRectangle(2).Location + New Size(2, 2)
+                                            Raise(lList, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, lPoint.X, lPoint.Y, 0))
+                                            Assert.AreEqual(lRows - 2, lRow.GetCorrespondingBlock.GetRows.Count)
+                                            Assert.AreEqual(40, lRow.Height)
+                                            Click(Item(f, "cmdUndo"))
+                                            Assert.AreEqual(lHeight, lRow.Height)
+                                            Click(Item(f, "cmdRedo"))
+                                            Assert.AreEqual(40, lRow.Height)
+                                        End Sub)
+    End Sub
+#End Region
+
+#Region "V66-V70 Views, selection, properties, status bar, ruler"
+    ''' <summary>Opens the View menu (its check marks) and clicks an item of it.</summary>
+    Private Shared Sub ViewClick(ByVal iForm As RDfMain, ByVal iItem As String)
+        Raise(iForm, "mnuView_Popup", Nothing, EventArgs.Empty)
+        Click(Item(iForm, iItem))
+    End Sub
+
+    <Test>
+    Public Sub ViewItemsHideAndShowWindowsGroupLevelAndRuler()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Dim lCatalog As Control = CType(Friendly(Control, "trvwFieldCatalog"), Control)
+                                            Dim lDocking As DockingManager = CType(Friendly(Control, "DockingManager1"), DockingManager)
+                                            ViewClick(f, "cmdShowFieldCatalog")
+                                            Assert.IsFalse(lDocking.GetDockVisibility(lCatalog), "catalog")
+                                            ViewClick(f, "cmdShowRuler")
+                                            Assert.IsFalse(CType(Friendly(Control.MainDocument, "pnlHorizRuler"), Control).Visible, "ruler")
+                                            ViewClick(f, "cmdShowGroupLevel")
+                                            Assert.IsFalse(Control.MainDocument.MainPage.ShowGroupLevel, "group")
+                                            Raise(f, "mnuView_Popup", Nothing, EventArgs.Empty)
+                                            Assert.IsFalse(Item(f, "cmdShowFieldCatalog").Checked, "check")
+                                            ViewClick(f, "cmdShowFieldCatalog")
+                                            Assert.IsTrue(lDocking.GetDockVisibility(lCatalog))
+                                        End Sub)
+    End Sub
+
+    <Test>
+    Public Sub SelectingInTheTreeAndTheGroupLevelBarMovesGridPanelAndCommands()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Pick(Cell(2, 2))
+                                            Assert.AreSame(Cell(2, 2), Control.MainDocument.CurrentSelection.RDElement)
+                                            Assert.IsInstanceOf(Of RDPropertyCell)(PropertyPanel())
+                                            Assert.IsTrue(Item(f, "cmdCut").Enabled)
+                                            ' the group-level bar: the detail row's level column
+                                            Dim lBar As Syncfusion.Windows.Forms.Grid.GridControl = Nothing
+                                            For Each lControl As Control In Control.MainDocument.MainPage.Controls
+                                                If TypeOf lControl Is RDGridDyn Then lBar = CType(Friendly(lControl, "sgrdGrpLvlVis"), Syncfusion.Windows.Forms.Grid.GridControl)
+                                            Next
+                                            Raise(lBar, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, lBar.ColWidths(0) + 5, lBar.RowHeights(0) + lBar.RowHeights(1) + 3, 0))
+                                            Assert.IsInstanceOf(Of RDGroup)(Control.MainDocument.CurrentSelection.RDElement)
+                                            Assert.IsInstanceOf(Of RDPropertyGroup)(PropertyPanel())
+                                            Assert.IsFalse(Item(f, "cmdCut").Enabled)
+                                        End Sub)
+    End Sub
+
+    Private Shared Function PropertyPanel() As Control
+        Return CType(Friendly(Friendly(Control, "RdPropertyContainer"), "pPropertyControl"), Control)
+    End Function
+
+    ''' <summary>Presses the mouse on cell (iRow, iCol) of the first section's grid (0 = header).</summary>
+    Private Shared Sub GridClick(ByVal iRow As Integer, ByVal iCol As Integer)
+        Dim lGrid As Syncfusion.Windows.Forms.Grid.GridControl = Nothing
+        For Each lControl As Control In Control.MainDocument.MainPage.Controls
+            If TypeOf lControl Is RDGridDyn Then lGrid = CType(Friendly(lControl, "RdGrid1"), RDGrid).GridControl1
+        Next
+        Dim lHits As New List(Of Point)
+        For x As Integer = 0 To lGrid.Width Step 2
+            For y As Integer = 0 To lGrid.Height Step 2
+                Dim r, c As Integer
+                If lGrid.PointToRowCol(New Point(x, y), r, c) AndAlso r = iRow AndAlso c = iCol Then lHits.Add(New Point(x, y))
+            Next
+        Next
+        If lHits.Count > 0 Then
+            ' the middle of the cell, away from the borders that resize
+            Dim lPoint As New Point((lHits.Min(Function(p) p.X) + lHits.Max(Function(p) p.X)) \ 2, (lHits.Min(Function(p) p.Y) + lHits.Max(Function(p) p.Y)) \ 2)
+            Raise(lGrid, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, lPoint.X, lPoint.Y, 0))
+            Raise(lGrid, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, lPoint.X, lPoint.Y, 0))
+            Exit Sub
+        End If
+        Assert.Fail("no such cell")
+    End Sub
+
+    <Test>
+    Public Sub PropertyPanelsWriteRowColumnAndReport()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            GridClick(2, 0)
+                                            CType(Friendly(PropertyPanel(), "numHeight"), NumericUpDown).Value = 33
+                                            Assert.AreEqual(33, RDReportCommon.cRDRow(Cell(2, 1).Parent).Height)
+                                            GridClick(0, 2)
+                                            Assert.IsInstanceOf(Of RDPropertyColumn)(PropertyPanel())
+                                            CType(Friendly(PropertyPanel(), "numWidth"), NumericUpDown).Value = 150
+                                            Assert.AreEqual(150, Cell(1, 2).Width)
+                                            Click(Item(f, "cmdUndo"))
+                                            Assert.AreEqual(130, Cell(1, 2).Width)
+                                            Control.MainDocument.CurrentSelection = Nothing
+                                            Raise(Control, "UpdateProperties")
+                                            Dim lPanel As Control = CType(Friendly(Control, "RdPropertyContainer"), Control)
+                                            Dim lDescription As TextBox = CType(lPanel.Controls.Find("txtDescription", True)(0), TextBox)
+                                            lDescription.Text = "Sales Overview"
+                                            Raise(lDescription, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+                                            Assert.AreEqual("Sales Overview", RDReportCommon.Report.Description)
+                                        End Sub)
+    End Sub
+#End Region
+
+End Class
