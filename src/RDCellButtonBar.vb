@@ -632,6 +632,8 @@ Partial Public Class RDCellButtonBar
             Dim lNewComp As New RDCellComponent(pCell)
             lNewComp.CreateTextField()
             pCell.InsertField(lNewComp)
+            ' Events are suppressed, so this only hands on the undo command.
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.None, pCell, pCell.CreateComponentCommand(lNewComp, RDCommon.GetTextFromBW("252", "Text")))
             ActivateTextControl(lNewComp)
         Else
             ' The collection is 1-based. Every CustomText of type 0 is opened in turn, so the last

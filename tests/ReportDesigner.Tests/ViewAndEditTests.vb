@@ -297,6 +297,68 @@ Public Class ViewAndEditTests
                                             Assert.AreEqual("Sales Overview", RDReportCommon.Report.Description)
                                         End Sub)
     End Sub
+    <Test>
+    Public Sub StatusBarShowsSizeAndPositionInTheRulerUnit()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Pick(Cell(1, 2))
+                                            Dim lSize As Label = CType(Friendly(Friendly(f, "mStatusBarSize"), "lblText"), Label)
+                                            Dim lUnit As Label = CType(Friendly(Friendly(f, "mStatusBarUnit"), "lblText"), Label)
+                                            Assert.AreEqual("W: 130   H: 18", lSize.Text)
+                                            Assert.AreEqual("pixel", lUnit.Text)
+                                            ' the unit menu of the ruler
+                                            Dim lRuler As Control = CType(Friendly(Control.MainDocument, "ctlRulerHorizontal"), Control)
+                                            For Each lEntry As ToolStripItem In lRuler.ContextMenuStrip.Items
+                                                If lEntry.Text = "Centimeter" Then lEntry.PerformClick()
+                                            Next
+                                            Settle(200)
+                                            Assert.AreEqual(RDRulerControl.enumScaleMode.Centimeter, Control.MainDocument.RulerUnit)
+                                            Assert.AreEqual(RDRulerControl.enumScaleMode.Centimeter, CType(Friendly(Control.MainDocument, "ctlRulerVertical"), RDRulerControl.RulerControl).ScaleMode)
+                                            Assert.AreEqual("cm", lUnit.Text)
+                                            Assert.AreEqual("W: 3.44   H: 0.48", lSize.Text)
+                                            Raise(Control.MainDocument, "ctlRuler_HooverValueChanged", Nothing, Nothing)
+                                            StringAssert.StartsWith("X: ", CType(Friendly(Friendly(f, "mStatusBarPosition"), "lblText"), Label).Text)
+                                            ' the operation panel
+                                            Pick(Cell(2, 1).GetChildCollection.Item(1))
+                                            Click(Item(f, "cmdDelete"))
+                                            Assert.AreEqual("Element 'Material.Key' has been deleted.", CType(Friendly(f, "MainStatusBar"), dramevel.bi.et.common.BExSB.BExStatusBar).Panels(0).Text)
+                                        End Sub)
+    End Sub
+
+    <Test>
+    Public Sub KeysInACellAndShortcutsEditAndUndo()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Pick(Cell(1, 2))
+                                            ' F2 opens the field bar of the cell, Insert adds a text and opens it for typing
+                                            Cell(1, 2).RaiseEventKeyDown(Nothing, New KeyEventArgs(Keys.F2))
+                                            Cell(1, 2).RaiseEventKeyDown(Nothing, New KeyEventArgs(Keys.Insert))
+                                            Settle(200)
+                                            Dim lBar As RDCellButtonBar = FindBar(Control.MainDocument.MainPage)
+                                            Dim lText As TextBox = CType(Friendly(lBar, "pTextbox"), TextBox)
+                                            Assert.IsTrue(lText.Visible)
+                                            lText.Text = "Hi"
+                                            lBar.ProcessKeyDown(lText, New KeyEventArgs(Keys.Enter))
+                                            Settle(200)
+                                            Assert.AreEqual("Hi", Texts(Cell(1, 2)))
+                                            ' Ctrl+Z twice: the text, then the insert; Ctrl+Y brings the field back
+                                            Raise(f, "OnKeyDown", New KeyEventArgs(Keys.Control Or Keys.Z))
+                                            Assert.AreNotEqual("Hi", Texts(Cell(1, 2)))
+                                            Raise(f, "OnKeyDown", New KeyEventArgs(Keys.Control Or Keys.Z))
+                                            Assert.AreEqual("", Texts(Cell(1, 2)))
+                                            Raise(f, "OnKeyDown", New KeyEventArgs(Keys.Control Or Keys.Y))
+                                            Assert.AreEqual(1, Cell(1, 2).GetChildCollection.Count)
+                                        End Sub)
+    End Sub
+
+    Private Shared Function FindBar(ByVal iControl As Control) As RDCellButtonBar
+        If TypeOf iControl Is RDCellButtonBar Then Return CType(iControl, RDCellButtonBar)
+        For Each lChild As Control In iControl.Controls
+            Dim lFound As RDCellButtonBar = FindBar(lChild)
+            If lFound IsNot Nothing Then Return lFound
+        Next
+        Return Nothing
+    End Function
 #End Region
 
 End Class
