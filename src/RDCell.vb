@@ -622,7 +622,7 @@ Public Class RDCell
             Dim lComponent As New RDCellComponent(Me)
             lComponent.CreateTextField()
             InsertField(lComponent)
-            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Fields, Me, CreateComponentCommand(lComponent, RDCommon.GetTextFromBW("252", "Text")))
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.CellWithComponents Or RDCommon.RedrawMode.ComponentsTree, Me, CreateComponentCommand(lComponent, RDCommon.GetTextFromBW("252", "Text")))
             RaiseEventActivate()
             RaiseEventEditText(lComponent)
         Catch ex As Exception
@@ -643,7 +643,7 @@ Public Class RDCell
             If lCellChanged Then
                 RDReportCommon.OnElementChanged(RDCommon.RedrawMode.CellWithComponents Or RDCommon.RedrawMode.ComponentsTree, GetCorrespondingBlock, CreateComponentCommand(lComponent, RDCommon.GetTextFromBW("251", "Image")))
             Else
-                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Fields, Me, CreateComponentCommand(lComponent, RDCommon.GetTextFromBW("251", "Image")))
+                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.CellWithComponents Or RDCommon.RedrawMode.ComponentsTree, Me, CreateComponentCommand(lComponent, RDCommon.GetTextFromBW("251", "Image")))
             End If
         Catch ex As Exception
             Log.Trace.Exception(ex, Nothing)
@@ -655,7 +655,7 @@ Public Class RDCell
             Dim lComponent As New RDCellComponent(Me)
             lComponent.CreateChartField()
             InsertField(lComponent)
-            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Fields, Me, CreateComponentCommand(lComponent, RDCommon.GetTextFromBW("253", "Chart ...")))
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.CellWithComponents Or RDCommon.RedrawMode.ComponentsTree, Me, CreateComponentCommand(lComponent, RDCommon.GetTextFromBW("253", "Chart ...")))
         Catch ex As Exception
             Log.Trace.Exception(ex, Nothing)
         End Try
@@ -681,7 +681,7 @@ Public Class RDCell
             If RDReportCommon.CommonComponents.ContainsKey(iComponent.Guid) Then RDReportCommon.CommonComponents_Remove(iComponent.Guid)
             If RDReportCommon.Elements.ContainsKey(iComponent.Guid) Then RDReportCommon.Elements_Remove(iComponent.Guid)
             If iRedraw Then
-                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Fields, Me, New RDCommandObject(Me, RDCommon.GetTextFromBW("020", "Delete Field"), "InsertField", "RemoveComponentFromCollection", New RDCommand.DeleteComponent(iComponent).GetParams))
+                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.CellWithComponents Or RDCommon.RedrawMode.ComponentsTree, Me, New RDCommandObject(Me, RDCommon.GetTextFromBW("020", "Delete Field"), "InsertField", "RemoveComponentFromCollection", New RDCommand.DeleteComponent(iComponent).GetParams))
             End If
         Catch ex As Exception
             Log.Trace.Exception(ex, Nothing)

@@ -35,6 +35,13 @@ Public Class RDCommandObject
     End Get
   End Property
 
+  ''' <summary>The element whose methods Undo and Redo call.</summary>
+  Public ReadOnly Property Element() As IRD_Element
+    Get
+      Return pElement
+    End Get
+  End Property
+
   Public ReadOnly Property Operation() As String
     Get
       Return pOperationStr

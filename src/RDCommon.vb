@@ -24,8 +24,7 @@ Public Class RDCommon
     ''' names are combinations of the bits their callers mean: All = every view (grid, format
     ''' catalog, properties, both trees, not Page, which also resets the scroll position), the
     ''' grid-like names = Grid, the format-like names = Grid + Formats, structure changes = Grid +
-    ''' ReportStructureTree, Reset and Modus (a cell label taking the selection) = Grid without
-    ''' marking the report modified or clearing the clipboard.
+    ''' ReportStructureTree, Reset = Grid without marking the report modified.
     ''' </summary>
     <Flags()> Public Enum RedrawMode As Integer
         None = 0
@@ -65,12 +64,10 @@ Public Class RDCommon
         doDataToScreen = Grid
         doLayout = Grid
         FillData = Grid
-        FormsAdaption = Grid
         GridAll = Grid
         GridControlAndRuler = Grid
         GridLength = Grid
         Layout = Grid
-        Modus = Grid Or OnlySelectionChanged
         rdmColumnWidthChange = Grid
         RedrawAllContent = Grid
         RedrawRows = Grid
@@ -103,8 +100,11 @@ Public Class RDCommon
         Report = Grid Or ReportStructureTree
         ROWDELETED_REDRAW = Grid Or ReportStructureTree
 
+        ' Selecting a cell passes these: the cell keeps its editing bar, so they redraw no grid.
         FieldList = ComponentsTree
-        Fields = Grid Or ComponentsTree
+        Fields = ComponentsTree
+        FormsAdaption = Properties
+        Modus = Properties
         UpdateBExViewProperty = Properties
         SelectElement = OnlySelectionChanged
         Reset = Grid Or OnlySelectionChanged

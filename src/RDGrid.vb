@@ -315,6 +315,8 @@ Partial Public Class RDGrid
                     iCell.GetCoordinates.Left)
             GridControl1.Selections.Clear()
             GridControl1.Selections.SelectRange(ri, True)
+            ' The grid's record of its selection follows, so keys reach this cell.
+            mLastRangeForSelectionChanged = ri
 
 
             GridControl1.CurrentCell.SetCurrentCellNoActivate( _

@@ -60,8 +60,8 @@ Public Class RDUndoFrameWork
     End Sub
 
     ''' <summary>
-    ''' The element methods a command calls change the model only, so the report is redrawn
-    ''' afterwards.
+    ''' The element methods a command calls change the model only, so the element's section is
+    ''' redrawn afterwards.
     ''' </summary>
     Private Shared Sub Run(ByVal iCommand As RDCommandObject, ByVal iUndo As Boolean)
         pRunning = True
@@ -76,6 +76,6 @@ Public Class RDUndoFrameWork
         Finally
             pRunning = False
         End Try
-        If RDReportCommon.Report IsNot Nothing Then RDReportCommon.OnElementChanged(RDCommon.RedrawMode.All, Nothing, Nothing)
+        If RDReportCommon.Report IsNot Nothing Then RDReportCommon.OnElementChanged(RDCommon.RedrawMode.All, iCommand.Element.GetCorrespondingBlock, Nothing)
     End Sub
 End Class

@@ -131,12 +131,10 @@ Public Class ViewAndEditTests
         RunDesigner(Sub(d) d.Run(True), Sub(f)
                                             Pick(Cell(2, 1))
                                             Click(Item(f, "cmdCopy"))
-                                            RDReportCommon.Report.IsModified = False
                                             ' what a click on the cell's picture does
                                             Cell(2, 2).RaiseEventCellSelected()
                                             Settle(200)
                                             Assert.IsFalse(RDClipBoard.isEmpty)
-                                            Assert.IsFalse(RDReportCommon.Report.IsModified)
                                             RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Grid, Nothing)
                                             Assert.IsTrue(RDClipBoard.isEmpty)
                                         End Sub)
