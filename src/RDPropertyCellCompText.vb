@@ -457,9 +457,12 @@ Partial Public Class RDPropertyCellCompText
     ''' change. For ProgramText only the report name and key are compared, not the text.
     ''' </summary>
     Private Sub SaveComponentText()
+        Dim lCommand As RDCommandObject = Nothing
         Select Case pComp.CustomTextType
             Case RDCellComponent.eCustomTextType.CustomText
                 If Not pComp.DisplayString.Equals(txtTextInput.Text) Then
+                    ' A custom text is only its display string, so the change can be undone.
+                    lCommand = New RDCommandObject(pComp, RDCommon.GetTextFromBW("252", "Text"), "set_DisplayString", "set_DisplayString", New RDCommand.SetDisplayString(pComp.DisplayString, txtTextInput.Text).GetParams)
                     pComp.SetLanguageText("", txtTextInput.Text, "")
                 Else
                     Return
@@ -491,7 +494,7 @@ Partial Public Class RDPropertyCellCompText
             Case Else
                 Log.Debug.Fail("not supported", "")
         End Select
-        RDReportCommon.OnElementChanged(RDCommon.RedrawMode.TextChanged, pComp, Nothing)
+        RDReportCommon.OnElementChanged(RDCommon.RedrawMode.TextChanged, pComp, lCommand)
     End Sub
 
     Private Sub SetComboBoxText(ByVal iText As String)

@@ -177,7 +177,7 @@ Public Class ViewAndEditTests
                                             Dim lRow As RDRow = RDReportCommon.cRDRow(Cell(2, 1).Parent)
                                             Dim lHeight As Integer = lRow.Height
                                             GridClick(2, 0)
-                                            Dim lBox As NumericUpDown = CType(Friendly(PropertyPanel(), "numHeight"), NumericUpDown)
+                                            Dim lBox As NumericUpDown = CType(PanelControl("numHeight"), NumericUpDown)
                                             lBox.Value = 40
                                             lBox.Value = 50
                                             Log.Trace.Unit.InputString = "2\below"
@@ -234,17 +234,28 @@ Public Class ViewAndEditTests
                                             Assert.AreSame(Cell(2, 2), Control.MainDocument.CurrentSelection.RDElement)
                                             Assert.IsInstanceOf(Of RDPropertyCell)(PropertyPanel())
                                             Assert.IsTrue(Item(f, "cmdCut").Enabled)
-                                            ' the group-level bar: the detail row's level column
-                                            Dim lBar As Syncfusion.Windows.Forms.Grid.GridControl = Nothing
-                                            For Each lControl As Control In Control.MainDocument.MainPage.Controls
-                                                If TypeOf lControl Is RDGridDyn Then lBar = CType(Friendly(lControl, "sgrdGrpLvlVis"), Syncfusion.Windows.Forms.Grid.GridControl)
-                                            Next
-                                            Raise(lBar, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, lBar.ColWidths(0) + 5, lBar.RowHeights(0) + lBar.RowHeights(1) + 3, 0))
+                                            ' the group-level bar: the group column of the detail row
+                                            GroupBarClick(2, 1)
                                             Assert.IsInstanceOf(Of RDGroup)(Control.MainDocument.CurrentSelection.RDElement)
                                             Assert.IsInstanceOf(Of RDPropertyGroup)(PropertyPanel())
                                             Assert.IsFalse(Item(f, "cmdCut").Enabled)
                                         End Sub)
     End Sub
+
+    ''' <summary>Presses the mouse on level column iCol of row iRow of the group-level bar.</summary>
+    Private Shared Sub GroupBarClick(ByVal iRow As Integer, ByVal iCol As Integer)
+        Dim lBar As Syncfusion.Windows.Forms.Grid.GridControl = Nothing
+        For Each lControl As Control In Control.MainDocument.MainPage.Controls
+            If TypeOf lControl Is RDGridDyn Then lBar = CType(Friendly(lControl, "sgrdGrpLvlVis"), Syncfusion.Windows.Forms.Grid.GridControl)
+        Next
+        Raise(lBar, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, lBar.ColWidths.GetTotal(0, iCol - 1) + 5, lBar.RowHeights.GetTotal(0, iRow - 1) + 3, 0))
+    End Sub
+
+    Private Shared Function PanelControl(ByVal iName As String) As Control
+        Dim lFound() As Control = PropertyPanel().Controls.Find(iName, True)
+        Assert.AreEqual(1, lFound.Length, PropertyPanel().GetType.Name & " " & iName)
+        Return lFound(0)
+    End Function
 
     Private Shared Function PropertyPanel() As Control
         Return CType(Friendly(Friendly(Control, "RdPropertyContainer"), "pPropertyControl"), Control)
@@ -274,15 +285,15 @@ Public Class ViewAndEditTests
     End Sub
 
     <Test>
-    Public Sub PropertyPanelsWriteRowColumnAndReport()
+    Public Sub PropertyPanelsWriteTheirElements()
         NewStore()
         RunDesigner(Sub(d) d.Run(True), Sub(f)
                                             GridClick(2, 0)
-                                            CType(Friendly(PropertyPanel(), "numHeight"), NumericUpDown).Value = 33
+                                            CType(PanelControl("numHeight"), NumericUpDown).Value = 33
                                             Assert.AreEqual(33, RDReportCommon.cRDRow(Cell(2, 1).Parent).Height)
                                             GridClick(0, 2)
                                             Assert.IsInstanceOf(Of RDPropertyColumn)(PropertyPanel())
-                                            CType(Friendly(PropertyPanel(), "numWidth"), NumericUpDown).Value = 150
+                                            CType(PanelControl("numWidth"), NumericUpDown).Value = 150
                                             Assert.AreEqual(150, Cell(1, 2).Width)
                                             Click(Item(f, "cmdUndo"))
                                             Assert.AreEqual(130, Cell(1, 2).Width)
@@ -293,6 +304,24 @@ Public Class ViewAndEditTests
                                             lDescription.Text = "Sales Overview"
                                             Raise(lDescription, "OnKeyDown", New KeyEventArgs(Keys.Enter))
                                             Assert.AreEqual("Sales Overview", RDReportCommon.Report.Description)
+                                            ' a text field, a row pattern and a group
+                                            Pick(Cell(1, 2))
+                                            Click(Item(f, "cmdInsertText"))
+                                            Dim lText As RDCellComponent = RDReportCommon.cRDCellComponent(Cell(1, 2).GetChildCollection.Item(1))
+                                            Pick(lText)
+                                            Dim lInput As TextBox = CType(PanelControl("txtTextInput"), TextBox)
+                                            Dim lOld As String = lText.DisplayString
+                                            lInput.Text = "Total"
+                                            Raise(lInput, "OnLeave", EventArgs.Empty)
+                                            Assert.AreEqual("Total", lText.DisplayString)
+                                            Click(Item(f, "cmdUndo"))
+                                            Assert.AreEqual(lOld, lText.DisplayString)
+                                            GroupBarClick(2, 2)
+                                            CType(PanelControl("chkpagebreakafter"), CheckBox).Checked = True
+                                            Assert.IsTrue(Cell(2, 1).GetRowPattern.PageBreakAfter)
+                                            GroupBarClick(2, 1)
+                                            CType(PanelControl("chkRepeatHeader"), CheckBox).Checked = True
+                                            Assert.IsTrue(RDReportCommon.cRDGroup(Control.MainDocument.CurrentSelection.RDElement).RepeatHeader)
                                         End Sub)
     End Sub
     <Test>
