@@ -646,19 +646,21 @@ Public Class RDReportCommon
             Exit Sub
         End If
 
-        'this is a high frequency event, therefor don't remove the handler in Dispose 
-        'but use default access to it ()
-        RaiseEvent ElementChanged(iRedrawNeccessary, iElement, iCommand)
-
         ' RedrawMode is tested as bit flags. None and anything carrying OnlySelectionChanged leave
         ' the report unmodified and the clipboard intact. A Grid redraw resets the clipboard
-        ' unless PasteEventDoNotClearClipboard is also set.
+        ' unless PasteEventDoNotClearClipboard is also set; this happens before the views and
+        ' commands are updated, so Paste shows the emptied clipboard.
         If (iRedrawNeccessary <> RDCommon.RedrawMode.None) AndAlso Not ((iRedrawNeccessary And RDCommon.RedrawMode.OnlySelectionChanged) = RDCommon.RedrawMode.OnlySelectionChanged) Then
             If (iRedrawNeccessary And RDCommon.RedrawMode.Grid) = RDCommon.RedrawMode.Grid And Not ((iRedrawNeccessary And RDCommon.RedrawMode.PasteEventDoNotClearClipboard) = RDCommon.RedrawMode.PasteEventDoNotClearClipboard) Then 'Allow CrossCopy #1308340
                 RDClipBoard.Reset()
             End If
             Report.IsModified = True
         End If
+
+        'this is a high frequency event, therefor don't remove the handler in Dispose 
+        'but use default access to it ()
+        RaiseEvent ElementChanged(iRedrawNeccessary, iElement, iCommand)
+
         mSecurityCounterForEvents = mSecurityCounterForEvents - 1
     End Sub
 
@@ -753,6 +755,8 @@ Public Class RDReportCommon
         pVersion = 0
         'must reset the catalog cache! if not, RD does not work correctly w/o restart
         RDControl.pCatalogCellCache = New Hashtable
+        ' The commands of the previous report cannot be undone in the next one.
+        RDUndoFrameWork.Clear()
 
     End Sub
 
