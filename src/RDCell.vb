@@ -622,7 +622,7 @@ Public Class RDCell
             Dim lComponent As New RDCellComponent(Me)
             lComponent.CreateTextField()
             InsertField(lComponent)
-            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Fields, Me, Nothing)
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.CellWithComponents Or RDCommon.RedrawMode.ComponentsTree, Me, Nothing)
             RaiseEventActivate()
             RaiseEventEditText(lComponent)
         Catch ex As Exception
@@ -643,7 +643,7 @@ Public Class RDCell
             If lCellChanged Then
                 RDReportCommon.OnElementChanged(RDCommon.RedrawMode.CellWithComponents Or RDCommon.RedrawMode.ComponentsTree, GetCorrespondingBlock, Nothing)
             Else
-                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Fields, Me, Nothing)
+                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.CellWithComponents Or RDCommon.RedrawMode.ComponentsTree, Me, Nothing)
             End If
         Catch ex As Exception
             Log.Trace.Exception(ex, Nothing)
@@ -655,7 +655,7 @@ Public Class RDCell
             Dim lComponent As New RDCellComponent(Me)
             lComponent.CreateChartField()
             InsertField(lComponent)
-            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Fields, Me, Nothing)
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.CellWithComponents Or RDCommon.RedrawMode.ComponentsTree, Me, Nothing)
         Catch ex As Exception
             Log.Trace.Exception(ex, Nothing)
         End Try
@@ -673,7 +673,7 @@ Public Class RDCell
             If RDReportCommon.CommonComponents.ContainsKey(iComponent.Guid) Then RDReportCommon.CommonComponents_Remove(iComponent.Guid)
             If RDReportCommon.Elements.ContainsKey(iComponent.Guid) Then RDReportCommon.Elements_Remove(iComponent.Guid)
             If iRedraw Then
-                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Fields, Me, Nothing)
+                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.CellWithComponents Or RDCommon.RedrawMode.ComponentsTree, Me, Nothing)
             End If
         Catch ex As Exception
             Log.Trace.Exception(ex, Nothing)

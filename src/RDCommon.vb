@@ -64,12 +64,10 @@ Public Class RDCommon
         doDataToScreen = Grid
         doLayout = Grid
         FillData = Grid
-        FormsAdaption = Grid
         GridAll = Grid
         GridControlAndRuler = Grid
         GridLength = Grid
         Layout = Grid
-        Modus = Grid
         rdmColumnWidthChange = Grid
         RedrawAllContent = Grid
         RedrawRows = Grid
@@ -102,8 +100,11 @@ Public Class RDCommon
         Report = Grid Or ReportStructureTree
         ROWDELETED_REDRAW = Grid Or ReportStructureTree
 
+        ' Selecting a cell passes these: the cell keeps its editing bar, so they redraw no grid.
         FieldList = ComponentsTree
-        Fields = Grid Or ComponentsTree
+        Fields = ComponentsTree
+        FormsAdaption = Properties
+        Modus = Properties
         UpdateBExViewProperty = Properties
         SelectElement = OnlySelectionChanged
         Reset = Grid Or OnlySelectionChanged

@@ -145,11 +145,12 @@ Partial Public Class RDfChartDialog : Inherits System.Windows.Forms.Form
     End Property
 
     ''' <summary>
-    ''' Fires on every close. Finish and Cancel set mDeliberateClosing and skip the prompt.
+    ''' Fires on every close. Finish and Cancel skip the prompt: they set mDeliberateClosing, and
+    ''' their DialogResult, which on Mono closes the dialog before their Click handlers run.
     ''' Otherwise Yes saves, No closes without saving, and Cancel keeps the dialog open.
     ''' </summary>
     Private Sub PubChartFormN_Closing(ByVal eventSender As System.Object, ByVal eventArgs As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
-        If Not mDeliberateClosing Then
+        If Not mDeliberateClosing AndAlso Me.DialogResult = DialogResult.None Then
             ' Make sure every other case than the explicit cancel or OK button
             ' press will also save all data and leave the dialog.
             Dim lQuestionText As String = Communication.BExTextPool.R3Text("ID_DLG_PUB_FQUESTSAVEITEM_LABEL2", "Do you want to save changes?")

@@ -1,0 +1,260 @@
+Imports System.Reflection
+Imports System.Xml
+Imports dramevel.bi.et.common.appl
+Imports dramevel.bi.et.Communication
+
+''' <summary>Jobs C48-C55: the content of cells (texts, images, charts, fields, drag and drop).</summary>
+<TestFixture>
+Public Class CellContentTests
+
+#Region "Helpers"
+    ''' <summary>The cell of the first block at grid row and column.</summary>
+    Private Shared Function CellAt(ByVal iRow As Integer, ByVal iCol As Integer) As RDCell
+        Dim lBlock As RDBlock = Nothing
+        For Each lBlock In RDReportCommon.Report.Blocks.Values
+            Exit For
+        Next
+        Return CType(CType(lBlock.GetRows(iRow), RDRow).getCells(iCol), RDCell)
+    End Function
+
+    Private Shared Function Comp(ByVal iCell As RDCell, Optional ByVal iPos As Integer = 1) As RDCellComponent
+        Return CType(iCell.Components(iPos), RDCellComponent)
+    End Function
+
+    Private Shared Function Find(Of T As Control)(ByVal iParent As Control, ByVal iMatch As Func(Of T, Boolean)) As T
+        For Each lChild As Control In iParent.Controls
+            Dim lHit As T = TryCast(lChild, T)
+            If lHit IsNot Nothing AndAlso iMatch(lHit) Then Return lHit
+            lHit = Find(Of T)(lChild, iMatch)
+            If lHit IsNot Nothing Then Return lHit
+        Next
+        Return Nothing
+    End Function
+
+    Private Shared Function GridOf(ByVal f As RDfMain, ByVal iCell As RDCell) As RDGrid
+        Return Find(Of RDGrid)(f, Function(g) g.Block Is iCell.GetCorrespondingBlock)
+    End Function
+
+    ''' <summary>The editing bar the cell's label shows once the cell is activated.</summary>
+    Private Shared Function BarOf(ByVal f As RDfMain, ByVal iCell As RDCell) As RDCellButtonBar
+        Return Find(Of RDCellButtonBar)(f, Function(b) b.Tag Is iCell)
+    End Function
+
+    ''' <summary>Raises a protected On... event method of a control, as Windows Forms does.</summary>
+    Private Shared Sub Raise(ByVal iControl As Control, ByVal iMethod As String, ByVal iArgs As EventArgs)
+        GetType(Control).GetMethod(iMethod, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(iControl, New Object() {iArgs})
+    End Sub
+
+    ''' <summary>A point of the grid (client coordinates) inside the cell.</summary>
+    Private Shared Function CellPoint(ByVal iGrid As RDGrid, ByVal iCell As RDCell) As Point
+        Dim r, c As Integer
+        For y As Integer = 0 To iGrid.GridControl1.Height Step 2
+            For x As Integer = 0 To iGrid.GridControl1.Width Step 4
+                If iGrid.GridControl1.PointToRowCol(New Point(x, y), r, c) AndAlso r = iCell.GetCoordinates.Top AndAlso c = iCell.GetCoordinates.Left Then Return New Point(x + 4, y + 2)
+            Next
+        Next
+        Throw New Exception("cell not in the grid")
+    End Function
+
+    ''' <summary>Selects the cell as a click on it does.</summary>
+    Private Shared Sub SelectCell(ByVal f As RDfMain, ByVal iCell As RDCell)
+        f.RDControl.MainDocument.MainPage.SelectElement(iCell)
+        Settle(200)
+    End Sub
+
+    ''' <summary>A key pressed on the grid with the cell selected.</summary>
+    Private Shared Sub KeyOnGrid(ByVal f As RDfMain, ByVal iCell As RDCell, ByVal iKey As Keys)
+        Raise(GridOf(f, iCell).GridControl1, "OnKeyDown", New KeyEventArgs(iKey))
+        Settle(200)
+    End Sub
+
+    ''' <summary>Types a text into the cell's open text box and presses Enter.</summary>
+    Private Shared Sub TypeInCell(ByVal f As RDfMain, ByVal iCell As RDCell, ByVal iText As String)
+        Dim lBar As RDCellButtonBar = BarOf(f, iCell)
+        Assert.IsTrue(lBar.pTextbox.Visible, "the cell's text box is open")
+        lBar.pTextbox.Text = iText
+        Raise(lBar.pTextbox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+        Settle(200)
+    End Sub
+
+    ''' <summary>Clicks a field of a cell: its property panel shows.</summary>
+    Private Shared Function ClickField(Of T As Control)(ByVal f As RDfMain, ByVal iComponent As RDCellComponent) As T
+        RDGridGlobals.RaiseEventComponentClicked(iComponent)
+        Settle(200)
+        Return CType(f.RDControl.RdPropertyContainer.Controls(0), T)
+    End Function
+
+    Private Shared Sub PressEnter(ByVal iBox As Control)
+        Raise(iBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+        Settle(200)
+    End Sub
+    ''' <summary>
+    ''' Answers the next stand-in dialogs: picks the list row whose first column is iPick and
+    ''' presses OK. In unit-test mode the designer skips the MIME browser, so the mode is off
+    ''' while iAction runs.
+    ''' </summary>
+    Private Shared Sub WithStandInDialog(ByVal iPick As String, ByVal iAction As Action)
+        Dim lHandler As EventHandler = Sub(s, e)
+                                           Dim lForm As Form = CType(s, Form)
+                                           Dim lList As ListView = CType(lForm.Controls.Find("lvItems", True)(0), ListView)
+                                           For Each lItem As ListViewItem In lList.Items
+                                               lItem.Selected = (lItem.Text = iPick)
+                                           Next
+                                           CType(lForm.Controls.Find("btnOK", True)(0), Button).PerformClick()
+                                       End Sub
+        AddHandler StandInDialogs.DialogShown, lHandler
+        Log.Trace.UnitTestsMode = False
+        Try
+            iAction()
+        Finally
+            Log.Trace.UnitTestsMode = True
+            RemoveHandler StandInDialogs.DialogShown, lHandler
+        End Try
+        Settle(200)
+    End Sub
+#End Region
+
+    <Test>
+    Public Sub InsertAndEditTextsInCells()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            ' Insert > Text opens the new text in the cell
+                                            Dim lHeader As RDCell = CellAt(1, 2)
+                                            SelectCell(f, lHeader)
+                                            Click(f.cmdInsertText)
+                                            TypeInCell(f, lHeader, "Sales 2026")
+                                            Assert.AreEqual("Sales 2026", lHeader.DisplayString)
+                                            ' a double click on an empty cell does the same
+                                            Dim lResult As RDCell = CellAt(3, 2)
+                                            SelectCell(f, lResult)
+                                            Dim lGrid As RDGrid = GridOf(f, lResult)
+                                            Dim lAt As Point = CellPoint(lGrid, lResult)
+                                            Raise(lGrid.GridControl1, "OnMouseDoubleClick", New MouseEventArgs(MouseButtons.Left, 2, lAt.X, lAt.Y, 0))
+                                            TypeInCell(f, lResult, "Total")
+                                            Assert.AreEqual("Total", lResult.DisplayString)
+                                            ' F2 opens the cell, Insert edits its text again
+                                            SelectCell(f, lHeader)
+                                            KeyOnGrid(f, lHeader, Keys.F2)
+                                            KeyOnGrid(f, lHeader, Keys.Insert)
+                                            TypeInCell(f, lHeader, "Sales 2027")
+                                            Assert.AreEqual(1, lHeader.Components.Count)
+                                            Assert.AreEqual("Sales 2027", Comp(lHeader).DisplayString)
+                                            ' the text property panel
+                                            Dim lPanel As RDPropertyCellCompText = ClickField(Of RDPropertyCellCompText)(f, Comp(lResult))
+                                            Assert.AreEqual("Total", lPanel.txtTextInput.Text)
+                                            lPanel.txtTextInput.Text = "Grand Total"
+                                            PressEnter(lPanel.txtTextInput)
+                                            Assert.AreEqual("Grand Total", lResult.DisplayString)
+                                        End Sub)
+    End Sub
+
+    <Test>
+    Public Sub InsertImagesFromTheMimeRepository()
+        NewStore(True)
+        RunDesigner(Sub(d) d.Run("KM_ENTERPRISEREPORTING", "RDSALES"), Sub(f)
+                                                                  Dim lLogo As RDCell = CellAt(1, 2)
+                                                                  SelectCell(f, lLogo)
+                                                                  WithStandInDialog("/Customer/Images/logo_blue.gif", Sub() Click(f.cmdInsertGrafic))
+                                                                  Dim lImage As RDCellComponent = Comp(lLogo)
+                                                                  Assert.AreEqual("bwmimerep:///Customer/Images/logo_blue.gif", lImage.Link)
+                                                                  Assert.AreEqual("logo_blue", lImage.DisplayString)
+                                                                  Assert.AreEqual(New Size(24, 16), lImage.Image.Size)
+                                                                  Assert.AreEqual(RDCellComponent.eImageType.gif, lImage.ImageType)
+                                                                  ' a second image, then changed through the property panel's "..."
+                                                                  Dim lBanner As RDCell = CellAt(3, 2)
+                                                                  SelectCell(f, lBanner)
+                                                                  WithStandInDialog("/Customer/Images/banner_red.gif", Sub() Click(f.cmdInsertGrafic))
+                                                                  Assert.AreEqual(48, Comp(lBanner).ImageWidth)
+                                                                  Dim lPanel As RDPropertyCellComp = ClickField(Of RDPropertyCellComp)(f, lImage)
+                                                                  WithStandInDialog("/Customer/Images/banner_red.gif", Sub() lPanel.btnMimeSelect.PerformClick())
+                                                                  Assert.AreEqual("bwmimerep:///Customer/Images/banner_red.gif", lPanel.txtText.Text)
+                                                                  Assert.AreEqual(12, lImage.ImageHeight)
+                                                              End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Runs iAction with the chart dialog shown as to a user (not in unit-test mode); iUser acts
+    ''' on the dialog once it shows.
+    ''' </summary>
+    Private Shared Sub WithChartDialog(ByVal iUser As Action(Of RDfChartDialog), ByVal iAction As Action)
+        Dim lTimer As New System.Windows.Forms.Timer With {.Interval = 100}
+        AddHandler lTimer.Tick, Sub()
+                                    For Each lForm As Form In System.Windows.Forms.Application.OpenForms
+                                        If TypeOf lForm Is RDfChartDialog AndAlso lForm.Visible Then
+                                            lTimer.Stop()
+                                            iUser(CType(lForm, RDfChartDialog))
+                                            Exit For
+                                        End If
+                                    Next
+                                End Sub
+        lTimer.Start()
+        Log.Trace.UnitTestsMode = False
+        Try
+            iAction()
+        Finally
+            Log.Trace.UnitTestsMode = True
+            lTimer.Dispose()
+        End Try
+        Settle(200)
+    End Sub
+
+    <Test>
+    Public Sub InsertAndEditCharts()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Dim lCell As RDCell = CellAt(1, 2)
+                                            SelectCell(f, lCell)
+                                            Click(f.cmdInsertChart)
+                                            Dim lChart As RDCellComponent = Comp(lCell)
+                                            Assert.AreEqual(RDCellComponent.eComponentType.BWChart, lChart.Type)
+                                            ' a double click on the chart's field opens the chart dialog: to wizard page 3 and
+                                            ' back to 2, a pie chart, Finish
+                                            Dim lPages As New List(Of Boolean)
+                                            SelectCell(f, lCell)
+                                            KeyOnGrid(f, lCell, Keys.F2)
+                                            Dim lField As Button = Find(Of Button)(BarOf(f, lCell), Function(b) b.Tag Is lChart)
+                                            WithChartDialog(Sub(dlg)
+                                                                dlg.cmdNext.PerformClick()
+                                                                dlg.cmdNext.PerformClick()
+                                                                dlg.cmdNext.PerformClick()
+                                                                dlg.cmdBack.PerformClick()
+                                                                lPages.Add(dlg.cmdBack.Enabled)
+                                                                CType(dlg.ocxChartControl.Controls(0), ComboBox).SelectedItem = "Pie"
+                                                                dlg.cmdFinish.PerformClick()
+                                                            End Sub, Sub() Raise(lField, "OnDoubleClick", EventArgs.Empty))
+                                            Assert.AreEqual({True}, lPages.ToArray, "Back is enabled on page 2")
+                                            Dim lXml As New XmlDocument
+                                            lXml.LoadXml(lChart.ChartXML)
+                                            Assert.AreEqual("Pie", lXml.SelectSingleNode("//GlobalSettings/@ChartType").Value)
+                                            ' a second chart, sized and edited through its property panel: the customizing goes
+                                            ' in and comes back out
+                                            Dim lSecond As RDCell = CellAt(3, 2)
+                                            SelectCell(f, lSecond)
+                                            Click(f.cmdInsertChart)
+                                            Comp(lSecond).ChartXML = lChart.ChartXML
+                                            Dim lPanel As RDPropertyChartComp = ClickField(Of RDPropertyChartComp)(f, Comp(lSecond))
+                                            lPanel.nmcWidth.Value = 150
+                                            Assert.AreEqual(New Size(150, 150), New Size(Comp(lSecond).ImageWidth, Comp(lSecond).ImageHeight))
+                                            lPanel.btnChart.PerformClick()
+                                            lXml.LoadXml(Comp(lSecond).ChartXML)
+                                            Assert.AreEqual("Pie", lXml.SelectSingleNode("//GlobalSettings/@ChartType").Value)
+                                            Assert.AreEqual("Tradeshow", lXml.SelectSingleNode("//GlobalSettings/@ColorPalette").Value)
+                                        End Sub)
+    End Sub
+
+    <Test>
+    Public Sub ZDump()
+        NewStore(True)
+        RunDesigner(Sub(d) d.Run("KM_ENTERPRISEREPORTING", "RDSALES"), Sub(f)
+            For Each lBlock As RDBlock In RDReportCommon.Report.Blocks.Values
+                For Each lRow As RDRow In lBlock.GetRows.Values
+                    Dim l As String = lRow.GetCoordinates.Top & ": "
+                    For Each lCell As RDCell In lRow.getCells.Values
+                        l &= lCell.GetCoordinates.Left & "=" & lCell.DisplayString & "(" & lCell.Components.Count & ") | "
+                    Next
+                    Console.WriteLine(l)
+                Next
+            Next
+        End Sub)
+    End Sub
+End Class
