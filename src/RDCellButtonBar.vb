@@ -297,10 +297,10 @@ Partial Public Class RDCellButtonBar
         If _mouseDown Then
             _mouseDown = False
             ' The flag is cleared before the drag starts. DoDragDrop blocks until the drop ends,
-            ' and further MouseMove events must not start a second drag. DragSource is set only
-            ' after DoDragDrop returns.
-            Me.DoDragDrop(CastField(sender).Tag, DragDropEffects.Copy Or DragDropEffects.Move)
+            ' and further MouseMove events must not start a second drag. DragSource is set before
+            ' the drag, as a catalogue drag that ended without a drop leaves its own source.
             RDReportCommon.DragSource = RDReportCommon.eDragSource.Grid
+            Me.DoDragDrop(CastField(sender).Tag, DragDropEffects.Copy Or DragDropEffects.Move)
         End If
     End Sub
 

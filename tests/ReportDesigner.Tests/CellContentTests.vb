@@ -112,6 +112,55 @@ Public Class CellContentTests
         End Try
         Settle(200)
     End Sub
+    ''' <summary>The catalogue field (a node's tag) with this text and level.</summary>
+    Private Shared Function CatalogField(ByVal f As RDfMain, ByVal iText As String, ByVal iLevel As Integer) As RDCellComponent
+        Dim lFound As RDCellComponent = Nothing
+        Dim lWalk As Action(Of Syncfusion.Windows.Forms.Tools.TreeNodeAdv) = Nothing
+        lWalk = Sub(n)
+                    Dim lField As RDCellComponent = TryCast(n.Tag, RDCellComponent)
+                    If lFound Is Nothing AndAlso lField IsNot Nothing AndAlso n.Text = iText AndAlso lField.Level = iLevel Then lFound = lField
+                    For Each lChild As Syncfusion.Windows.Forms.Tools.TreeNodeAdv In n.Nodes
+                        lWalk(lChild)
+                    Next
+                End Sub
+        For Each lNode As Syncfusion.Windows.Forms.Tools.TreeNodeAdv In f.RDControl.trvwFieldCatalog.Nodes
+            lWalk(lNode)
+        Next
+        Return lFound
+    End Function
+
+    ''' <summary>
+    ''' Drags iData over the target cell and drops it there, as Windows Forms raises the grid's
+    ''' events during DoDragDrop (the drop carries the effect of the last DragOver). KeyState 1 is
+    ''' the left button, plus 4 for Shift and 8 for Ctrl. Returns the effect shown.
+    ''' </summary>
+    Private Shared Function DragTo(ByVal f As RDfMain, ByVal iData As Object, ByVal iTarget As RDCell, Optional ByVal iKeyState As Integer = 1) As DragDropEffects
+        Dim lGrid As RDGrid = GridOf(f, iTarget)
+        ' the pointer enters the grid over its first cell and moves on to the target
+        Dim lAt As Point = lGrid.GridControl1.PointToScreen(CellPoint(lGrid, CType(CType(lGrid.Rows(1), RDRow).getCells(1), RDCell)))
+        Dim lArgs As New DragEventArgs(New DataObject(iData), iKeyState, lAt.X, lAt.Y, DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link, DragDropEffects.None)
+        Raise(lGrid.GridControl1, "OnDragEnter", lArgs)
+        Raise(lGrid.GridControl1, "OnDragOver", lArgs)
+        lAt = lGrid.GridControl1.PointToScreen(CellPoint(lGrid, iTarget))
+        lArgs = New DragEventArgs(lArgs.Data, iKeyState, lAt.X, lAt.Y, lArgs.AllowedEffect, lArgs.Effect)
+        Raise(lGrid.GridControl1, "OnDragOver", lArgs)
+        If lArgs.Effect <> DragDropEffects.None Then Raise(lGrid.GridControl1, "OnDragDrop", lArgs)
+        Settle(200)
+        Return lArgs.Effect
+    End Function
+
+    ''' <summary>A drag from the field catalogue, as its ItemDrag handler starts it.</summary>
+    Private Shared Function DragFromCatalog(ByVal f As RDfMain, ByVal iField As RDCellComponent, ByVal iTarget As RDCell) As DragDropEffects
+        RDReportCommon.DragObject = iField
+        RDReportCommon.DragSource = RDReportCommon.eDragSource.FieldTree
+        Return DragTo(f, iField, iTarget)
+    End Function
+
+    ''' <summary>A drag of a field in a cell, as its button's MouseMove starts it.</summary>
+    Private Shared Function DragField(ByVal f As RDfMain, ByVal iField As RDCellComponent, ByVal iTarget As RDCell, Optional ByVal iKeyState As Integer = 1) As DragDropEffects
+        RDReportCommon.DragSource = RDReportCommon.eDragSource.Grid
+        Return DragTo(f, iField, iTarget, iKeyState)
+    End Function
 #End Region
 
     <Test>
@@ -243,16 +292,64 @@ Public Class CellContentTests
     End Sub
 
     <Test>
+    Public Sub DragFieldsFromTheCatalogue()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Dim lHeader As RDCell = CellAt(1, 2)
+                                            Dim lRevenue As RDCellComponent = CatalogField(f, "Revenue", 0)
+                                            Assert.AreNotEqual(DragDropEffects.None, DragFromCatalog(f, lRevenue, lHeader))
+                                            Assert.AreEqual("Revenue", lHeader.DisplayString)
+                                            Assert.AreNotSame(lRevenue, Comp(lHeader), "the catalogue keeps its field")
+                                            Assert.IsFalse(Comp(lHeader).IsCatalogField)
+                                            Dim lResult As RDCell = CellAt(3, 2)
+                                            DragFromCatalog(f, CatalogField(f, "< Query Description >", 0), lResult)
+                                            Assert.AreEqual(RDCellComponent.eComponentType.TextElement, Comp(lResult).Type)
+                                            ' a field of the detail level is refused by a header cell
+                                            Assert.AreEqual(DragDropEffects.None, DragFromCatalog(f, CatalogField(f, "Material.Key", 1), lHeader))
+                                            Assert.AreEqual(1, lHeader.Components.Count)
+                                        End Sub)
+    End Sub
+
+    <Test>
+    Public Sub MoveCopyAndLinkFieldsBetweenCells()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Dim lRevenue As RDCellComponent = Comp(CellAt(2, 3))
+                                            Assert.AreEqual(DragDropEffects.Move, DragField(f, lRevenue, CellAt(2, 2)))
+                                            Assert.AreEqual(0, CellAt(2, 3).Components.Count)
+                                            Assert.AreSame(lRevenue, Comp(CellAt(2, 2), 2))
+                                            Assert.AreSame(CellAt(2, 2), lRevenue.Parent)
+                                            ' Ctrl copies, Shift links: both leave the field where it was
+                                            Dim lQuantity As RDCellComponent = Comp(CellAt(2, 4))
+                                            Assert.AreEqual(DragDropEffects.Copy, DragField(f, lQuantity, CellAt(2, 3), 9))
+                                            Assert.AreEqual(DragDropEffects.Link, DragField(f, Comp(CellAt(2, 5)), CellAt(2, 3), 5))
+                                            Assert.AreEqual("Quantity Costs", CellAt(2, 3).DisplayString)
+                                            Assert.AreSame(lQuantity, Comp(CellAt(2, 4)))
+                                            Assert.AreNotSame(lQuantity, Comp(CellAt(2, 3)))
+                                            ' a detail field cannot go into the header
+                                            Assert.AreEqual(DragDropEffects.None, DragField(f, lRevenue, CellAt(1, 2)))
+                                            Assert.AreSame(CellAt(2, 2), lRevenue.Parent)
+                                        End Sub)
+    End Sub
+
+    <Test>
     Public Sub ZDump()
-        NewStore(True)
-        RunDesigner(Sub(d) d.Run("KM_ENTERPRISEREPORTING", "RDSALES"), Sub(f)
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+            Dim lWalk As Action(Of Syncfusion.Windows.Forms.Tools.TreeNodeAdv, String) = Nothing
+            lWalk = Sub(n, ind)
+                        Dim c As RDCellComponent = TryCast(n.Tag, RDCellComponent)
+                        Console.WriteLine("NODE " & ind & n.Text & If(c Is Nothing, "", " [" & c.Type.ToString & " lvl=" & c.Level & " dp=" & c.DataProviderId & " cat=" & c.IsCatalogField & "]"))
+                        For Each ch As Syncfusion.Windows.Forms.Tools.TreeNodeAdv In n.Nodes
+                            lWalk(ch, ind & "  ")
+                        Next
+                    End Sub
+            For Each n As Syncfusion.Windows.Forms.Tools.TreeNodeAdv In f.RDControl.trvwFieldCatalog.Nodes
+                lWalk(n, "")
+            Next
             For Each lBlock As RDBlock In RDReportCommon.Report.Blocks.Values
                 For Each lRow As RDRow In lBlock.GetRows.Values
-                    Dim l As String = lRow.GetCoordinates.Top & ": "
-                    For Each lCell As RDCell In lRow.getCells.Values
-                        l &= lCell.GetCoordinates.Left & "=" & lCell.DisplayString & "(" & lCell.Components.Count & ") | "
-                    Next
-                    Console.WriteLine(l)
+                    Console.WriteLine("NODE ROW " & lRow.GetCoordinates.Top & " lvl=" & lRow.Level & " dp=" & lBlock.Query.QueryID)
                 Next
             Next
         End Sub)
