@@ -300,7 +300,7 @@ Partial Public Class RDCellButtonBar
             ' and further MouseMove events must not start a second drag. DragSource is set before
             ' the drag, as a catalogue drag that ended without a drop leaves its own source.
             RDReportCommon.DragSource = RDReportCommon.eDragSource.Grid
-            Me.DoDragDrop(CastField(sender).Tag, DragDropEffects.Copy Or DragDropEffects.Move)
+            Me.DoDragDrop(CastField(sender).Tag, DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link)
         End If
     End Sub
 
@@ -332,6 +332,9 @@ Partial Public Class RDCellButtonBar
             ' point must be in this bar's client coordinates, and points on an edge do not count.
             If TypeOf lControl Is Button AndAlso lControl.Top < lY AndAlso lControl.Top + lControl.Height > lY AndAlso lControl.Left < lX AndAlso lControl.Left + lControl.Width > lX Then
                 Button1_MouseDown(lControl, e)
+                ' The release of this press goes to the cell's picture, not to the field, so it
+                ' arms no drag; a drag starts with a press on the field itself.
+                _mouseDown = False
                 Return True
             End If
         Next

@@ -38,6 +38,8 @@ Partial Public Class RDGrid
     ''' cell.
     ''' </summary>
     Private mLastRangeForDrop As Syncfusion.Windows.Forms.Grid.GridRangeInfo
+    ''' <summary>Effect set by that DragOver; Mono starts each DragOver without the last effect.</summary>
+    Private mLastEffectForDrop As DragDropEffects
     ''' <summary>
     ''' Maps a cell Guid to Integer(){row, column} in the grid.
     ''' </summary>
@@ -519,6 +521,8 @@ Partial Public Class RDGrid
         End If
 
         RDCommon.SuppressEvents = lSuppressEvent
+        ' A new drag works out its effect afresh, also over the cell where the last one ended.
+        mLastRangeForDrop = Nothing
         Log.Push(Log.Level.DebugInfo, "DragEnter", Nothing)
     End Sub
 
@@ -549,6 +553,7 @@ Partial Public Class RDGrid
                     ' recomputed. Selection and the check on the dragged object run only when the
                     ' pointer enters a new cell.
                     If mLastRangeForDrop IsNot Nothing AndAlso nextRange.Info = mLastRangeForDrop.Info Then
+                        DrgEvent.Effect = mLastEffectForDrop
                         Exit Sub
                     End If
 
@@ -664,6 +669,7 @@ Partial Public Class RDGrid
                     Log.Debug.Fail("not supported object", "")
                     DrgEvent.Effect = DragDropEffects.None
                 End If
+                mLastEffectForDrop = DrgEvent.Effect
 
             End If
         Catch ex As Exception
@@ -675,12 +681,13 @@ Partial Public Class RDGrid
     ''' <summary>
     ''' KeyState is the mouse-button and modifier bit mask: 1 is the left button, plus 4 for Shift
     ''' and plus 8 for Ctrl. Other combinations, for example 13 for Ctrl+Shift, leave Effect as it
-    ''' was before this call.
+    ''' was before this call. Mono leaves the button and the modifiers out of KeyState, so they
+    ''' are added here from the keyboard.
     ''' </summary>
     Private Sub SetDDEffect(ByRef DrgEvent As System.Windows.Forms.DragEventArgs)
         If RDReportCommon.DragSource = RDReportCommon.eDragSource.Grid Then
             ' for internal dragging respect effect
-            Select Case DrgEvent.KeyState
+            Select Case DrgEvent.KeyState Or 1 Or If((ModifierKeys And Keys.Shift) = Keys.Shift, 4, 0) Or If((ModifierKeys And Keys.Control) = Keys.Control, 8, 0)
                 Case 1
                     'Key Pressed : none
                     DrgEvent.Effect = DragDropEffects.Move

@@ -131,18 +131,14 @@ Public Class CellContentTests
 
     ''' <summary>
     ''' Drags iData over the target cell and drops it there, as Windows Forms raises the grid's
-    ''' events during DoDragDrop (the drop carries the effect of the last DragOver). KeyState 1 is
-    ''' the left button, plus 4 for Shift and 8 for Ctrl. Returns the effect shown.
+    ''' events during DoDragDrop (the drop carries the effect of the last DragOver). KeyState as
+    ''' Mono gives it: 0, 4 with Shift, 8 with Ctrl. Returns the effect shown.
     ''' </summary>
-    Private Shared Function DragTo(ByVal f As RDfMain, ByVal iData As Object, ByVal iTarget As RDCell, Optional ByVal iKeyState As Integer = 1) As DragDropEffects
+    Private Shared Function DragTo(ByVal f As RDfMain, ByVal iData As Object, ByVal iTarget As RDCell, Optional ByVal iKeyState As Integer = 0) As DragDropEffects
         Dim lGrid As RDGrid = GridOf(f, iTarget)
-        ' the pointer enters the grid over its first cell and moves on to the target
-        Dim lAt As Point = lGrid.GridControl1.PointToScreen(CellPoint(lGrid, CType(CType(lGrid.Rows(1), RDRow).getCells(1), RDCell)))
+        Dim lAt As Point = lGrid.GridControl1.PointToScreen(CellPoint(lGrid, iTarget))
         Dim lArgs As New DragEventArgs(New DataObject(iData), iKeyState, lAt.X, lAt.Y, DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link, DragDropEffects.None)
         Raise(lGrid.GridControl1, "OnDragEnter", lArgs)
-        Raise(lGrid.GridControl1, "OnDragOver", lArgs)
-        lAt = lGrid.GridControl1.PointToScreen(CellPoint(lGrid, iTarget))
-        lArgs = New DragEventArgs(lArgs.Data, iKeyState, lAt.X, lAt.Y, lArgs.AllowedEffect, lArgs.Effect)
         Raise(lGrid.GridControl1, "OnDragOver", lArgs)
         If lArgs.Effect <> DragDropEffects.None Then Raise(lGrid.GridControl1, "OnDragDrop", lArgs)
         Settle(200)
@@ -157,7 +153,7 @@ Public Class CellContentTests
     End Function
 
     ''' <summary>A drag of a field in a cell, as its button's MouseMove starts it.</summary>
-    Private Shared Function DragField(ByVal f As RDfMain, ByVal iField As RDCellComponent, ByVal iTarget As RDCell, Optional ByVal iKeyState As Integer = 1) As DragDropEffects
+    Private Shared Function DragField(ByVal f As RDfMain, ByVal iField As RDCellComponent, ByVal iTarget As RDCell, Optional ByVal iKeyState As Integer = 0) As DragDropEffects
         RDReportCommon.DragSource = RDReportCommon.eDragSource.Grid
         Return DragTo(f, iField, iTarget, iKeyState)
     End Function
@@ -321,8 +317,8 @@ Public Class CellContentTests
                                             Assert.AreSame(CellAt(2, 2), lRevenue.Parent)
                                             ' Ctrl copies, Shift links: both leave the field where it was
                                             Dim lQuantity As RDCellComponent = Comp(CellAt(2, 4))
-                                            Assert.AreEqual(DragDropEffects.Copy, DragField(f, lQuantity, CellAt(2, 3), 9))
-                                            Assert.AreEqual(DragDropEffects.Link, DragField(f, Comp(CellAt(2, 5)), CellAt(2, 3), 5))
+                                            Assert.AreEqual(DragDropEffects.Copy, DragField(f, lQuantity, CellAt(2, 3), 8))
+                                            Assert.AreEqual(DragDropEffects.Link, DragField(f, Comp(CellAt(2, 5)), CellAt(2, 3), 4))
                                             Assert.AreEqual("Quantity Costs", CellAt(2, 3).DisplayString)
                                             Assert.AreSame(lQuantity, Comp(CellAt(2, 4)))
                                             Assert.AreNotSame(lQuantity, Comp(CellAt(2, 3)))
