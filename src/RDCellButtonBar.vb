@@ -373,7 +373,8 @@ Partial Public Class RDCellButtonBar
 
     Public Sub ProcessKeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles pTextbox.KeyDown
         Try
-            If pTextbox IsNot Nothing Then
+            ' Only an open text box takes the editing keys; a hidden one would swallow Delete.
+            If pTextbox IsNot Nothing AndAlso pTextbox.Visible Then
                 If e.KeyCode = Keys.Return Or e.KeyCode = Keys.Enter Then
                     If (Control.ModifierKeys And Keys.Shift) = Keys.Shift Then
                         If pTextbox.SelectionStart > 0 Then

@@ -329,6 +329,40 @@ Public Class CellContentTests
     End Sub
 
     <Test>
+    Public Sub DeleteFieldsByMenuContextMenuAndKey()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            ' Edit > Delete on a selected field
+                                            RDGridGlobals.RaiseEventComponentClicked(Comp(CellAt(2, 3)))
+                                            Settle(200)
+                                            Assert.AreEqual("Delete Field", f.cmdDelete.Text)
+                                            Click(f.cmdDelete)
+                                            Assert.AreEqual(0, CellAt(2, 3).Components.Count, "Edit > Delete")
+                                            ' the field's context menu
+                                            Dim lQuantity As RDCellComponent = Comp(CellAt(2, 4))
+                                            For Each lItem As Syncfusion.Windows.Forms.Tools.XPMenus.BarItem In lQuantity.getContextMenu.ParentBarItem.Items
+                                                If lItem.Text = "Delete Field" Then lItem.PerformClick()
+                                            Next
+                                            Settle(200)
+                                            Assert.AreEqual(0, CellAt(2, 4).Components.Count, "Delete Field")
+                                            Assert.IsFalse(RDReportCommon.Elements.ContainsKey(lQuantity.Guid))
+                                            ' the Delete key on the field clicked in the cell asks first; No keeps it
+                                            Dim lCell As RDCell = CellAt(2, 5)
+                                            SelectCell(f, lCell)
+                                            KeyOnGrid(f, lCell, Keys.F2)
+                                            Dim lField As Button = Find(Of Button)(BarOf(f, lCell), Function(b) b.Tag Is Comp(lCell))
+                                            Raise(lField, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+                                            Raise(lField, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+                                            Log.Trace.Unit.InputString = "NO"
+                                            KeyOnGrid(f, lCell, Keys.Delete)
+                                            Assert.AreEqual(1, lCell.Components.Count)
+                                            Log.Trace.Unit.InputString = "YES"
+                                            KeyOnGrid(f, lCell, Keys.Delete)
+                                            Assert.AreEqual(0, lCell.Components.Count, "Delete key")
+                                        End Sub)
+    End Sub
+
+    <Test>
     Public Sub ZDump()
         NewStore()
         RunDesigner(Sub(d) d.Run(True), Sub(f)
