@@ -324,12 +324,11 @@ Partial Public Class RDPropertyCellCompText
             ' An empty key leaves the component and the combo unchanged.
             If lBExKey <> String.Empty Then
                 txtKeyCentral.Text = lBExKey
-                If Not pComp.GetBExTextFromTable(lBExKey, lBExText) Then
-                    ' The item is added first because a DropDownList combo can only display texts
-                    ' that are among its items.
-                    If Not cmbTextListCentral.Items.Contains(lBExText) Then
-                        cmbTextListCentral.Items.Add(lBExText)
-                    End If
+                pComp.GetBExTextFromTable(lBExKey, lBExText)
+                ' The item is added first because a DropDownList combo can only display texts
+                ' that are among its items; a text just added to the pool is not listed yet.
+                If Not cmbTextListCentral.Items.Contains(lBExText) Then
+                    cmbTextListCentral.Items.Add(lBExText)
                 End If
                 SetComboBoxText(lBExText)
                 SaveComponentText()

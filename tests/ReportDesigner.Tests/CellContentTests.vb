@@ -362,6 +362,61 @@ Public Class CellContentTests
                                         End Sub)
     End Sub
 
+    ''' <summary>Inserts a text into the cell and shows its text property panel.</summary>
+    Private Shared Function NewText(ByVal f As RDfMain, ByVal iCell As RDCell, ByVal iText As String) As RDPropertyCellCompText
+        SelectCell(f, iCell)
+        Click(f.cmdInsertText)
+        TypeInCell(f, iCell, iText)
+        Return ClickField(Of RDPropertyCellCompText)(f, Comp(iCell))
+    End Function
+
+    <Test>
+    Public Sub LanguageDependentTextsInThePropertyPanel()
+        NewStore(True)
+        RunDesigner(Sub(d) d.Run("KM_ENTERPRISEREPORTING", "RDSALES"), Sub(f)
+            ' the panel is built anew for each change of its field
+            Dim lPanel As Func(Of RDPropertyCellCompText) = Function() CType(f.RDControl.RdPropertyContainer.Controls(0), RDPropertyCellCompText)
+            ' local texts: each gets the next key
+            Dim lTitle As RDCell = CellAt(1, 2)
+            NewText(f, lTitle, "Sales").rbtBExText.Checked = True
+            Assert.AreEqual(RDCellComponent.eCustomTextType.ReportText, Comp(lTitle).CustomTextType)
+            Assert.AreEqual("001", lPanel().txtKeyLocal.Text)
+            lPanel().txtTextLocal.Text = "Sales by Material"
+            PressEnter(lPanel().txtTextLocal)
+            Assert.AreEqual("Sales by Material", lTitle.DisplayString)
+            Dim lFooter As RDCell = CellAt(3, 2)
+            NewText(f, lFooter, "Total").rbtBExText.Checked = True
+            Assert.AreEqual("002", Comp(lFooter).LangTextLocal.Key)
+            Assert.AreEqual(2, lPanel().cmbTextListLocal.Items.Count)
+            ' the central text pool: pick a text, then add one through "Edit Texts..."
+            lPanel().sTabLanguageTextType.SelectedIndex = 1
+            Assert.AreEqual(RDCellComponent.eCustomTextType.BExText, Comp(lFooter).CustomTextType)
+            lPanel().cmbTextListCentral.SelectedItem = "Confidential"
+            Assert.AreEqual("CONFIDENTIAL", Comp(lFooter).LangTextCentral.Key)
+            Assert.AreEqual("Confidential", lFooter.DisplayString)
+            Dim lHandler As EventHandler = Sub(s, e)
+                                               Dim lForm As Form = CType(s, Form)
+                                               lForm.Controls.Find("txtKey", True)(0).Text = "GRAND_TOTAL"
+                                               lForm.Controls.Find("txtText", True)(0).Text = "Grand Total"
+                                               CType(lForm.Controls.Find("btnOK", True)(0), Button).PerformClick()
+                                           End Sub
+            AddHandler StandInDialogs.DialogShown, lHandler
+            lPanel().btnEditCentralText.PerformClick()
+            RemoveHandler StandInDialogs.DialogShown, lHandler
+            Assert.AreEqual("Grand Total", lFooter.DisplayString)
+            Assert.AreEqual("GRAND_TOTAL", Comp(lFooter).LangTextCentral.Key)
+            ' a program text; an unknown key shows the key
+            lPanel().sTabLanguageTextType.SelectedIndex = 2
+            lPanel().txtABAPReport.Text = "RSZTEXTS"
+            lPanel().txtKeyBW3x.Text = "270"
+            lPanel().btnGetBW3xText.PerformClick()
+            Assert.AreEqual("Description", lFooter.DisplayString)
+            lPanel().txtKeyBW3x.Text = "999"
+            lPanel().btnGetBW3xText.PerformClick()
+            Assert.AreEqual("[999]", lFooter.DisplayString)
+        End Sub)
+    End Sub
+
     <Test>
     Public Sub ZDump()
         NewStore()
