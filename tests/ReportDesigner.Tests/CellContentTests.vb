@@ -1,3 +1,4 @@
+Imports System.Linq
 Imports System.Reflection
 Imports System.Xml
 Imports dramevel.bi.et.common.appl
@@ -362,12 +363,12 @@ Public Class CellContentTests
                                         End Sub)
     End Sub
 
-    ''' <summary>Inserts a text into the cell and shows its text property panel.</summary>
+    ''' <summary>Inserts a text into the cell (after its fields) and shows its text property panel.</summary>
     Private Shared Function NewText(ByVal f As RDfMain, ByVal iCell As RDCell, ByVal iText As String) As RDPropertyCellCompText
         SelectCell(f, iCell)
         Click(f.cmdInsertText)
         TypeInCell(f, iCell, iText)
-        Return ClickField(Of RDPropertyCellCompText)(f, Comp(iCell))
+        Return ClickField(Of RDPropertyCellCompText)(f, Comp(iCell, iCell.Components.Count))
     End Function
 
     <Test>
@@ -417,26 +418,77 @@ Public Class CellContentTests
         End Sub)
     End Sub
 
+    ''' <summary>Opens the presentation combo of the BW field panel and picks an entry.</summary>
+    Private Shared Sub PickPresentation(ByVal iPanel As RDPropertyCellComponentBWField, ByVal iText As String)
+        Raise(iPanel.scmbPresentation, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+        Dim lDropDown As ToolStripDropDown = CType(GetType(Syncfusion.Windows.Forms.Tools.ComboBoxBase).GetField("mDropDown", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(iPanel.scmbPresentation), ToolStripDropDown)
+        For Each lItem As ToolStripItem In lDropDown.Items
+            If lItem.Text = iText Then lItem.PerformClick()
+        Next
+        lDropDown.Close()
+        Settle(200)
+    End Sub
+
     <Test>
-    Public Sub ZDump()
+    Public Sub ChangeThePresentationOfBWFields()
         NewStore()
         RunDesigner(Sub(d) d.Run(True), Sub(f)
-            Dim lWalk As Action(Of Syncfusion.Windows.Forms.Tools.TreeNodeAdv, String) = Nothing
-            lWalk = Sub(n, ind)
-                        Dim c As RDCellComponent = TryCast(n.Tag, RDCellComponent)
-                        Console.WriteLine("NODE " & ind & n.Text & If(c Is Nothing, "", " [" & c.Type.ToString & " lvl=" & c.Level & " dp=" & c.DataProviderId & " cat=" & c.IsCatalogField & "]"))
-                        For Each ch As Syncfusion.Windows.Forms.Tools.TreeNodeAdv In n.Nodes
-                            lWalk(ch, ind & "  ")
-                        Next
-                    End Sub
-            For Each n As Syncfusion.Windows.Forms.Tools.TreeNodeAdv In f.RDControl.trvwFieldCatalog.Nodes
-                lWalk(n, "")
-            Next
-            For Each lBlock As RDBlock In RDReportCommon.Report.Blocks.Values
-                For Each lRow As RDRow In lBlock.GetRows.Values
-                    Console.WriteLine("NODE ROW " & lRow.GetCoordinates.Top & " lvl=" & lRow.Level & " dp=" & lBlock.Query.QueryID)
-                Next
-            Next
+                                            ' a text field offers the text presentations of its characteristic
+                                            Dim lText As RDCellComponent = Comp(CellAt(2, 2))
+                                            Dim lPanel As RDPropertyCellComponentBWField = ClickField(Of RDPropertyCellComponentBWField)(f, lText)
+                                            Assert.AreEqual("Standard", lPanel.scmbPresentation.Text)
+                                            PickPresentation(lPanel, "Long Text")
+                                            Assert.AreEqual(RDPresentation.ePresentation.LONG_TEXT, lText.CellContext.Presentation.Type)
+                                            lPanel = ClickField(Of RDPropertyCellComponentBWField)(f, lText)
+                                            Assert.AreEqual("Long Text", lPanel.scmbPresentation.Text)
+                                            PickPresentation(lPanel, "Standard")
+                                            Assert.AreEqual(RDPresentation.ePresentation.TEXT, lText.CellContext.Presentation.Type)
+                                            ' a key field only the key ones
+                                            lPanel = ClickField(Of RDPropertyCellComponentBWField)(f, Comp(CellAt(2, 1)))
+                                            Assert.AreEqual({"Key"}, lPanel.scmbPresentation.ListControl.Items.Cast(Of Object).Select(Function(o) o.ToString).ToArray)
+                                        End Sub)
+    End Sub
+
+    <Test>
+    Public Sub CellContentIsSavedAndRestoredWithTheReport()
+        NewStore(True)
+        RunDesigner(Sub(d) d.Run("KM_ENTERPRISEREPORTING", "RDSALES"), Sub(f)
+            Dim lPanel As Func(Of RDPropertyCellCompText) = Function() CType(f.RDControl.RdPropertyContainer.Controls(0), RDPropertyCellCompText)
+            NewText(f, CellAt(1, 2), "   ")
+            NewText(f, CellAt(3, 2), "Total").rbtBExText.Checked = True
+            lPanel().sTabLanguageTextType.SelectedIndex = 1
+            lPanel().cmbTextListCentral.SelectedItem = "Confidential"
+            NewText(f, CellAt(2, 2), "Note").rbtBExText.Checked = True
+            lPanel().sTabLanguageTextType.SelectedIndex = 2
+            lPanel().txtABAPReport.Text = "RSZTEXTS"
+            lPanel().txtKeyBW3x.Text = "270"
+            lPanel().btnGetBW3xText.PerformClick()
+            NewText(f, CellAt(2, 3), "Local").rbtBExText.Checked = True
+            SelectCell(f, CellAt(3, 1))
+            WithStandInDialog("/Customer/Images/logo_blue.gif", Sub() Click(f.cmdInsertGrafic))
+            SelectCell(f, CellAt(1, 3))
+            Click(f.cmdInsertChart)
+            Dim lChart As RDCellComponent = Comp(CellAt(1, 3), 2)
+            lChart.LaunchChartEditior()
+            ' the saved report keeps the kind and key of each text, the image's link, the chart
+            RDReportCommon.Controller.SaveReportOffline()
+            Dim lSaved As New XmlDocument
+            lSaved.Load(RDCommon.TempPath & "Reports\" & RDReportCommon.Report.TechName & ".xml")
+            Dim lSavedComponent As Func(Of RDCellComponent, XmlNode) = Function(c) lSaved.SelectSingleNode("//Component[Guid='" & c.Guid & "']")
+            Assert.AreEqual("3", lSavedComponent(Comp(CellAt(1, 2))).SelectSingleNode("DisplayString/@spaces").Value)
+            Assert.AreEqual("CONFIDENTIAL", lSavedComponent(Comp(CellAt(3, 2))).SelectSingleNode("CustomTextDetails/@BExKey").Value)
+            Assert.AreEqual("270", lSavedComponent(Comp(CellAt(2, 2), 2)).SelectSingleNode("CustomTextDetails/@ProgramKey").Value)
+            Assert.AreEqual("001", lSavedComponent(Comp(CellAt(2, 3), 2)).SelectSingleNode("CustomTextDetails/@LocalKey").Value)
+            Assert.AreEqual("bwmimerep:///Customer/Images/logo_blue.gif", lSavedComponent(Comp(CellAt(3, 1), 2)).SelectSingleNode("Link").InnerText)
+            Assert.AreEqual(lChart.ChartXML, lSavedComponent(lChart).SelectSingleNode("ChartXML").InnerXml)
+            ' and reads them back (the cells' copies go through the same XML)
+            Dim lCopy As Func(Of RDCell, Integer, RDCellComponent) = Function(c, i) Comp(CType(c.Clone(), RDCell), i)
+            Assert.AreEqual("   ", lCopy(CellAt(1, 2), 1).DisplayString)
+            Assert.AreEqual("CONFIDENTIAL", lCopy(CellAt(3, 2), 1).LangTextCentral.Key)
+            Assert.AreEqual("RSZTEXTS", lCopy(CellAt(2, 2), 2).LangTextABAPReport.ReportName)
+            Assert.AreEqual(RDCellComponent.eCustomTextType.ReportText, lCopy(CellAt(2, 3), 2).CustomTextType)
+            Assert.AreEqual(New Size(24, 16), lCopy(CellAt(3, 1), 2).Image.Size, "the image is loaded from the repository")
+            Assert.AreEqual(lChart.ChartXML, lCopy(CellAt(1, 3), 2).ChartXML)
         End Sub)
     End Sub
 End Class
