@@ -85,6 +85,13 @@ Public Class CellContentTests
         Return CType(f.RDControl.RdPropertyContainer.Controls(0), T)
     End Function
 
+    ''' <summary>A key pressed while the control has the focus (a key-down message for it).</summary>
+    Private Shared Sub KeyOn(ByVal iControl As Control, ByVal iKey As Keys)
+        Dim lMessage As System.Windows.Forms.Message = System.Windows.Forms.Message.Create(iControl.Handle, &H100, New IntPtr(CInt(iKey)), IntPtr.Zero)
+        GetType(Control).GetMethod("ProcessKeyMessage", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(iControl, New Object() {lMessage})
+        Settle(200)
+    End Sub
+
     Private Shared Sub PressEnter(ByVal iBox As Control)
         Raise(iBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
         Settle(200)
@@ -355,10 +362,10 @@ Public Class CellContentTests
                                             Raise(lField, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
                                             Raise(lField, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
                                             Log.Trace.Unit.InputString = "NO"
-                                            KeyOnGrid(f, lCell, Keys.Delete)
+                                            KeyOn(lField, Keys.Delete)
                                             Assert.AreEqual(1, lCell.Components.Count)
                                             Log.Trace.Unit.InputString = "YES"
-                                            KeyOnGrid(f, lCell, Keys.Delete)
+                                            KeyOn(lField, Keys.Delete)
                                             Assert.AreEqual(0, lCell.Components.Count, "Delete key")
                                         End Sub)
     End Sub
