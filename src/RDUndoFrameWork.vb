@@ -34,6 +34,7 @@ Public Class RDUndoFrameWork
 
     ''' <summary>Drops both stacks (a new report starts).</summary>
     Public Shared Sub Clear()
+        If pUndoList.Count = 0 AndAlso pRedoList.Count = 0 Then Exit Sub
         pUndoList.Clear()
         pRedoList.Clear()
         RDReportCommon.OnUndoStackChanged()
