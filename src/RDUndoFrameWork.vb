@@ -32,12 +32,10 @@ Public Class RDUndoFrameWork
         RDReportCommon.OnUndoStackChanged()
     End Sub
 
-    ''' <summary>Drops both stacks (a new report starts).</summary>
+    ''' <summary>Drops both stacks (a new report starts; its commands follow when it is shown).</summary>
     Public Shared Sub Clear()
-        If pUndoList.Count = 0 AndAlso pRedoList.Count = 0 Then Exit Sub
         pUndoList.Clear()
         pRedoList.Clear()
-        RDReportCommon.OnUndoStackChanged()
     End Sub
 
     ''' <summary>Undoes the newest command and moves it to the redo stack.</summary>
