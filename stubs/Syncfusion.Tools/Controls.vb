@@ -202,6 +202,15 @@ Namespace Syncfusion.Windows.Forms.Tools
                 If TypeOf lChild Is TextBox Then Controls.SetChildIndex(lChild, 0)
             Next
         End Sub
+
+        ''' <summary>
+        ''' Mono leaves ChangingText set when the new text equals the old (no TextChanged), and so
+        ''' takes the user's next edit for its own and never reads it back into Value.
+        ''' </summary>
+        Protected Overrides Sub UpdateEditText()
+            MyBase.UpdateEditText()
+            ChangingText = False
+        End Sub
     End Class
 
     ''' <summary>

@@ -321,7 +321,9 @@ Public Class LifecycleTests
                                     lDialog.cmbPaperSize.SelectedItem = RDReportCommon.PageLetter
                                     lDialog.cbLandscape.Checked = True
                                     lDialog.CurrentUnit = RDReportCommon.eUnit.points
-                                    lDialog.numLeft.Value = 36
+                                    ' the margin is typed, then OK is clicked
+                                    lDialog.numLeft.Text = "36"
+                                    lDialog.btnOK.Focus()
                                     lDialog.btnOK.PerformClick()
                                 End Sub)
                         Click(f.cmdPageSetup)
