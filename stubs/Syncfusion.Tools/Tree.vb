@@ -394,6 +394,19 @@ Namespace Syncfusion.Windows.Forms.Tools
             RaiseEvent AfterSelect(Me, e)
         End Sub
 
+        ''' <summary>Getting the focus selects no node (Mono's tree selects its top node when none is selected).</summary>
+        Protected Overrides Sub OnGotFocus(ByVal e As EventArgs)
+            mFocusing = True
+            MyBase.OnGotFocus(e)
+            mFocusing = False
+        End Sub
+
+        Protected Overrides Sub OnBeforeSelect(ByVal e As TreeViewCancelEventArgs)
+            e.Cancel = mFocusing
+            MyBase.OnBeforeSelect(e)
+        End Sub
+        Private mFocusing As Boolean
+
         Protected Overrides Sub OnAfterExpand(ByVal e As TreeViewEventArgs)
             MyBase.OnAfterExpand(e)
             If TypeOf e.Node Is TreeNodeAdv Then CType(e.Node, TreeNodeAdv).SetExpandedFlag(True)

@@ -246,7 +246,12 @@ Public Class SectionTests
             Answer("NO")
             Click(Cmd(f, "cmdDeleteSection"))
             Assert.AreEqual("dynamic static static", BlockTypes())
-            SelectIn(2, 1, 1, 1, 1)
+            ' picked in the report structure: the menu, focusing the designer, keeps that section
+            Dim lTree As RDTree = TreeOf().InternalTreeView
+            lTree.Focus()
+            Mouse(lTree, "MouseDown", Block(3).GetTreenode.Bounds.Location + New Size(5, 5))
+            Mouse(lTree, "MouseUp", Block(3).GetTreenode.Bounds.Location + New Size(5, 5))
+            f.ActiveControl = Nothing
             Answer("YES")
             Click(Cmd(f, "cmdDeleteSection"))
             Assert.AreEqual("dynamic static", BlockTypes())
