@@ -275,8 +275,8 @@ Namespace Syncfusion.Windows.Forms.Tools
 
     ''' <summary>
     ''' A tree control. Nodes are the children of the invisible Root (Text "root"). SelectedNode
-    ''' raises AfterSelect whether the user or the program selects. ToolTipControl.Text is shown as
-    ''' the tree's tool tip.
+    ''' raises AfterSelect whether the user or the program selects. ToolTipControl.Text set after
+    ''' EndInit is shown as the tree's tool tip.
     ''' </summary>
     Public Class TreeViewAdv
         Inherits TreeView
@@ -295,7 +295,6 @@ Namespace Syncfusion.Windows.Forms.Tools
         Public Sub New()
             MyBase.New()
             mRoot = New TreeNodeAdv("root", MyBase.Nodes)
-            AddHandler mToolTipControl.TextChanged, Sub(s, e) mTip.SetToolTip(Me, mToolTipControl.Text)
         End Sub
 
         Public ReadOnly Property Root() As TreeNodeAdv
@@ -420,7 +419,9 @@ Namespace Syncfusion.Windows.Forms.Tools
         Public Sub BeginInit() Implements ISupportInitialize.BeginInit
         End Sub
 
+        ''' <summary>The tip shows the texts the program sets, not the designer's placeholder.</summary>
         Public Sub EndInit() Implements ISupportInitialize.EndInit
+            AddHandler mToolTipControl.TextChanged, Sub(s, e) mTip.SetToolTip(Me, mToolTipControl.Text)
         End Sub
     End Class
 
