@@ -676,17 +676,20 @@ Public Class RDCell
 
     ''' <summary>
     ''' Removes the component from the cell and from the report's lists; with iRedraw (a user's
-    ''' delete) the grid and the component tree are redrawn and the delete can be undone.
+    ''' delete) the grid and the component tree are redrawn and the delete can be undone: undo
+    ''' inserts a copy taken before the component is taken apart.
     ''' </summary>
     Public Sub DeleteField(ByVal iComponent As RDCellComponent, ByVal iRedraw As Boolean)
         Try
+            Dim lCopy As RDCellComponent = Nothing
+            If iRedraw Then lCopy = CType(iComponent.Clone(), RDCellComponent)
             RemoveComponentFromCollection(iComponent)
             iComponent.Delete_Children()
             iComponent.OwnFormat = Nothing
             If RDReportCommon.CommonComponents.ContainsKey(iComponent.Guid) Then RDReportCommon.CommonComponents_Remove(iComponent.Guid)
             If RDReportCommon.Elements.ContainsKey(iComponent.Guid) Then RDReportCommon.Elements_Remove(iComponent.Guid)
             If iRedraw Then
-                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.CellWithComponents Or RDCommon.RedrawMode.ComponentsTree, Me, New RDCommandObject(Me, RDCommon.GetTextFromBW("020", "Delete Field"), "InsertField", "RemoveComponentFromCollection", New RDCommand.DeleteComponent(iComponent).GetParams))
+                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.CellWithComponents Or RDCommon.RedrawMode.ComponentsTree, Me, New RDCommandObject(Me, RDCommon.GetTextFromBW("020", "Delete Field"), "InsertField", "RemoveComponentFromCollection", New RDCommand.DeleteComponent(lCopy).GetParams))
             End If
         Catch ex As Exception
             Log.Trace.Exception(ex, Nothing)

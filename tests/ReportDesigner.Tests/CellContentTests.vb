@@ -354,6 +354,10 @@ Public Class CellContentTests
                                             Settle(200)
                                             Assert.AreEqual(0, CellAt(2, 4).Components.Count, "Delete Field")
                                             Assert.IsFalse(RDReportCommon.Elements.ContainsKey(lQuantity.Guid))
+                                            ' undo brings the field back whole
+                                            Click(f.cmdUndo)
+                                            Assert.IsNotNull(Comp(CellAt(2, 4)).CellContext)
+                                            Assert.IsTrue(RDReportCommon.Elements.ContainsKey(Comp(CellAt(2, 4)).Guid))
                                             ' the Delete key on the field clicked in the cell asks first; No keeps it
                                             Dim lCell As RDCell = CellAt(2, 5)
                                             SelectCell(f, lCell)
