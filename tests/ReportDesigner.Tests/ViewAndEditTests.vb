@@ -378,6 +378,36 @@ Public Class ViewAndEditTests
                                         End Sub)
     End Sub
 
+    <Test>
+    Public Sub AClickOnACellGivesTheGridTheKeysAndShortcutsComeFirst()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            ' a click on the picture of a cell: the grid takes the keys
+                                            Dim lLabel As RDHierCellLabel = FindControl(Of RDHierCellLabel)(f, Function(l) l.Cell Is Cell(2, 4))
+                                            Dim lGrid As Control = lLabel.Parent
+                                            Raise(lLabel.pctContent, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+                                            Assert.IsTrue(lGrid.ContainsFocus)
+                                            ' a key on the field's button is a shortcut before the grid handles it
+                                            Dim lField As Button = FindControl(Of Button)(lGrid, Function(b) b.Visible)
+                                            lField.Focus()
+                                            Item(f, "cmdCopy").Shortcut = Shortcut.Del
+                                            Log.Trace.Unit.InputString = "NO"
+                                            Dim lMessage As System.Windows.Forms.Message = System.Windows.Forms.Message.Create(lField.Handle, &H100, New IntPtr(CInt(Keys.Delete)), IntPtr.Zero)
+                                            Raise(lField, "ProcessKeyMessage", lMessage)
+                                            Assert.IsFalse(RDClipBoard.isEmpty, "copied, not deleted")
+                                        End Sub)
+    End Sub
+
+    Private Shared Function FindControl(Of T As Control)(ByVal iParent As Control, ByVal iMatch As Func(Of T, Boolean)) As T
+        For Each lChild As Control In iParent.Controls
+            Dim lHit As T = TryCast(lChild, T)
+            If lHit IsNot Nothing AndAlso iMatch(lHit) Then Return lHit
+            lHit = FindControl(Of T)(lChild, iMatch)
+            If lHit IsNot Nothing Then Return lHit
+        Next
+        Return Nothing
+    End Function
+
     Private Shared Function FindBar(ByVal iControl As Control) As RDCellButtonBar
         If TypeOf iControl Is RDCellButtonBar Then Return CType(iControl, RDCellButtonBar)
         For Each lChild As Control In iControl.Controls
