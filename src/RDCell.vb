@@ -366,6 +366,12 @@ Public Class RDCell
                 OwnFormat = Nothing
             Else
                 OwnFormat = Value.Clone()
+                ' Only the components' text styles are saved, so a text style goes to them too.
+                If Not RDReportCommon.UseMergedFormating AndAlso Value.HasTextStyle Then
+                    For Each lComponent As RDCellComponent In pComponents.Values
+                        lComponent.Format = Value
+                    Next
+                End If
             End If
         End Set
     End Property

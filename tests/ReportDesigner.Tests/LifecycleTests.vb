@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Linq
 Imports System.Reflection
 Imports System.Xml
 Imports dramevel.bi.et.common.appl
@@ -121,6 +122,18 @@ Public Class LifecycleTests
         Return Nothing
     End Function
 
+    ''' <summary>The text colours that the fields in the sum rows of the first section show.</summary>
+    Private Shared Function ResultColours() As String
+        Dim lColours As New List(Of String)
+        For Each lElement As Object In RDReportCommon.Elements.Values
+            Dim lField As RDCellComponent = TryCast(lElement, RDCellComponent)
+            If lField IsNot Nothing AndAlso lField.GetCorrespondingBlock Is RDReportCommon.Report.getDynamicBlocks.Item(1) AndAlso lField.GetRowPattern.IsConditionalSum Then
+                lColours.Add(lField.VisibleFormat.TextStyle.TextColor.Name)
+            End If
+        Next
+        Return String.Join(",", lColours.Distinct())
+    End Function
+
     ''' <summary>Switches the stand-in's user (another user's session) for iBody, then back.</summary>
     Private Shared Sub AsUser(ByVal iUser As String, ByVal iBody As Action)
         Dim lUser As String = CommunicationFactory.SAPConnection.User
@@ -156,6 +169,7 @@ Public Class LifecycleTests
         Dim lSay As String = ""
         RunDesigner(Sub(d) d.Run("RD_SALES_HIER", "RDSALES"),
                     Sub(f)
+                        Dim lColours As String = ResultColours()
                         Answer("RPT_HIER")
                         Click(f.cmdSave)
                         Click(f.cmdNew)
@@ -167,6 +181,8 @@ Public Class LifecycleTests
                         StringAssert.EndsWith("Sales by Region (Hierarchy) [RPT_HIER]", f.Text)
                         Assert.AreEqual("RD_SALES_HIER", QueryNames())
                         Assert.AreEqual(1, RDReportCommon.Report.Blocks.Count)
+                        ' the result row on top keeps the footer's text format
+                        Assert.AreEqual(lColours, ResultColours())
                         Assert.AreEqual(CommunicationFactory.SAPConnection.User, LockOwner(lStore, "RPT_HIER"))
                         Assert.AreEqual("", LockOwner(lStore, "RPT_KM"))
                         Answer("")
