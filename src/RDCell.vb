@@ -623,6 +623,20 @@ Public Class RDCell
     ''' </summary>
     Public Sub InsertField(ByVal iComponent As RDCellComponent)
         InsertComponent(iComponent, True)
+        ' an undone delete or a redone insert lists its text, image or chart in the field catalogue again
+        Select Case iComponent.Type
+            Case RDCellComponent.eComponentType.CustomText, RDCellComponent.eComponentType.Image, RDCellComponent.eComponentType.BWChart
+                If Not RDReportCommon.CommonComponents.ContainsKey(iComponent.Guid) Then RDReportCommon.CommonComponents_Add(iComponent.Guid, iComponent)
+        End Select
+    End Sub
+
+    ''' <summary>
+    ''' Undo of an insert, redo of a delete: takes the field out of the cell and of the field
+    ''' catalogue.
+    ''' </summary>
+    Public Sub RemoveField(ByVal iComponent As RDCellComponent)
+        RemoveComponentFromCollection(iComponent)
+        If RDReportCommon.CommonComponents.ContainsKey(iComponent.Guid) Then RDReportCommon.CommonComponents_Remove(iComponent.Guid)
     End Sub
 
     ''' <summary>
@@ -677,7 +691,7 @@ Public Class RDCell
     ''' puts it back.
     ''' </summary>
     Friend Function CreateComponentCommand(ByVal iComponent As RDCellComponent, ByVal iOperation As String) As RDCommandObject
-        Return New RDCommandObject(Me, iOperation, "RemoveComponentFromCollection", "InsertField", New RDCommand.CreateComponent(iComponent).GetParams)
+        Return New RDCommandObject(Me, iOperation, "RemoveField", "InsertField", New RDCommand.CreateComponent(iComponent).GetParams)
     End Function
 
     ''' <summary>
@@ -689,13 +703,15 @@ Public Class RDCell
         Try
             Dim lCopy As RDCellComponent = Nothing
             If iRedraw Then lCopy = CType(iComponent.Clone(), RDCellComponent)
+            ' the copy is listed in the field catalogue only once an undo puts it back
+            If lCopy IsNot Nothing AndAlso RDReportCommon.CommonComponents.ContainsKey(lCopy.Guid) Then RDReportCommon.CommonComponents_Remove(lCopy.Guid)
             RemoveComponentFromCollection(iComponent)
             iComponent.Delete_Children()
             iComponent.OwnFormat = Nothing
             If RDReportCommon.CommonComponents.ContainsKey(iComponent.Guid) Then RDReportCommon.CommonComponents_Remove(iComponent.Guid)
             If RDReportCommon.Elements.ContainsKey(iComponent.Guid) Then RDReportCommon.Elements_Remove(iComponent.Guid)
             If iRedraw Then
-                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.CellWithComponents Or RDCommon.RedrawMode.ComponentsTree, Me, New RDCommandObject(Me, RDCommon.GetTextFromBW("020", "Delete Field"), "InsertField", "RemoveComponentFromCollection", New RDCommand.DeleteComponent(lCopy).GetParams))
+                RDReportCommon.OnElementChanged(RDCommon.RedrawMode.CellWithComponents Or RDCommon.RedrawMode.ComponentsTree, Me, New RDCommandObject(Me, RDCommon.GetTextFromBW("020", "Delete Field"), "InsertField", "RemoveField", New RDCommand.DeleteComponent(lCopy).GetParams))
             End If
         Catch ex As Exception
             Log.Trace.Exception(ex, Nothing)

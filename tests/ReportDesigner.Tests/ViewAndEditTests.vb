@@ -147,15 +147,26 @@ Public Class ViewAndEditTests
         NewStore()
         RunDesigner(Sub(d) d.Run(True), Sub(f)
                                             Assert.IsFalse(Item(f, "cmdUndo").Enabled)
+                                            ' the custom fields of the field catalogue list the report's texts
+                                            Dim lCustomFields As Func(Of Integer) = Function() CType(Friendly(Control, "trvwFieldCatalog"), RDTree).Nodes(0).Nodes.Count
                                             Pick(Cell(1, 2))
                                             Click(Item(f, "cmdInsertText"))
                                             Assert.AreEqual(1, Cell(1, 2).GetChildCollection.Count)
+                                            Assert.AreEqual(1, lCustomFields())
                                             Click(Item(f, "cmdUndo"))
                                             Assert.AreEqual(0, Cell(1, 2).GetChildCollection.Count)
+                                            Assert.AreEqual(0, lCustomFields())
                                             Assert.IsFalse(Item(f, "cmdUndo").Enabled)
                                             Assert.IsTrue(Item(f, "cmdRedo").Enabled)
                                             Click(Item(f, "cmdRedo"))
                                             Assert.AreEqual(1, Cell(1, 2).GetChildCollection.Count)
+                                            Assert.AreEqual(1, lCustomFields())
+                                            RDGridGlobals.RaiseEventComponentClicked(CType(Cell(1, 2).GetChildCollection.Item(1), RDCellComponent))
+                                            Settle(200)
+                                            Click(Item(f, "cmdDelete"))
+                                            Assert.AreEqual(0, lCustomFields())
+                                            Click(Item(f, "cmdUndo"))
+                                            Assert.AreEqual(1, lCustomFields())
                                         End Sub)
     End Sub
 
