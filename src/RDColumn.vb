@@ -749,6 +749,9 @@ Public Class RDColumn
                 'DeleteColumn will modify the CollOfCells thus we take positions from outside
                 lRow.DeleteColumn(lCell.PositionInCollection)
             Next
+            ' the rows that undo and redo put back have the old columns
+            Call RDUndoFrameWork.Clear()
+            Call OnUndoStackChanged()
             SuppressEvents = lOldSuppressEventsValue
 
             Call OnStopProcessing()
@@ -874,6 +877,9 @@ Public Class RDColumn
             ' cell.
             lRDRow.InsertColumn(pColPosition, iDirection, Width)
         Next
+        ' the rows that undo and redo put back have the old columns
+        Call RDUndoFrameWork.Clear()
+        Call OnUndoStackChanged()
     End Sub
 
     Private Sub UpdateMergesAndFireChange(ByVal lLastSuppressEvents As Boolean)

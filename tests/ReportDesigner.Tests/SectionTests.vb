@@ -321,6 +321,12 @@ Public Class SectionTests
     <Test>
     Public Sub InsertColumnsTakeTheWidthOfTheirColumn()
         Offline(Sub(f)
+            ' a row inserted and deleted first: undo would put back a row of the old columns
+            SelectIn(1, 2, 0, 2, 0)
+            Log.Trace.Unit.InputString = "1\below"
+            MenuClick(Cells(1), "Insert Rows")
+            SelectIn(1, 3, 0, 3, 0)
+            MenuClick(Cells(1), "Delete Row")
             SetWidths(1, 100, 80, 120, 130, 130)
             SelectIn(1, 0, 2, 0, 2)
             Log.Trace.Unit.InputString = "2\left"
@@ -334,6 +340,8 @@ Public Class SectionTests
             Dim lCells As RDCells = RDReportCommon.cRDRow(Block(1).GetRows(2)).getCells
             Assert.IsFalse(RDReportCommon.cRDCell(lCells(2)).HasComponents)
             Assert.AreEqual("Material.Text", RDReportCommon.cRDCell(lCells(4)).DisplayString)
+            Click(Cmd(f, "cmdUndo"))
+            Assert.AreEqual(lRow & " ; " & lRow & " ; " & lRow, Shape())
         End Sub)
     End Sub
 
