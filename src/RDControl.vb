@@ -2284,6 +2284,9 @@ Public Partial Class RDControl
 
                         ' delete block
                         mController.Report.DeleteBlock(lBlock)
+                        ' the undo and redo steps on the section's elements go with it
+                        RDUndoFrameWork.Clear()
+                        RDReportCommon.OnUndoStackChanged()
 
                         If myQuery IsNot Nothing Then
                             myQuery.DeleteFromCollection()

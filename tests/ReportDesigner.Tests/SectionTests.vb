@@ -242,6 +242,8 @@ Public Class SectionTests
         Offline(Sub(f)
             Click(Cmd(f, "cmdInsertSection"))
             Click(Cmd(f, "cmdInsertSection"))
+            SelectIn(3, 1, 1, 1, 1)
+            Click(Cmd(f, "cmdInsertText"))
             SelectIn(2, 1, 1, 1, 1)
             Answer("NO")
             Click(Cmd(f, "cmdDeleteSection"))
@@ -255,6 +257,8 @@ Public Class SectionTests
             Answer("YES")
             Click(Cmd(f, "cmdDeleteSection"))
             Assert.AreEqual("dynamic static", BlockTypes())
+            ' the text inserted there cannot be undone or redone into the deleted section
+            Assert.IsFalse(Cmd(f, "cmdUndo").Enabled)
             ' the grid's own menu asks, then Delete Section asks again
             SelectIn(1, 2, 2, 2, 2)
             Answer("YES", "YES")
