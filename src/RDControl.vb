@@ -170,8 +170,8 @@ Public Partial Class RDControl
             RaiseEvent NewReport()
             ' BlockingThread makes this full redraw run synchronously even when threads are
             ' enabled, so the trees are complete before the ruler unit is set. Page lays the page
-            ' out after the report's page setup.
-            mController_ElementChanged(RDCommon.RedrawMode.AllTrees Or RDCommon.RedrawMode.Grid Or RDCommon.RedrawMode.Properties Or RDCommon.RedrawMode.Page Or RDCommon.RedrawMode.BlockingThread, Nothing)
+            ' out after the report's page setup; Formats lists the new report's formats in the catalog.
+            mController_ElementChanged(RDCommon.RedrawMode.AllTrees Or RDCommon.RedrawMode.Grid Or RDCommon.RedrawMode.Properties Or RDCommon.RedrawMode.Page Or RDCommon.RedrawMode.Formats Or RDCommon.RedrawMode.BlockingThread, Nothing)
 
             Dim mUnit As RDRulerControl.enumScaleMode
 

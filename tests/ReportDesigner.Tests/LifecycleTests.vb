@@ -134,6 +134,11 @@ Public Class LifecycleTests
         Return String.Join(",", lColours.Distinct())
     End Function
 
+    ''' <summary>The number of formats the format catalogue lists (defaults and specific ones).</summary>
+    Private Shared Function CatalogueCount(ByVal f As RDfMain) As Integer
+        Return CType(GetType(RDControl).GetField("mHashtableForMergedFormats", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f.RDControl), SortedList).Count
+    End Function
+
     ''' <summary>Switches the stand-in's user (another user's session) for iBody, then back.</summary>
     Private Shared Sub AsUser(ByVal iUser As String, ByVal iBody As Action)
         Dim lUser As String = CommunicationFactory.SAPConnection.User
@@ -199,11 +204,22 @@ Public Class LifecycleTests
         Dim lSay As String = ""
         RunDesigner(Sub(d) d.Run(True),
                     Sub(f)
+                        ' a cell's own format is listed in the format catalogue, after New no more, after open again
+                        For Each lElement As Object In RDReportCommon.Elements.Values
+                            If TypeOf lElement Is RDCell AndAlso CType(lElement, RDCell).Components.Count > 0 Then
+                                CType(lElement, RDCell).Format.BackgroundColor = Color.Red
+                                Exit For
+                            End If
+                        Next
+                        RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formats)
+                        Assert.AreEqual(4, CatalogueCount(f))
                         PickFile(Path.Combine(lStore, "Reports", "ONE.xml"))
                         Click(f.cmdSaveToFile)
                         Click(f.cmdNew)
+                        Assert.AreEqual(3, CatalogueCount(f))
                         PickFile(Path.Combine(lStore, "Reports", "ONE_RD.xml"))
                         Click(f.cmdOpen)
+                        Assert.AreEqual(4, CatalogueCount(f))
                         StringAssert.EndsWith("[ONE_RD]", f.Text)
                         Assert.AreEqual("KM_ENTERPRISEREPORTING", QueryNames())
                         Assert.IsFalse(RDReportCommon.Report.IsNew)
