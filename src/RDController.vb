@@ -486,8 +486,8 @@ Public Class RDController
             lOpenSaveServices.B4HANA = CommunicationFactory.SAPConnection.B4HanaMode <> 0
             Dim lResult As OSOpenResult
 
-            ' During a trace run the recorded input replaces the dialog. Name and text each take
-            ' one input.
+            ' During a trace run the recorded input replaces the dialog. It gives the name; the
+            ' text comes from the query's definition.
             If Not RDCommon.Trace.Runner.TraceIsRunning Then
                 ' load Query
                 ' use the common Open/Save Services 
@@ -532,7 +532,7 @@ Public Class RDController
                 End If
             Else
                 eQueryName = Log.Trace.Unit.InputString
-                eQueryText = Log.Trace.Unit.InputString
+                eQueryText = ""
             End If
 
             RDReportCommon.SetMouseCursor(False)

@@ -231,6 +231,35 @@ Public Class ToolsAndTraceTests
         Assert.AreEqual(File.ReadAllText(Path.Combine(lFolder, "REFERENCES", "REPORT.xml")), File.ReadAllText(Path.Combine(lFolder, "OUTPUT", "REPORT.xml")))
     End Sub
 
+    ' R74 with D17 online: a recorded data provider is added again with its own text, not its name.
+    <Test>
+    Public Sub ReplayAddsTheRecordedDataProviderOnline()
+        mStore = NewStore(True)
+        Dim lSay As String = ""
+        Dim lText As String = ""
+        RunDesigner(Sub(d) d.Run(), Sub(f)
+                                        Click(f.cmdStartTrace)
+                                        Dim lAnswer As EventHandler = Sub(s, e)
+                                                                          CType(s, Form).Controls.Find("txtTechName", True)(0).Text = "RD_SALES_STRUCT"
+                                                                          CType(CType(s, Form).Controls.Find("btnOK", True)(0), Button).PerformClick()
+                                                                      End Sub
+                                        AddHandler StandInDialogs.DialogShown, lAnswer
+                                        Try
+                                            Item(f.RDControl.GetXPContextMenu(f.RDControl.MainDocument.MainPage), "Insert Dataprovider").PerformClick()
+                                        Finally
+                                            RemoveHandler StandInDialogs.DialogShown, lAnswer
+                                        End Try
+                                        Click(f.cmdStopTrace)
+                                        Log.Trace.Unit.InputString = Directory.GetFiles(Path.Combine(mStore, "Traces"), "*.trc", SearchOption.AllDirectories)(0)
+                                        Click(f.cmdRunTrace)
+                                        lSay = Log.Trace.Unit.SomethingToSay
+                                        lText = RDReportCommon.getFromQueryCollection(1).QueryText
+                                        Log.Trace.Unit.InputString = "NO"
+                                    End Sub)
+        StringAssert.StartsWith("TRACE OK", lSay)
+        Assert.AreEqual("Sales Structure", lText)
+    End Sub
+
     ' R74: a replay that differs from the reference is reported with its differences; the trace
     ' report's "Update References" then takes the new output as reference.
     <Test>
