@@ -32,8 +32,8 @@ Partial Public Class RDfPageSetup
     'initialize dialog controls
     Public Sub InitDlg(ByVal iPageSetup As RDReportCommon.RDPageSetup)
         ' pValueUpdate stays True while texts and values are loaded, so no field handler reacts.
-        ' CheckForDefinedPage runs only after the flag is cleared, since it does nothing while the
-        ' flag is set.
+        ' ChangeOrientation and CheckForDefinedPage run only after the flag is cleared, since they
+        ' do nothing while the flag is set.
         pValueUpdate = True
         pOldPageSetup = iPageSetup
 
@@ -75,6 +75,7 @@ Partial Public Class RDfPageSetup
 
         UpdateValues(iPageSetup)
         pValueUpdate = False
+        ChangeOrientation()
         CheckForDefinedPage()
     End Sub
 

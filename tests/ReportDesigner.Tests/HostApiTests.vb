@@ -55,6 +55,12 @@ Public Class HostApiTests
                                                                       lHeight = RDReportCommon.Report.PageSetup.HeightPixel
                                                                       lWidth = RDReportCommon.Report.PageSetup.WidthPixel
                                                                       Assert.IsFalse(RDReportCommon.Report.IsModified)
+                                                                      ' turned to landscape and back: the host reads the portrait page
+                                                                      For Each lBox As String In {"cbLandscape", "cbPortrait"}
+                                                                          OnModal(lBox)
+                                                                          Click(f.cmdPageSetup)
+                                                                      Next
+                                                                      Log.Trace.Unit.InputString = "NO"
                                                                   End Sub)
         Assert.AreEqual("RD_SALES_STRUCT", lQuery)
         Assert.AreEqual("HOSTREP", lDesigner.ReportName)
@@ -154,6 +160,22 @@ Public Class HostApiTests
         Finally
             RemoveHandler StandInDialogs.DialogShown, lAnswer
         End Try
+    End Sub
+
+    ''' <summary>Once the page setup dialog shows, checks its orientation box iBox and clicks OK.</summary>
+    Private Sub OnModal(ByVal iBox As String)
+        Dim lTimer As New System.Windows.Forms.Timer With {.Interval = 100}
+        AddHandler lTimer.Tick, Sub()
+                                    For Each lForm As Form In System.Windows.Forms.Application.OpenForms
+                                        If TypeOf lForm Is RDfPageSetup AndAlso lForm.Visible Then
+                                            lTimer.Dispose()
+                                            CType(lForm.Controls.Find(iBox, True)(0), CheckBox).Checked = True
+                                            CType(lForm, RDfPageSetup).btnOK.PerformClick()
+                                            Exit For
+                                        End If
+                                    Next
+                                End Sub
+        lTimer.Start()
     End Sub
 
     ''' <summary>Sets (or, with Nothing, removes) an app setting of the running program. Mono reads the
