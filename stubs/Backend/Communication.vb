@@ -240,7 +240,7 @@ Namespace dramevel.bi.et.Communication
             If Not CommunicationFactory.Connected Then Throw New CommunicationError("Not connected to the backend")
             Dim lServer As String = Setting("BACKEND_WEB_SERVER")
             If String.IsNullOrEmpty(lServer) Then lServer = "http://localhost:8000"
-            Return lServer.TrimEnd("/"c) & "/bw/" & iService & "?" & iQuery & "&sap-language=" & CurrentLanguage()
+            Return lServer.TrimEnd("/"c) & "/bw/" & iService & "?" & iQuery & "&language=" & CurrentLanguage()
         End Function
     End Class
 

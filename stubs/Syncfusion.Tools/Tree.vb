@@ -65,9 +65,10 @@ Namespace Syncfusion.Windows.Forms.Tools
         End Property
 
         Public Function Add(ByVal iNode As TreeNodeAdv) As Integer
-            If iNode.Parent IsNot Nothing OrElse iNode.TreeView IsNot Nothing Then iNode.Remove()
+            If iNode.Parent IsNot Nothing OrElse iNode.TreeView IsNot Nothing Then Removing(iNode.TreeView, Sub() iNode.Remove())
             Dim lIndex As Integer = mInner.Add(iNode)
             iNode.ApplyState()
+            If TypeOf iNode.TreeView Is TreeViewAdv Then CType(iNode.TreeView, TreeViewAdv).Added()
             Changed()
             Return lIndex
         End Function
@@ -79,8 +80,12 @@ Namespace Syncfusion.Windows.Forms.Tools
         End Sub
 
         Public Sub Clear()
-            mInner.Clear()
+            Removing(If(mOwner.TreeView, mOwner.RootOf), Sub() mInner.Clear())
             Changed()
+        End Sub
+
+        Private Shared Sub Removing(ByVal iTreeView As TreeView, ByVal iRemove As Action)
+            If TypeOf iTreeView Is TreeViewAdv Then CType(iTreeView, TreeViewAdv).Removing(iRemove) Else iRemove()
         End Sub
 
         ''' <summary>Sorts by the owner's SortType (Text) and SortOrder.</summary>
@@ -92,11 +97,13 @@ Namespace Syncfusion.Windows.Forms.Tools
             Next
             lNodes.Sort(Function(a, b) String.Compare(a.Text, b.Text, StringComparison.CurrentCulture))
             If mOwner.SortOrder = SortOrder.Descending Then lNodes.Reverse()
-            mInner.Clear()
+            Dim lTree As TreeView = If(mOwner.TreeView, mOwner.RootOf)
+            Removing(lTree, Sub() mInner.Clear())
             For Each lNode As TreeNodeAdv In lNodes
                 mInner.Add(lNode)
                 lNode.ApplyState()
             Next
+            If TypeOf lTree Is TreeViewAdv Then CType(lTree, TreeViewAdv).Added()
             Changed()
         End Sub
 
@@ -135,11 +142,15 @@ Namespace Syncfusion.Windows.Forms.Tools
             Text = iText
         End Sub
 
-        Friend Sub New(ByVal iText As String, ByVal iTreeNodes As TreeNodeCollection)
+        Friend Sub New(ByVal iText As String, ByVal iTree As TreeViewAdv, ByVal iTreeNodes As TreeNodeCollection)
             MyBase.New(iText)
             mNodes = New TreeNodeAdvCollection(iTreeNodes, Me)
             mExpanded = True
+            RootOf = iTree
         End Sub
+
+        ''' <summary>For the invisible Root: the tree whose top-level nodes are its children.</summary>
+        Friend RootOf As TreeViewAdv
 
         Public Shadows ReadOnly Property Nodes() As TreeNodeAdvCollection
             Get
@@ -294,7 +305,7 @@ Namespace Syncfusion.Windows.Forms.Tools
 
         Public Sub New()
             MyBase.New()
-            mRoot = New TreeNodeAdv("root", MyBase.Nodes)
+            mRoot = New TreeNodeAdv("root", Me, MyBase.Nodes)
         End Sub
 
         Public ReadOnly Property Root() As TreeNodeAdv
@@ -314,6 +325,7 @@ Namespace Syncfusion.Windows.Forms.Tools
                 Return TryCast(MyBase.SelectedNode, TreeNodeAdv)
             End Get
             Set(ByVal value As TreeNodeAdv)
+                mLostSelection = Nothing
                 MyBase.SelectedNode = value
             End Set
         End Property
@@ -390,8 +402,37 @@ Namespace Syncfusion.Windows.Forms.Tools
 
         Protected Overrides Sub OnAfterSelect(ByVal e As TreeViewEventArgs)
             MyBase.OnAfterSelect(e)
+            If mRestoring Then Exit Sub
+            mLostSelection = Nothing
             RaiseEvent AfterSelect(Me, e)
         End Sub
+
+        ''' <summary>
+        ''' Mono collapses and unselects the selected node when it or its parent is removed. The
+        ''' program takes its nodes out and adds them back on each redraw: a node keeps its Expanded
+        ''' state, and the selected one is selected again (with no AfterSelect) once it is back.
+        ''' </summary>
+        Friend Sub Removing(ByVal iRemove As Action)
+            Dim lSelected As TreeNode = MyBase.SelectedNode
+            mKeepExpandedState = True
+            Try
+                iRemove()
+            Finally
+                mKeepExpandedState = False
+            End Try
+            If lSelected IsNot Nothing AndAlso MyBase.SelectedNode Is Nothing Then mLostSelection = lSelected
+        End Sub
+
+        Friend Sub Added()
+            If mLostSelection Is Nothing OrElse mLostSelection.TreeView IsNot Me Then Exit Sub
+            mRestoring = True
+            MyBase.SelectedNode = mLostSelection
+            mRestoring = False
+            mLostSelection = Nothing
+        End Sub
+        Private mKeepExpandedState As Boolean
+        Private mLostSelection As TreeNode
+        Private mRestoring As Boolean
 
         ''' <summary>Getting the focus selects no node (Mono's tree selects its top node when none is selected).</summary>
         Protected Overrides Sub OnGotFocus(ByVal e As EventArgs)
@@ -413,7 +454,7 @@ Namespace Syncfusion.Windows.Forms.Tools
 
         Protected Overrides Sub OnAfterCollapse(ByVal e As TreeViewEventArgs)
             MyBase.OnAfterCollapse(e)
-            If TypeOf e.Node Is TreeNodeAdv Then CType(e.Node, TreeNodeAdv).SetExpandedFlag(False)
+            If TypeOf e.Node Is TreeNodeAdv AndAlso Not mKeepExpandedState Then CType(e.Node, TreeNodeAdv).SetExpandedFlag(False)
         End Sub
 
         Public Sub BeginInit() Implements ISupportInitialize.BeginInit

@@ -374,6 +374,26 @@ Public Class CellContentTests
                                         End Sub)
     End Sub
 
+    <Test>
+    Public Sub AClickOnAFieldAfterADropGivesItsOwnCellTheDeleteKey()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            DragField(f, Comp(CellAt(1, 3)), CellAt(1, 2))
+                                            ' a press on the field in a third cell: the grid sees it first, then the cell's picture
+                                            Dim lCell As RDCell = CellAt(3, 4)
+                                            Dim lLabel As RDHierCellLabel = Find(Of RDHierCellLabel)(f, Function(l) l.Cell Is lCell)
+                                            Dim lPress As System.Windows.Forms.Message = System.Windows.Forms.Message.Create(lLabel.pctContent.Handle, &H201, IntPtr.Zero, IntPtr.Zero)
+                                            CType(GridOf(f, lCell).GridControl1, IMessageFilter).PreFilterMessage(lPress)
+                                            Raise(lLabel.pctContent, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, lLabel.Width \ 2, lLabel.Height \ 2, 0))
+                                            Settle(200)
+                                            Log.Trace.Unit.InputString = "YES"
+                                            KeyOnGrid(f, lCell, Keys.Delete)
+                                            Assert.AreEqual(0, lCell.Components.Count)
+                                            Click(f.cmdUndo)
+                                            Assert.AreEqual("Quantity", lCell.DisplayString)
+                                        End Sub)
+    End Sub
+
     ''' <summary>Inserts a text into the cell (after its fields) and shows its text property panel.</summary>
     Private Shared Function NewText(ByVal f As RDfMain, ByVal iCell As RDCell, ByVal iText As String) As RDPropertyCellCompText
         SelectCell(f, iCell)

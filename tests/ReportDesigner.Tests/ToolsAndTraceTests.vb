@@ -123,7 +123,7 @@ Public Class ToolsAndTraceTests
                                         Click(f.cmdLaunchBroadcaster)
                                     End Sub)
         StringAssert.Contains("/bw/broadcaster?type=BiReport3&object=RD_TOOLS4&START_WIZARD=X&DISTRIBUTION_TYPE=PCD_EXPORT&", Launched(0))
-        StringAssert.Contains("/bw/broadcaster?type=BiReport3&object=RD_TOOLS4&sap-language=", Launched(1))
+        StringAssert.Contains("/bw/broadcaster?type=BiReport3&object=RD_TOOLS4&language=", Launched(1))
     End Sub
 
     ' T27: the query designer opens the query of the report's data provider; where it is not

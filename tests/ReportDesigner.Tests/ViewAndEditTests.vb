@@ -409,6 +409,29 @@ Public Class ViewAndEditTests
                                         End Sub)
     End Sub
 
+    <Test>
+    Public Sub TheReportTreeKeepsAnExpandedNodeAndShowsTheSelectionAfterAClick()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Dim lTree As RDTree = CType(Friendly(Control, "trvwReport"), RDTreeEnhanced).InternalTreeView
+                                            Dim lGroup As TreeNodeAdv = CType(RDReportCommon.Report.Blocks.GetByIndex(0), RDBlock).GetTreenode.Nodes(0)
+                                            ' opened with its +/-, then clicked: the click redraws the tree (out of unit-test
+                                            ' mode, where the grid would turn the group into a range of rows)
+                                            lGroup.Expand()
+                                            Dim lAt As Point = lGroup.Bounds.Location + New Size(5, 5)
+                                            Log.Trace.UnitTestsMode = False
+                                            Try
+                                                Raise(lTree, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, lAt.X, lAt.Y, 0))
+                                                Raise(lTree, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, lAt.X, lAt.Y, 0))
+                                            Finally
+                                                Log.Trace.UnitTestsMode = True
+                                            End Try
+                                            Assert.IsInstanceOf(Of RDGroup)(Control.MainDocument.CurrentSelection.RDElement)
+                                            Assert.IsTrue(lGroup.IsExpanded, "still expanded")
+                                            Assert.AreSame(lGroup, CType(lTree, TreeView).SelectedNode, "selected in the tree")
+                                        End Sub)
+    End Sub
+
     Private Shared Function FindControl(Of T As Control)(ByVal iParent As Control, ByVal iMatch As Func(Of T, Boolean)) As T
         For Each lChild As Control In iParent.Controls
             Dim lHit As T = TryCast(lChild, T)
