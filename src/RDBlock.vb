@@ -636,6 +636,13 @@ Public Class RDBlock
         End Get
     End Property
 
+    ''' <summary>Undo and redo of a format command: each cell, keyed by its Guid, gets its format.</summary>
+    Public Sub SetFormats(ByVal iFormats As RDFormats)
+        For Each lEntry As DictionaryEntry In iFormats
+            RDReportCommon.cRDCell(RDReportCommon.Elements(lEntry.Key)).Format = CType(lEntry.Value, RDFormat)
+        Next
+    End Sub
+
     Public Overrides ReadOnly Property SectionType() As String
         Get
             Return Nothing

@@ -701,6 +701,8 @@ Public Class RDCell
     ''' </summary>
     Public Sub DeleteField(ByVal iComponent As RDCellComponent, ByVal iRedraw As Boolean)
         Try
+            ' a field of another cell is left alone, and no undo step is recorded
+            If pComponents.GetKeyByGuid(iComponent.Guid) Is Nothing Then Exit Sub
             Dim lCopy As RDCellComponent = Nothing
             If iRedraw Then lCopy = CType(iComponent.Clone(), RDCellComponent)
             ' the copy is listed in the field catalogue only once an undo puts it back

@@ -64,9 +64,9 @@ Public Class RDCommandObject
       lCounter += 1
     Next lParam
     Try
-      ' With DeclaredOnly, the method must be declared on the type returned by GetTypeofMe. A
-      ' method that is only inherited from a base type is not found.
-      lType.InvokeMember(pUndoOperation, Reflection.BindingFlags.DeclaredOnly Or _
+      ' The method may be declared on the type returned by GetTypeofMe or inherited (a name is
+      ' kept by RDbElement).
+      lType.InvokeMember(pUndoOperation, _
           Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or _
           Reflection.BindingFlags.Instance Or Reflection.BindingFlags.InvokeMethod, _
                 Nothing, pElement, lParams)
@@ -90,7 +90,7 @@ Public Class RDCommandObject
     Next lParam
     ' Call Method
     Try
-      lType.InvokeMember(pRedoOperation, Reflection.BindingFlags.DeclaredOnly Or _
+      lType.InvokeMember(pRedoOperation, _
           Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or _
           Reflection.BindingFlags.Instance Or Reflection.BindingFlags.InvokeMethod, _
                 Nothing, pElement, lParams)

@@ -2992,6 +2992,7 @@ Public Partial Class RDControl
             Debug.Fail("current does not have text format")
             Exit Sub
         End If
+        Dim lUndo As RDReportCommon.RDCommandParams = FormatUndoParams(lRDSelection)
 
         Select Case iTextFormat
             Case "bold"
@@ -3017,7 +3018,7 @@ Public Partial Class RDControl
         End Select
         ' Format change could change the cell height.
         lFormat.CheckIfAllowedAndInform()
-        RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, Nothing)
+        RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, FormatCommand(lRDSelection, lUndo, lFormat.UndoString))
     End Sub
 
     Public Sub FormatColor(ByVal iCmdId As String)
@@ -3031,6 +3032,7 @@ Public Partial Class RDControl
 
             Dim lRDSelection As RDSelection = Me.mMainDocument.CurrentSelection
             If lRDSelection Is Nothing Then Exit Sub
+            Dim lUndo As RDReportCommon.RDCommandParams
 
             If iCmdId = "cmdFillColor" Then
                 Dim myVisibleColor As Color = lRDSelection.VisibleFormat.BackgroundColor
@@ -3042,6 +3044,7 @@ Public Partial Class RDControl
                     Exit Sub
                 End If
                 Dim lFormat As RDFormat = lRDSelection.FormatForToolbarCommands
+                lUndo = FormatUndoParams(lRDSelection)
                 lFormat.UndoString = "Background Color"
                 lFormat.BackgroundColor = lColor
             ElseIf iCmdId = "cmdFontColor" Then
@@ -3052,13 +3055,14 @@ Public Partial Class RDControl
                     Exit Sub
                 End If
                 Dim lFormat As RDFormat = lRDSelection.FormatForToolbarCommands
+                lUndo = FormatUndoParams(lRDSelection)
                 lFormat.UndoString = "Background Color"
                 lFormat.TextColor = lColor
             End If
 
             'Format change could change the cell height.
 
-            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, Nothing)
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, FormatCommand(lRDSelection, lUndo, "Background Color"))
 
         Catch ex As Exception
             Debug.Exception(ex)
@@ -3075,10 +3079,11 @@ Public Partial Class RDControl
 
             Dim lFormat As Object
             lFormat = lRDSelection.FormatForToolbarCommands
+            Dim lUndo As RDReportCommon.RDCommandParams = FormatUndoParams(lRDSelection)
             CType(lFormat, RDFormat).UndoString = "Horizontal Alignment"
             CType(lFormat, RDFormat).HorizontalAlign = iHorizontalAlignment
 
-            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, Nothing)
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, FormatCommand(lRDSelection, lUndo, lFormat.UndoString))
         Catch ex As Exception
             Debug.Exception(ex)
         End Try
@@ -3092,15 +3097,51 @@ Public Partial Class RDControl
             If lRDSelection Is Nothing Then Exit Sub
 
             Dim lFormat As RDFormat = lRDSelection.FormatForToolbarCommands
+            Dim lUndo As RDReportCommon.RDCommandParams = FormatUndoParams(lRDSelection)
 
             lFormat.UndoString = "Vertical Alignment"
             lFormat.VerticalAlign = iVerticalAlignment
 
-            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, Nothing)
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, FormatCommand(lRDSelection, lUndo, lFormat.UndoString))
         Catch ex As Exception
             Debug.Exception(ex)
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' The formats of the selection's cells before a format command, keyed by the cells' Guids
+    ''' (RDCommand.SetFormat reads each cell's visible format).
+    ''' </summary>
+    Private Shared Function FormatUndoParams(ByVal iSelection As RDSelection) As RDReportCommon.RDCommandParams
+        Dim lCells As New RDCells
+        CollectCells(If(iSelection.Type = RDSelection.myType.NonContiguous, iSelection, iSelection.RDElement), lCells)
+        Return New RDCommand.SetFormat(lCells, Nothing).GetParams
+    End Function
+
+    ''' <summary>
+    ''' The undo step of a format command once it is applied: undo gives the cells their formats
+    ''' from before, redo the ones they have now. A selection without cells (a field) gets none.
+    ''' </summary>
+    Private Shared Function FormatCommand(ByVal iSelection As RDSelection, ByVal iUndo As RDReportCommon.RDCommandParams, ByVal iName As String) As RDCommandObject
+        If iUndo.UndoParams Is Nothing OrElse CType(iUndo.UndoParams(1), RDParameter).Value.Count = 0 Then Return Nothing
+        iUndo.RedoParams = FormatUndoParams(iSelection).UndoParams
+        Return New RDCommandObject(iSelection.GetCorrespondingBlock, iName, "SetFormats", "SetFormats", iUndo)
+    End Function
+
+    ''' <summary>The cells of an element, down its children (a group's head and foot through its rows).</summary>
+    Private Shared Sub CollectCells(ByVal iElement As IRD_Element, ByVal eCells As RDCells)
+        If TypeOf iElement Is RDCell Then
+            If Not eCells.ContainsKey(iElement.Guid) Then eCells.Add(iElement.Guid, iElement)
+        ElseIf TypeOf iElement Is RDGroup Then
+            For Each lRow As IRD_Element In iElement.GetRows.Values
+                CollectCells(lRow, eCells)
+            Next
+        ElseIf iElement IsNot Nothing AndAlso iElement.GetChildCollection IsNot Nothing Then
+            For Each lChild As IRD_Element In CType(iElement.GetChildCollection, SortedList).Values
+                CollectCells(lChild, eCells)
+            Next
+        End If
     End Sub
 
     Public Sub FormatSetBorder(ByVal iBorderOrientation As RDReportCommon.eBorderOrientation)

@@ -226,9 +226,10 @@ Partial Public Class RDPropertyRDbElement
             ' differs from the current name, so no change event is raised for an unchanged name.
             If Not Me.txtName.ReadOnly Then
                 If Not Me.txtName.Text = Me.pRDbElement.Name Then
+                    Dim lCommand As New RDCommandObject(pRDbElement, RDCommon.GetTextFromBW("401", "Name"), "set_Name", "set_Name", New RDCommand.SetName(pRDbElement.Name, txtName.Text).GetParams)
                     Me.pRDbElement.Name = Me.txtName.Text
                     ' The redraw flags combine to 262.
-                    RDReportCommon.OnElementChanged(CType(256 Or 4 Or 2, RDCommon.RedrawMode), pRDbElement, Nothing)
+                    RDReportCommon.OnElementChanged(CType(256 Or 4 Or 2, RDCommon.RedrawMode), pRDbElement, lCommand)
                 End If
             End If
         End If
@@ -239,8 +240,9 @@ Partial Public Class RDPropertyRDbElement
         If Not RDCommon.SuppressEvents Then
             If Not Me.txtName.ReadOnly Then
                 If Not Me.txtName.Text = Me.pRDbElement.Name Then
+                    Dim lCommand As New RDCommandObject(pRDbElement, RDCommon.GetTextFromBW("401", "Name"), "set_Name", "set_Name", New RDCommand.SetName(pRDbElement.Name, txtName.Text).GetParams)
                     Me.pRDbElement.Name = Me.txtName.Text
-                    RDReportCommon.OnElementChanged(CType(256 Or 4 Or 2, RDCommon.RedrawMode), pRDbElement, Nothing)
+                    RDReportCommon.OnElementChanged(CType(256 Or 4 Or 2, RDCommon.RedrawMode), pRDbElement, lCommand)
                 End If
             End If
         End If

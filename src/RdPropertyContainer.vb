@@ -36,6 +36,9 @@ Partial Public Class RdPropertyContainer
             '' um scrollen zu vermeiden: ############################
             pPropertyControl.UpdateFormatView()
             ''#######################################################
+            ' A name that an undo or redo gave back is shown, so leaving the box does not set the
+            ' old text again.
+            If Not pPropertyControl.txtName.ReadOnly Then pPropertyControl.txtName.Text = iRDElement.Name
             Exit Sub
 
         End If

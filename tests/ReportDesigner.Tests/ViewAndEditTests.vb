@@ -209,6 +209,63 @@ Public Class ViewAndEditTests
                                             Assert.AreEqual(40, lRow.Height)
                                         End Sub)
     End Sub
+
+    <Test>
+    Public Sub DeletingAFieldFromACellItIsNotInChangesNothing()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Dim lField As RDCellComponent = CType(Cell(2, 3).GetChildCollection.Item(1), RDCellComponent)
+                                            Cell(2, 4).DeleteChild(lField)
+                                            Settle(200)
+                                            Assert.AreEqual(0, RDUndoFrameWork.UndoList.Count)
+                                            Assert.AreSame(Cell(2, 3), lField.Parent)
+                                            Assert.IsTrue(RDReportCommon.Elements.ContainsKey(lField.Guid))
+                                        End Sub)
+    End Sub
+
+    <Test>
+    Public Sub ToolbarFormatsAreUndoneAndRedoneStepByStep()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Pick(Cell(2, 2))
+                                            Dim lAlign As RDCellStyle.eHAlignVal = Cell(2, 2).VisibleFormat.HorizontalAlign
+                                            Click(Item(f, "cmdBold"))
+                                            Click(Item(f, "cmdAlignRight"))
+                                            Assert.AreEqual("Horizontal Alignment", CType(RDUndoFrameWork.UndoList(0), RDCommandObject).Operation)
+                                            Assert.AreEqual("not bold", CType(RDUndoFrameWork.UndoList(1), RDCommandObject).Operation)
+                                            Click(Item(f, "cmdUndo"))
+                                            Assert.AreEqual(lAlign, Cell(2, 2).VisibleFormat.HorizontalAlign)
+                                            Assert.AreEqual(RDTextStyle.eFontWeight.Bold, Cell(2, 2).VisibleFormat.FontWeight)
+                                            Click(Item(f, "cmdUndo"))
+                                            Assert.AreEqual(RDTextStyle.eFontWeight.Normal, Cell(2, 2).VisibleFormat.FontWeight)
+                                            Click(Item(f, "cmdRedo"))
+                                            Click(Item(f, "cmdRedo"))
+                                            Assert.AreEqual(RDCellStyle.eHAlignVal.Right, Cell(2, 2).VisibleFormat.HorizontalAlign)
+                                            Assert.AreEqual(RDTextStyle.eFontWeight.Bold, Cell(2, 2).VisibleFormat.FontWeight)
+                                        End Sub)
+    End Sub
+
+    <Test>
+    Public Sub RenamingASectionInItsPanelIsAnUndoStep()
+        NewStore()
+        RunDesigner(Sub(d) d.Run(True), Sub(f)
+                                            Click(Item(f, "cmdInsertSection"))
+                                            Dim lBlock As RDBlock = CType(RDReportCommon.Report.Blocks.GetByIndex(1), RDBlock)
+                                            Pick(lBlock)
+                                            ' moved by its position box, the section can be renamed there
+                                            CType(PanelControl("numPosition"), NumericUpDown).Value = 1
+                                            Dim lOld As String = lBlock.Name
+                                            Dim lName As TextBox = CType(PanelControl("txtName"), TextBox)
+                                            lName.Text = "Intro"
+                                            Raise(lName, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+                                            Assert.AreEqual("Intro", lBlock.Name)
+                                            Click(Item(f, "cmdUndo"))
+                                            Assert.AreEqual(lOld, lBlock.Name)
+                                            Assert.AreEqual(lOld, lName.Text, "the panel shows the name again")
+                                            Click(Item(f, "cmdRedo"))
+                                            Assert.AreEqual("Intro", lBlock.Name)
+                                        End Sub)
+    End Sub
 #End Region
 
 #Region "V66-V70 Views, selection, properties, status bar, ruler"
