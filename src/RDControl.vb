@@ -3111,11 +3111,12 @@ Public Partial Class RDControl
 
     ''' <summary>
     ''' The formats of the selection's cells before a format command, keyed by the cells' Guids
-    ''' (RDCommand.SetFormat reads each cell's visible format).
+    ''' (RDCommand.SetFormat reads each cell's visible format); empty for a selection without cells.
     ''' </summary>
     Private Shared Function FormatUndoParams(ByVal iSelection As RDSelection) As RDReportCommon.RDCommandParams
         Dim lCells As New RDCells
         CollectCells(If(iSelection.Type = RDSelection.myType.NonContiguous, iSelection, iSelection.RDElement), lCells)
+        If lCells.Count = 0 Then Return Nothing
         Return New RDCommand.SetFormat(lCells, Nothing).GetParams
     End Function
 
@@ -3124,7 +3125,7 @@ Public Partial Class RDControl
     ''' from before, redo the ones they have now. A selection without cells (a field) gets none.
     ''' </summary>
     Private Shared Function FormatCommand(ByVal iSelection As RDSelection, ByVal iUndo As RDReportCommon.RDCommandParams, ByVal iName As String) As RDCommandObject
-        If iUndo.UndoParams Is Nothing OrElse CType(iUndo.UndoParams(1), RDParameter).Value.Count = 0 Then Return Nothing
+        If iUndo.UndoParams Is Nothing Then Return Nothing
         iUndo.RedoParams = FormatUndoParams(iSelection).UndoParams
         Return New RDCommandObject(iSelection.GetCorrespondingBlock, iName, "SetFormats", "SetFormats", iUndo)
     End Function

@@ -80,9 +80,16 @@ Namespace Syncfusion.Windows.Forms.Tools
         End Sub
 
         Public Sub Clear()
-            Removing(If(mOwner.TreeView, mOwner.RootOf), Sub() mInner.Clear())
+            Removing(Tree, Sub() mInner.Clear())
             Changed()
         End Sub
+
+        ''' <summary>The tree the owner's children are shown in (the owner is its Root or a node in it).</summary>
+        Private ReadOnly Property Tree() As TreeView
+            Get
+                Return If(mOwner.TreeView, mOwner.RootOf)
+            End Get
+        End Property
 
         Private Shared Sub Removing(ByVal iTreeView As TreeView, ByVal iRemove As Action)
             If TypeOf iTreeView Is TreeViewAdv Then CType(iTreeView, TreeViewAdv).Removing(iRemove) Else iRemove()
@@ -97,13 +104,12 @@ Namespace Syncfusion.Windows.Forms.Tools
             Next
             lNodes.Sort(Function(a, b) String.Compare(a.Text, b.Text, StringComparison.CurrentCulture))
             If mOwner.SortOrder = SortOrder.Descending Then lNodes.Reverse()
-            Dim lTree As TreeView = If(mOwner.TreeView, mOwner.RootOf)
-            Removing(lTree, Sub() mInner.Clear())
+            Removing(Tree, Sub() mInner.Clear())
             For Each lNode As TreeNodeAdv In lNodes
                 mInner.Add(lNode)
                 lNode.ApplyState()
             Next
-            If TypeOf lTree Is TreeViewAdv Then CType(lTree, TreeViewAdv).Added()
+            If TypeOf Tree Is TreeViewAdv Then CType(Tree, TreeViewAdv).Added()
             Changed()
         End Sub
 
