@@ -48,7 +48,7 @@ Public Class Message
             lMsgBoxResult = MsgBox(lMessage, MsgBoxStyle.OkOnly Or MsgBoxStyle.Exclamation, lTitle)
         End If
         If (RDCommon.Trace.Recorder.RecordTrace) Then
-            Log.Trace.Unit.SomethingToSay = "ERROR: " & lTitle & "-" & lMessage
+            Log.Trace.Unit.SomethingToSay = "WARNING: " & lTitle & "-" & lMessage
         End If
         Return lMsgBoxResult
     End Function 'Warning
@@ -62,7 +62,7 @@ Public Class Message
             lMsgBoxResult = MsgBox(lMessage, MsgBoxStyle.OkOnly Or MsgBoxStyle.Information, lTitle)
         End If
         If (RDCommon.Trace.Recorder.RecordTrace) Then
-            Log.Trace.Unit.SomethingToSay = "ERROR: " & lTitle & "-" & lMessage
+            Log.Trace.Unit.SomethingToSay = "INFO: " & lTitle & "-" & lMessage
         End If
         Return lMsgBoxResult
     End Function 'Info
@@ -88,7 +88,7 @@ Public Class Message
             ' The recorder stores the answer that is returned, whether it was scripted or
             ' typed.
             RDCommon.Trace.Recorder.AddTraceInfo(lString)
-            Log.Trace.Unit.SomethingToSay = "INPUT: " & lTitle & "-" & lMessage & "-" & Log.Trace.Unit.InputString
+            Log.Trace.Unit.SomethingToSay = "INPUT: " & lTitle & "-" & lMessage & "-" & lString
         End If
         Return lString
     End Function 'Input
