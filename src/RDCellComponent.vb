@@ -920,6 +920,7 @@ Public Class RDCellComponent
 
             Case eComponentType.ExpanderImage
                 Log.Debug.Fail("component type 'Expander Image' is removed", "")
+                Return
 
 
             Case eComponentType.Image
@@ -1683,7 +1684,9 @@ Public Class RDCellComponent
                     If Type = eComponentType.ExpanderImage Then
                         Log.Trace.Assert(CellContext IsNot Nothing, "No information provided")
                         'Context can be null when element is deleted
-                        xmlCMP.AppendChild(pCellContext.GetSerializedNode)
+                        If pCellContext IsNot Nothing Then
+                            xmlCMP.AppendChild(pCellContext.GetSerializedNode)
+                        End If
                     ElseIf Type = eComponentType.BWChart Then
 
                         If CellContext IsNot Nothing Then
