@@ -570,7 +570,7 @@ Partial Public Class RDCellStyle
                 Case eVAlignVal.Bottom
                     lRetVal = lRetVal & RDCommon.GetTextFromBW("450", "Bottom", "", "", "", "")
                 Case eVAlignVal.Middle
-                    lRetVal = lRetVal & RDCommon.GetTextFromBW("337", "Middle", "", "", "", "")
+                    lRetVal = lRetVal & RDCommon.GetTextFromBW("340", "Middle", "", "", "", "")
                 Case eVAlignVal.Top
                     lRetVal = lRetVal & RDCommon.GetTextFromBW("449", "Top", "", "", "", "")
                 Case Else
