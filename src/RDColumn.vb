@@ -799,53 +799,54 @@ Public Class RDColumn
     Private Sub InsertColumns(ByVal sender As Object, ByVal e As System.EventArgs)
         Try
 
-            Dim lFRMInsertRowsCols As New frmInsertRowsCols
-            lFRMInsertRowsCols.InsertionType = frmInsertRowsCols.eInsertionType.Columns
-            Dim lDialogResult As DialogResult = DialogResult.OK
-            ' In unit test mode no dialog is shown. The form is filled by ProcessOffline, and the
-            ' result stays OK so the insert still runs.
-            If Not Log.Trace.UnitTestsMode Then
-                lDialogResult = lFRMInsertRowsCols.ShowDialog(Controller.RDControl)
-            Else
-                lFRMInsertRowsCols.ProcessOffline()
-            End If
-
-            If lDialogResult = DialogResult.OK Then
-                Dim lOldSuppressEventsValue As Boolean = SuppressEvents
-                SuppressEvents = True
-
-                Dim lNumberOfCols As Integer = 2
-                Dim lDirection As InsertDirection = InsertDirection.Below
-
-                lNumberOfCols = lFRMInsertRowsCols.NumberOfRowsCols
-                lDirection = lFRMInsertRowsCols.Direction
-                Log.Trace.Assert(lDirection = InsertDirection.Left OrElse lDirection = InsertDirection.Right, "No information provided")
-
-                ' A count of zero or less inserts nothing and returns.
-                If lNumberOfCols <= 0 Then
-                    Log.Debug.Fail("how possible?")
-                    Exit Sub
+            Using lFRMInsertRowsCols As New frmInsertRowsCols
+                lFRMInsertRowsCols.InsertionType = frmInsertRowsCols.eInsertionType.Columns
+                Dim lDialogResult As DialogResult = DialogResult.OK
+                ' In unit test mode no dialog is shown. The form is filled by ProcessOffline, and the
+                ' result stays OK so the insert still runs.
+                If Not Log.Trace.UnitTestsMode Then
+                    lDialogResult = lFRMInsertRowsCols.ShowDialog(Controller.RDControl)
+                Else
+                    lFRMInsertRowsCols.ProcessOffline()
                 End If
 
-                Call OnStartProcessing()
-                Dim i As Integer
-                ' Each pass inserts relative to the same pColPosition. For N columns the new
-                ' columns end up next to each other, all on the chosen side of this column.
-                For i = 1 To lNumberOfCols Step 1
-                    Call InsertColumn(lDirection)
-                Next i
-                Call OnStopProcessing()
+                If lDialogResult = DialogResult.OK Then
+                    Dim lOldSuppressEventsValue As Boolean = SuppressEvents
+                    SuppressEvents = True
 
-                Call OnClearSelection()
-                Call UpdateMergesAndFireChange(lOldSuppressEventsValue)
+                    Dim lNumberOfCols As Integer = 2
+                    Dim lDirection As InsertDirection = InsertDirection.Below
 
-            ElseIf lDialogResult = DialogResult.Cancel Then
-                'do nothing
-                Exit Sub
-            Else
-                Log.Trace.Fail("NI")
-                Exit Sub
-            End If
+                    lNumberOfCols = lFRMInsertRowsCols.NumberOfRowsCols
+                    lDirection = lFRMInsertRowsCols.Direction
+                    Log.Trace.Assert(lDirection = InsertDirection.Left OrElse lDirection = InsertDirection.Right, "No information provided")
+
+                    ' A count of zero or less inserts nothing and returns.
+                    If lNumberOfCols <= 0 Then
+                        Log.Debug.Fail("how possible?")
+                        Exit Sub
+                    End If
+
+                    Call OnStartProcessing()
+                    Dim i As Integer
+                    ' Each pass inserts relative to the same pColPosition. For N columns the new
+                    ' columns end up next to each other, all on the chosen side of this column.
+                    For i = 1 To lNumberOfCols Step 1
+                        Call InsertColumn(lDirection)
+                    Next i
+                    Call OnStopProcessing()
+
+                    Call OnClearSelection()
+                    Call UpdateMergesAndFireChange(lOldSuppressEventsValue)
+
+                ElseIf lDialogResult = DialogResult.Cancel Then
+                    'do nothing
+                    Exit Sub
+                Else
+                    Log.Trace.Fail("NI")
+                    Exit Sub
+                End If
+            End Using
         Catch ex As Exception
             Log.Trace.Exception(ex)
         End Try
