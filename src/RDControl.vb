@@ -250,6 +250,8 @@ Public Partial Class RDControl
     Public Sub OnElementChanged(ByVal iRedrawmode As RDCommon.RedrawMode, ByVal iElement As IRD_Element,
                                 ByVal iCommand As RDCommandObject)
         Dim oldSup As Boolean
+        Dim lSupRaised As Boolean = False
+        Dim lLayoutSuspended As Boolean = False
 
         Try
             ' Requests queued by the thread controller can arrive after the control has been
@@ -262,6 +264,7 @@ Public Partial Class RDControl
             ' before ElementChanged is raised, so listeners run with the caller's setting.
             oldSup = RDCommon.SuppressEvents
             RDCommon.SuppressEvents = True
+            lSupRaised = True
 
             If TypeOf iElement Is RDCell Then
                 Debug.Assert(Not (RDReportCommon.cRDCell(iElement).isMergedFollow), "This cell cannot be technically updated!")
@@ -328,6 +331,7 @@ Public Partial Class RDControl
             End If
 
             Me.SuspendLayout()
+            lLayoutSuspended = True
             If (iRedrawmode And RDCommon.RedrawMode.Grid) = RDCommon.RedrawMode.Grid Then
                 If (iRedrawmode And RDCommon.RedrawMode.RowHeightChanged) = RDCommon.RedrawMode.RowHeightChanged Then
                     ' RowHeightChanged only works when iElement is the block whose row heights
@@ -353,7 +357,9 @@ Public Partial Class RDControl
 
             ' Restore the setting for the SuppressEvents
             RDCommon.SuppressEvents = oldSup
+            lSupRaised = False
             Me.ResumeLayout()
+            lLayoutSuspended = False
 
             ' select current element
             If iElement Is Nothing Then
@@ -367,6 +373,8 @@ Public Partial Class RDControl
 
         Catch ex As Exception
             Debug.Exception(ex)
+            If lSupRaised Then RDCommon.SuppressEvents = oldSup
+            If lLayoutSuspended Then Me.ResumeLayout()
         End Try
 
     End Sub
@@ -854,8 +862,8 @@ Public Partial Class RDControl
             If Not TypeOf iSelectedNode.Tag Is RDbElement Then
 
                 'reset context menu of explorer trees
-                If TypeOf Me.trvwReport.SelectedNode.Tag Is String Then
-                    Select Case CType(Me.trvwReport.SelectedNode.Tag, String)
+                If TypeOf iSelectedNode.Tag Is String Then
+                    Select Case CType(iSelectedNode.Tag, String)
                         Case "ROOT"
                             RDReportCommon.Controller.RDControl.SetXPContextMenu(trvwReport, Nothing)
                             Exit Sub
@@ -1455,8 +1463,6 @@ Public Partial Class RDControl
                 End If
 
 
-                Me.sgrdFormat.EndUpdate()
-                Me.sgrdFormat.ResumeLayout()
             Catch ex As Exception
                 ' Errors raised while the control is being disposed are dropped.
                 If Controller.RDControl.Disposing Then Exit Sub
@@ -1471,6 +1477,9 @@ Public Partial Class RDControl
                     Me.mNumberOfExceptionsInUnitTestMode += 1
                 End If
 
+            Finally
+                Me.sgrdFormat.EndUpdate()
+                Me.sgrdFormat.ResumeLayout()
             End Try
 
         End If 'not suppress events
@@ -1703,10 +1712,10 @@ Public Partial Class RDControl
             Catch ex As Exception
             End Try
 
-            Me.trvwFieldCatalog.EndUpdate()
-
         Catch ex As Exception
             Debug.Exception(ex)
+        Finally
+            Me.trvwFieldCatalog.EndUpdate()
         End Try
 
     End Sub
@@ -2440,7 +2449,7 @@ Public Partial Class RDControl
                 SelectedElement = RDSelection.GetChildCollection.Item(1)
             End If
             If TypeOf SelectedElement Is RDSection Then
-                lSectionToInsertRulesTo = RDReportCommon.cRDSection(RDSelection.RDElement)
+                lSectionToInsertRulesTo = RDReportCommon.cRDSection(SelectedElement)
             Else
                 If TypeOf SelectedElement Is RDRowpattern Then
                     lSectionToInsertRulesTo = RDReportCommon.cRDSection(SelectedElement.Parent)
@@ -3056,13 +3065,13 @@ Public Partial Class RDControl
                 End If
                 Dim lFormat As RDFormat = lRDSelection.FormatForToolbarCommands
                 lUndo = FormatUndoParams(lRDSelection)
-                lFormat.UndoString = "Background Color"
+                lFormat.UndoString = "Text Color"
                 lFormat.TextColor = lColor
             End If
 
             'Format change could change the cell height.
 
-            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, FormatCommand(lRDSelection, lUndo, "Background Color"))
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, FormatCommand(lRDSelection, lUndo, If(iCmdId = "cmdFontColor", "Text Color", "Background Color")))
 
         Catch ex As Exception
             Debug.Exception(ex)

@@ -237,6 +237,7 @@ Public Class FormattingTests
             PickColor(Item(f, "cmdFillColor"), "#FF0000")
             SelectRange(f, 1, 1, 2, 3)
             PickColor(Item(f, "cmdFontColor"), "#0000FF")
+            Assert.AreEqual("Text Color", CType(RDUndoFrameWork.UndoList(0), RDCommandObject).Operation)
             PickColor(Item(f, "cmdFillColor"), "")
             SelectRange(f, 3, 0, 3, 5)
             PickColor(MenuItem(GridMenu(f), "Text Format", "Text Background"), "#00FF00")
