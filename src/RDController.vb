@@ -502,6 +502,7 @@ Public Class RDController
                                                                          "Select Dataprovider"))
                 Catch ex As Exception
                     Log.Trace.Exception(ex, "Open Save Services Failure")
+                    RDReportCommon.SetMouseCursor(False)
                     Return False
                 End Try
 
@@ -513,11 +514,13 @@ Public Class RDController
                     If lResult.SelectedObjectInfo.ObjTechName = "" Then
                         Message.Error(GetTextFromBW("211", "Insert Dataprovider"), _
                                       GetTextFromBW("704", "Technical name missing."))
+                        RDReportCommon.SetMouseCursor(False)
                         Return False
                     End If
                     eQueryName = lResult.SelectedObjectInfo.ObjTechName
                     eQueryText = lResult.SelectedObjectInfo.ObjText
                 Else
+                    RDReportCommon.SetMouseCursor(False)
                     Return False
                 End If
                 ' Query views and web templates are both flagged as query views. Any other type is
@@ -924,8 +927,10 @@ Public Class RDController
 
     Public Sub Deserialize_Report(ByVal lFileName As String, ByVal lReportName As String)
         mReport = New RDReport(Me, lReportName, "deserialized Report")
-        Dim SR As StreamReader = File.OpenText(lFileName)
-        Dim lContents As String = SR.ReadToEnd
+        Dim lContents As String
+        Using SR As StreamReader = File.OpenText(lFileName)
+            lContents = SR.ReadToEnd
+        End Using
         DeSerialize(lContents)
     End Sub
 
@@ -987,6 +992,7 @@ Public Class RDController
         Dim lSuppressEvents As Boolean = RDCommon.SuppressEvents
         RDCommon.SuppressEvents = True
 
+        Try
         ' Formats and query metadata are read before the report body, because the report refers to
         ' both.
         RDReportCommon.RDFormats.Deserialize(lRTE.SelectSingleNode("Formats"))
@@ -1007,6 +1013,11 @@ Public Class RDController
         ' sets before DeSerialize, can then be matched to its text components.
         RDReportCommon.UpdateReportTexts()
         SetReportTexts(pErptTexts) ' set backend values
+        Catch
+            RDReportCommon.Version = 31
+            RDCommon.SuppressEvents = lSuppressEvents
+            Throw
+        End Try
 
         RDCommon.SuppressEvents = lSuppressEvents
         RaiseEvent NewReport()
@@ -1111,15 +1122,21 @@ Public Class RDController
                 Else
                     Message.Error("Authority Check", GetTextFromBW("701", "Error when loading report"))
                 End If
+                CreateReport()  'open new report
+                RDReportCommon.SetMouseCursor(False)
                 Exit Sub
             Else
                 If lEPAR_Load.DISPLAY_AUTH <> "X" Then
                     Message.Error("Error", GetTextFromBW("705", "No 'Display' Authorization for Report:") & " " & iReport)
+                    CreateReport()  'open new report
+                    RDReportCommon.SetMouseCursor(False)
                     Exit Sub
                 End If
                 If lEPAR_Load.CHANGE_AUTH <> "X" Then
 
                     Message.Error("Error", GetTextFromBW("706", "No 'Change' Authorization for Report:") & " " & iReport)
+                    CreateReport()  'open new report
+                    RDReportCommon.SetMouseCursor(False)
                     Exit Sub
                 End If
             End If
@@ -1507,6 +1524,7 @@ Public Class RDController
         End If
 
         Dim lOldName As String = Report.TechName
+        Dim lOldDescription As String = Report.Description
 
         Dim lOpenSaveServices As IOSServicesProvider = GetOpenSaveServicesProvider(OSDataProvType.Backend)
         lOpenSaveServices.B4HANA = CommunicationFactory.SAPConnection.B4HanaMode <> 0
@@ -1588,9 +1606,11 @@ Public Class RDController
         If Not SaveToBackendInt(False) Then
             'fehler always report is new
             If iSaveAs Then
-                ' On failure, Save As restores the previous IsNew so the report keeps its old
-                ' identity.
+                ' On failure, Save As restores the previous name, description and IsNew so the
+                ' report keeps its old identity.
                 Report.IsNew = lIsNew
+                Report.TechName = lOldName
+                Report.Description = lOldDescription
             End If
 
             lResult = Nothing
@@ -2180,12 +2200,12 @@ Public Class RDController
             For Each lvCell As RDCell In lvRow.getCells.Values
                 For Each lvComp As RDCellComponent In lvCell.Components.Values
                     If lvComp.Type = RDCellComponent.eComponentType.CustomText Then
-                        ' With iExtended, report texts, program texts and BExText texts count.
+                        ' Report texts and program texts always count; BExText texts only with iExtended.
+                        If lvComp.CustomTextType = RDCellComponent.eCustomTextType.ReportText Or _
+                        lvComp.CustomTextType = RDCellComponent.eCustomTextType.ProgramText Then    'only 7.0 SP10
+                            Return True
+                        End If
                         If iExtended Then
-                            If lvComp.CustomTextType = RDCellComponent.eCustomTextType.ReportText Or _
-                            lvComp.CustomTextType = RDCellComponent.eCustomTextType.ProgramText Then    'only 7.0 SP10
-                                Return True
-                            End If
                             If lvComp.CustomTextType = RDCellComponent.eCustomTextType.BExText Then     'must become 7.0 SP12 (or 7.0 2007)
                                 Return True
                             End If
