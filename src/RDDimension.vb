@@ -346,7 +346,7 @@ Public Class RDDimension
         '==================================
         Dim mypres As XmlElement = iXMLDimension.SelectSingleNode("RESULT_SET/PRESENTATIONS")
         Dim myResultSetBinding As String
-        If Not mypres.Attributes("binding") Is Nothing Then
+        If Not mypres Is Nothing AndAlso Not mypres.Attributes("binding") Is Nothing Then
             myResultSetBinding = mypres.Attributes("binding").InnerText
         Else
             myResultSetBinding = "RESULT_SET" 'default
@@ -401,8 +401,8 @@ Public Class RDDimension
                         infoForm.InfoObject = Me
                         If infoForm.ShowDialog = DialogResult.OK Then
                             pHierarchy.UserOptionIsLevel = infoForm.HierFormatOption
-                            infoForm.Dispose()
                         End If
+                        infoForm.Dispose()
                     End If
                 End If
             Else
@@ -565,6 +565,8 @@ Public Class RDDimension
                         End If
                         If Not (myXMLPres.Attributes("isKeyPresentation") Is Nothing) Then
                             myActKey = myXMLPres.Attributes("isKeyPresentation").InnerText
+                        Else
+                            myActKey = False
                         End If
                         If Not (myXMLPres.Attributes("isTextPresentation") Is Nothing) Then
                             myActText = myXMLPres.Attributes("isTextPresentation").InnerText
