@@ -15,8 +15,9 @@ Partial Public Class RDDocument
         InitializeComponent()
         AddHandler ctlRulerHorizontal.ScaleModeChanged, AddressOf ctlRuler_ScaleModeChanged
         AddHandler ctlRulerVertical.ScaleModeChanged, AddressOf ctlRuler_ScaleModeChanged
-        ' Only the vertical ruler's hover is subscribed; the handler reads both rulers' current
+        ' Both rulers' hover is subscribed; the handler reads both rulers' current
         ' values.
+        AddHandler ctlRulerHorizontal.HooverValue, AddressOf ctlRuler_HooverValueChanged
         AddHandler ctlRulerVertical.HooverValue, AddressOf ctlRuler_HooverValueChanged
     End Sub
 
