@@ -40,6 +40,7 @@ Partial Public Class RDFormatCatalogCell
     Private mRestrictBordersAndPadding As Boolean = False
     Private mOldWidth As Integer = -1
     Private mOldHeight As Integer = -1
+    Private mToolTip As Windows.Forms.ToolTip = Nothing
 
 
     Public Sub New()
@@ -156,11 +157,11 @@ Partial Public Class RDFormatCatalogCell
 
 
     Public Sub RenderContent()
+        ' SuppressEvents is shared state of RDCommon. The previous value is kept and restored
+        ' in the Finally, so a caller that already suppresses events keeps that
+        ' setting.
+        Dim old As Boolean = RDCommon.SuppressEvents
         Try
-            ' SuppressEvents is shared state of RDCommon. The previous value is kept and restored
-            ' at the end of the Try, so a caller that already suppresses events keeps that
-            ' setting.
-            Dim old As Boolean = RDCommon.SuppressEvents
             RDCommon.SuppressEvents = True
 
             ' set sign visibility of format signs
@@ -252,10 +253,12 @@ Partial Public Class RDFormatCatalogCell
             End If
 
             If mShowToolTip = True Then
+                If mToolTip IsNot Nothing Then mToolTip.Dispose()
                 Dim lToolTip As New Windows.Forms.ToolTip()
-                ' The delay is in milliseconds, about 16.7 minutes, so the description stays up
-                ' while the pointer rests on the cell.
-                lToolTip.AutoPopDelay = 1000000
+                mToolTip = lToolTip
+                ' The delay is in milliseconds. The native tooltip keeps only 16 bits, so 32767,
+                ' about 33 seconds, is the longest it stays up while the pointer rests on the cell.
+                lToolTip.AutoPopDelay = 32767
                 lToolTip.SetToolTip(Me, lDesc)
 
                 ' A ToolTip is registered per control, and the child panels cover the whole
@@ -263,11 +266,17 @@ Partial Public Class RDFormatCatalogCell
                 FillToolTip(Me, lToolTip, lDesc)
             End If
 
-            RDCommon.SuppressEvents = old
         Catch ex As Exception
             Log.Debug.Exception(ex)
+        Finally
+            RDCommon.SuppressEvents = old
         End Try
 
+    End Sub
+
+    Private Sub RDFormatCatalogCell_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+        If mToolTip IsNot Nothing Then mToolTip.Dispose()
+        mToolTip = Nothing
     End Sub
 
     ' this code is obsolete and replaced by a solution that generates a text element as content for
@@ -759,7 +768,7 @@ Partial Public Class RDFormatCatalogCell
         ' iElement is ByRef, so for a format whose owner element was created manually the caller's
         ' own variable becomes Nothing, and its later OnElementChanged call receives Nothing as
         ' the element.
-        If Format.OwnerElementCreatedManually = True Then iElement = Nothing
+        If lFormat IsNot Nothing AndAlso lFormat.OwnerElementCreatedManually = True Then iElement = Nothing
 
         If lFormat IsNot Nothing Then
             Select Case iStyleType
