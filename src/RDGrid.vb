@@ -19,6 +19,10 @@ Partial Public Class RDGrid
     ''' handlers then do not write back to the model.
     ''' </summary>
     Private pUpdating As Boolean
+    ''' <summary>
+    ''' True while SelectElement adds the children of a non-contiguous selection.
+    ''' </summary>
+    Private pSelectingChildren As Boolean
     Private pCurSelection As RDSelection
     Private pBlock As RDBlock
 
@@ -1088,7 +1092,7 @@ Partial Public Class RDGrid
         RDCommon.SuppressEvents = lLastSE
 
         Me.mLastRangeForSelectionChanged = Nothing
-        RDReportCommon.OnElementChanged(RDCommon.RedrawMode.All Or RDCommon.RedrawMode.ResizeColHeader, Nothing, Nothing)
+        RDReportCommon.OnElementChanged(RDCommon.RedrawMode.All Or RDCommon.RedrawMode.ResizeRowHeader, Nothing, Nothing)
     End Sub
 
     ''' <summary>
@@ -1125,8 +1129,9 @@ Partial Public Class RDGrid
     Public Function SelectElement(ByVal iElement As IRD_Element) As Boolean
         Dim lElementCoordinates As RDCommon.GridCordinates
 
-        ' Any previous selection is cleared first, so each call replaces the grid selection.
-        ClearSelection()
+        ' Any previous selection is cleared first, except for the children of a non-contiguous
+        ' selection, so each top-level call replaces the grid selection.
+        If Not pSelectingChildren Then ClearSelection()
 
         Log.Trace.Assert(Block IsNot Nothing, "No information provided")
 
@@ -1151,10 +1156,16 @@ Partial Public Class RDGrid
 
                 ElseIf lSel.Type = RDSelection.myType.NonContiguous Then
 
-                    For Each lElementKeyValuePair As DictionaryEntry In lSel.GetChildCollection
-                        Dim lRDElement As IRD_Element = CType(lElementKeyValuePair.Value, IRD_Element)
-                        lIsBlockInGrid = lIsBlockInGrid And SelectElement(lRDElement)
-                    Next
+                    Dim lWasSelectingChildren As Boolean = pSelectingChildren
+                    pSelectingChildren = True
+                    Try
+                        For Each lElementKeyValuePair As DictionaryEntry In lSel.GetChildCollection
+                            Dim lRDElement As IRD_Element = CType(lElementKeyValuePair.Value, IRD_Element)
+                            lIsBlockInGrid = lIsBlockInGrid And SelectElement(lRDElement)
+                        Next
+                    Finally
+                        pSelectingChildren = lWasSelectingChildren
+                    End Try
                     SelectElement = lIsBlockInGrid
                 Else
                     Log.Debug.Fail("try to optimize!", "")
