@@ -156,6 +156,7 @@ Partial Public Class RDGridDyn
         RdGrid1.GridControl1.RowHeights.Item(e.From) = sgrdGrpLvlVis.RowHeights(e.From)
     End Sub
     Private Sub sgrdGrpLvlVis_CellMouseDown(ByVal sender As Object, ByVal e As Syncfusion.Windows.Forms.Grid.GridCellMouseEventArgs) Handles sgrdGrpLvlVis.CellMouseDown
+        Dim lEdited As Boolean = RDCommon.SuppressEvents
         Try
             ' Row 0 and column 0 are headers and select nothing.
             If e.RowIndex = 0 Or e.ColIndex = 0 Then Exit Sub
@@ -165,9 +166,7 @@ Partial Public Class RDGridDyn
 
             Dim vRdElementColection As Hashtable
             Dim lSelection As IRD_Element = Nothing
-            Dim lEdited As Boolean
             Dim gridSelection As Grid.GridRangeInfo
-            lEdited = RDCommon.SuppressEvents
             RDCommon.SuppressEvents = True
             ' Scans the clicked row across as many columns as the block's first row has cells.
             vRdElementColection = RDGridRepository.GetRDbElement(e.RowIndex, 1, e.RowIndex, RDReportCommon.cRDRow(pBlock.GetRows.Item(1)).getCells.Count)
@@ -187,6 +186,7 @@ Partial Public Class RDGridDyn
             ' Raised after the flag is restored, so handlers see events normally.
             If Not lSelection Is Nothing Then RaiseEvent ElementSelected(New RDSelection(lSelection))
         Catch exc As System.Exception
+            RDCommon.SuppressEvents = lEdited
             Log.Debug.Exception(exc, Nothing)
         End Try
     End Sub
