@@ -122,6 +122,7 @@ Partial Public Class RDHierCellLabel
                 RemoveHandler pCellButtonBar.CellSelected, AddressOf RaiseEventCellSelected
                 RemoveHandler pCellButtonBar.EditingFinished, AddressOf ProcessEditingFinished
                 RemoveHandler pCell.EditText, AddressOf pCellButtonBar.ActivateTextControl
+                pCellButtonBar.Dispose()
             End If
             pCellButtonBar = Nothing
             Me.Controls.Clear()
@@ -209,6 +210,7 @@ Partial Public Class RDHierCellLabel
                 RemoveHandler pCellButtonBar.CellSelected, AddressOf RaiseEventCellSelected
                 RemoveHandler pCellButtonBar.EditingFinished, AddressOf ProcessEditingFinished
                 RemoveHandler pCell.EditText, AddressOf pCellButtonBar.ActivateTextControl
+                pCellButtonBar.Dispose()
             End If
             pCellButtonBar = Nothing
             pCellButtonBar = New RDCellButtonBar(pCell)
