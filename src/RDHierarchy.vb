@@ -166,8 +166,6 @@ Public Class RDHierarchy
             ' Nodes are keyed by NODEKEY. A repeated key makes SortedList.Add throw
             ' ArgumentException.
             pNodes.Add(iNodeRow.NODEKEY, iNode)
-            ' The loop stops once four nodes are stored, so at most four are kept per call.
-            If pNodes.Count > 3 Then Exit For
         Next
         ' The list is added by reference, so nodes added to pNodes later also appear in
         ' HierNodeLevels.
@@ -210,8 +208,6 @@ Public Class RDHierarchy
                 ' call can fetch a whole subtree.
                 iNode = New RDHierNode(Me, iNodeRow.NODEKEY, iNodeRow.RELATKEY, iNodeRow.CHAVL, iNodeRow.CHAVL_EXT, iNodeRow.TXTLG, iNodeRow.NIOBJNM, iIsFolder, ilevel)
                 iRetval.Add(iNodeRow.NODEKEY, iNode)
-                ' Same four-entry limit as in LoadHierachyDefinition.
-                If iRetval.Count > 3 Then Exit For
             Next
             Return iRetval
         Else
