@@ -176,6 +176,7 @@ Partial Public Class RDPage
 
         SuspendLayout()
         If iObject Is Nothing Then
+            ResumeLayout()
             Exit Sub
         Else
             'the selection was in a block on the page
@@ -574,8 +575,8 @@ Partial Public Class RDPage
                 End If
             Next
             AdjustPage()
-            ResumeLayout()
         End If
+        ResumeLayout()
         Return lCorrespondActualizedBlockInPage
     End Function
 
@@ -761,6 +762,7 @@ Partial Public Class RDPage
                 RemoveHandler lGrid.RdGrid1.Enter, AddressOf pGrid_GotFocus
                 lControl.Hide()
                 Controls.Remove(lControl)
+                lControl.Dispose()
                 lControl = Nothing
             ElseIf TypeOf (lControl) Is RDGridStatic Then
                 lStaticGri = CType(lControl, RDGridStatic)
@@ -770,6 +772,7 @@ Partial Public Class RDPage
                 RemoveHandler lStaticGri.RDGrid1.Enter, AddressOf pGrid_GotFocus
                 lControl.Hide()
                 Controls.Remove(lControl)
+                lControl.Dispose()
                 lControl = Nothing
             End If
             lBlockCount = lBlockCount - 1
