@@ -146,8 +146,11 @@ Partial Public Class RDPropertyCellComp
                 ' Stops nmcHeight_ValueChanged from running and scaling the width back by the
                 ' inverse ratio.
                 InitializingJustNow = True
-                nmcHeight.Value *= CDec(ratio)
-                InitializingJustNow = False
+                Try
+                    nmcHeight.Value *= CDec(ratio)
+                Finally
+                    InitializingJustNow = False
+                End Try
                 lcomp.ImageHeight = nmcHeight.Value
             End If
 
@@ -169,8 +172,11 @@ Partial Public Class RDPropertyCellComp
             lcomp.ImageHeight = nmcHeight.Value
             If chkKeepRatio.Checked Then
                 InitializingJustNow = True
-                nmcWidth.Value *= CDec(ratio)
-                InitializingJustNow = False
+                Try
+                    nmcWidth.Value *= CDec(ratio)
+                Finally
+                    InitializingJustNow = False
+                End Try
                 lcomp.ImageWidth = nmcWidth.Value
             End If
 
