@@ -163,7 +163,7 @@ Partial Public Class RDPropertyCellCompText
         End If
     End Sub
 
-    Private Sub txtText_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles txtTextLocal.KeyPress, txtTextInput.KeyPress
+    Private Sub txtText_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles txtTextLocal.KeyPress, txtTextInput.KeyPress, txtKeyLocal.KeyPress, txtKeyCentral.KeyPress, txtKeyBW3x.KeyPress, txtABAPReport.KeyPress
         ' Only the one KeyPress right after a handled Enter is dropped. Clearing the flag here
         ' lets later typing through.
         If mDoNotProcessPress = True Then
