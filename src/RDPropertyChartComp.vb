@@ -103,8 +103,11 @@ Partial Public Class RDPropertyChartComp
             If chkKeepRatio.Checked Then
                 ' Keeps nmcHeight_ValueChanged from rescaling the width back in response.
                 InitializingJustNow = True
-                nmcHeight.Value = nmcHeight.Value * CDec(ratio)
-                InitializingJustNow = False
+                Try
+                    nmcHeight.Value = nmcHeight.Value * CDec(ratio)
+                Finally
+                    InitializingJustNow = False
+                End Try
                 myRDCellComponent.ImageHeight = Convert.ToInt32(nmcHeight.Value)
             End If
             RDReportCommon.OnElementChanged(RDCommon.RedrawMode.EndToEnd, pRDbElement)
@@ -127,8 +130,11 @@ Partial Public Class RDPropertyChartComp
             If chkKeepRatio.Checked Then
                 ' Keeps nmcWidth_ValueChanged from rescaling the height back in response.
                 InitializingJustNow = True
-                nmcWidth.Value = nmcWidth.Value * CDec(ratio)
-                InitializingJustNow = False
+                Try
+                    nmcWidth.Value = nmcWidth.Value * CDec(ratio)
+                Finally
+                    InitializingJustNow = False
+                End Try
                 myRDCellComponent.ImageWidth = Convert.ToInt32(nmcWidth.Value)
             End If
             RDReportCommon.OnElementChanged(RDCommon.RedrawMode.EndToEnd, pRDbElement)
