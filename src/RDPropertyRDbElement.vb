@@ -92,6 +92,7 @@ Partial Public Class RDPropertyRDbElement
         End If
 
         If iRDbElement.ChangePosition = True Then
+            numPosition.Enabled = True
             numPosition.Maximum = CType(iRDbElement.Maximum, Decimal)
             numPosition.Minimum = CType(iRDbElement.Minimum, Decimal)
         Else
@@ -131,6 +132,7 @@ Partial Public Class RDPropertyRDbElement
             Else
                 Log.Debug.Fail("DP is not in the list!", "")
                 txtDataProvider.Text = "<missing>"
+                pToolTip.SetToolTip(txtDataProvider, txtDataProvider.Text)
             End If
             txtDataProvider.Visible = True
             lblDataProvider.Visible = True
@@ -205,10 +207,10 @@ Partial Public Class RDPropertyRDbElement
                     pCel.setContextMenu(False)
                 End If
 
-                Me.pnlFormatContent.Controls.Clear()
+                ClearFormatContent()
                 Me.pnlFormatContent.Controls.Add(pCel)
             Else
-                Me.pnlFormatContent.Controls.Clear()
+                ClearFormatContent()
                 pLabel = New Label
                 pLabel.Text = RDCommon.GetTextFromBW("912", "Not Defined", "", "", "", "")
                 pLabel.Left = 0
@@ -216,6 +218,13 @@ Partial Public Class RDPropertyRDbElement
                 pnlFormatContent.Controls.Add(pLabel)
             End If
         End If
+    End Sub
+
+    Private Sub ClearFormatContent()
+        For i As Integer = Me.pnlFormatContent.Controls.Count - 1 To 0 Step -1
+            Me.pnlFormatContent.Controls(i).Dispose()
+        Next
+        Me.pnlFormatContent.Controls.Clear()
     End Sub
 
     Private Sub txtName_KeyDown(ByVal sender As Object, ByVal eventArgs As System.Windows.Forms.KeyEventArgs) Handles txtName.KeyDown
@@ -306,7 +315,7 @@ Partial Public Class RDPropertyRDbElement
             str_PropertyXML = str_PropertyXML & "<OBJ>NOTHING</OBJ>"
         Else
             str_PropertyXML = str_PropertyXML & "<OBJ type=""" & Me.pRDbElement.GetTypeofMe.Name & _
-                """ pos=""" & numPosition.Text & """ name=""" & txtName.Text & """ dp=""" & txtDataProvider.Text & """ />"
+                """ pos=""" & System.Security.SecurityElement.Escape(numPosition.Text) & """ name=""" & System.Security.SecurityElement.Escape(txtName.Text) & """ dp=""" & System.Security.SecurityElement.Escape(txtDataProvider.Text) & """ />"
         End If
         str_PropertyXML = str_PropertyXML & "</PROP>"
         PropertiesToXML = str_PropertyXML
