@@ -90,8 +90,8 @@ Partial Public Class RDPropertyReport
             tempXML += "<OBJ>NOTHING</OBJ>"
         Else
             tempXML += "<OBJ type=""RDREPORT"" " + _
-                "name=""" & txtName.Text & """ " _
-                & "description=""" & txtDescription.Text & """ " & "/>"
+                "name=""" & System.Security.SecurityElement.Escape(txtName.Text) & """ " _
+                & "description=""" & System.Security.SecurityElement.Escape(txtDescription.Text) & """ " & "/>"
         End If
         tempXML += "</PROP>"
         PropertiesToXML = tempXML
