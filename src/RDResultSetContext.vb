@@ -112,7 +112,7 @@ Public Class RDResultSetContext
 
             If Not HierNode Is Nothing Then
                 lChildNode = RDReportCommon.SerializeXMLDocument.CreateElement("HierNode")
-                lChildNode.InnerText = RowDimension.InfoObject
+                lChildNode.InnerText = HierNode.NodeKey
                 lNode.AppendChild(lChildNode)
 
                 lChildNode = RDReportCommon.SerializeXMLDocument.CreateElement("HierLevel")
@@ -276,9 +276,9 @@ Public Class RDResultSetContext
             End If
         End If
         IsDataCell = CBool(iNode.SelectSingleNode("IsDataCell").InnerText)
-        ' Below version 24 the presentation is rebuilt from IsKey: True maps to DISPLAY_KEY,
+        ' Below version 26 the presentation is rebuilt from IsKey: True maps to DISPLAY_KEY,
         ' False to TEXT.
-        If RDReportCommon.Version < 24 Then
+        If RDReportCommon.Version < 26 Then
             If CBool(iNode.SelectSingleNode("IsKey").InnerText) Then
                 pPresentation = New RDPresentation(RDPresentation.ePresentation.DISPLAY_KEY)
             Else
