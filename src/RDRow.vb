@@ -744,7 +744,7 @@ Public Class RDRow
             ' Split evenly with CInt rounding. 100 over 3 cells gives 33 each, 99 in total,
             ' and 50 over 4 gives 12.5, rounded to even 12. Zero or less sets every cell to 1.
             Dim w As Integer
-            If Value > 0 Then
+            If Value > 0 AndAlso getCells.Count > 0 Then
                 w = CInt(Value / getCells.Count)
             Else
                 w = 1
