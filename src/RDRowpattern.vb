@@ -1273,7 +1273,7 @@ Public Class RDRowpattern
         lHeaderRow.Name = RDCommon.GetTextFromBW("015", "Row") 'Row
         pRow_Coll.Add(pRow_Coll.Count + 1, lHeaderRow)
 
-        If Me.PositionInCollection > 1 Then
+        If lHeaderRow.PositionInCollection > 1 Then
             Dim lPrevRow As RDRow = RDReportCommon.cRDRow(GetRows(lHeaderRow.PositionInCollection - 1))
             If lPrevRow IsNot Nothing Then
                 For i As Integer = 1 To lHeaderRow.getCells.Count
