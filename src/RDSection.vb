@@ -453,7 +453,7 @@ Public Class RDSection
 
 
         For Each r In lRows.Values
-            r.ApplyInternalBorders(RDReportCommon.eBorderOrientation.Right, lStyle, lWidth, _
+            r.ApplyInternalBorders(iBorderType, lStyle, lWidth, _
                     lColor, lPadding, lUserDefinedBorderStyle, lUserDefinedBorderWidth, _
                     lUserDefinedBorderColor, lUserDefinedPadding)
         Next
