@@ -257,7 +257,7 @@ Public Class RDSelection
                 ' AddFormat collects every range's format. The first range's cell and text
                 ' styles seed the result when it has none yet.
                 For Each newEntry As Collections.DictionaryEntry In GetChildCollection
-                    cellStyle = cRDCell(newEntry.Value).Format
+                    cellStyle = cRDRange(newEntry.Value).Format
                     result.AddFormat(cellStyle)
                     If Not result.HasCellStyle Then result.CellStyle = cellStyle.CellStyle
                     If Not result.HasTextStyle Then result.TextStyle = cellStyle.TextStyle

@@ -213,6 +213,7 @@ Public Class FormattingTests
             SelectRange(f, 1, 1, 1, 1)
             Dim lSelection As RDSelection = SelectRange(f, 3, 5, 3, 5, True)
             Assert.AreEqual(RDSelection.myType.NonContiguous, lSelection.Type)
+            Assert.IsTrue(lSelection.Format.HasCellStyle, "the ranges' formats merged")
             Click(Item(f, "cmdAlignCenter"))
             Click(Item(f, "cmdAlignTop"))
             ' a field has no cell format: alignment is not offered for it
