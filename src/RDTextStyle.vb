@@ -258,6 +258,7 @@ Partial Public Class RDTextStyle
                 Else
                     tFont = New System.Drawing.Font(Me.FontFamily, iSize, tFontStyle)
                 End If
+                tFont.Dispose()
 
                 Return Nothing
             Catch ex As Exception
@@ -281,6 +282,7 @@ Partial Public Class RDTextStyle
                 Try
                     Dim f As Font
                     f = New System.Drawing.Font(Me.FontFamily, Me.FontSize)
+                    f.Dispose()
                     tS = tS & " '" & RDCommon.GetTextFromBW("310", "Regular", "", "", "", "") & "'"
                 Catch ex As Exception
 
@@ -289,6 +291,7 @@ Partial Public Class RDTextStyle
                 Try
                     Dim f As Font
                     f = New System.Drawing.Font(Me.FontFamily, Me.FontSize, System.Drawing.FontStyle.Bold)
+                    f.Dispose()
                     tS = tS & " '" & RDCommon.GetTextFromBW("333", "Bold", "", "", "", "") & "'"
                 Catch ex As Exception
 
@@ -297,6 +300,7 @@ Partial Public Class RDTextStyle
                 Try
                     Dim f As Font
                     f = New System.Drawing.Font(Me.FontFamily, Me.FontSize, System.Drawing.FontStyle.Italic)
+                    f.Dispose()
 
                     tS = tS & " '" & RDCommon.GetTextFromBW("334", "Italic", "", "", "", "") & "'"
                 Catch ex As Exception
@@ -306,6 +310,7 @@ Partial Public Class RDTextStyle
                 Try
                     Dim f As Font
                     f = New System.Drawing.Font(Me.FontFamily, Me.FontSize, System.Drawing.FontStyle.Bold Or System.Drawing.FontStyle.Italic)
+                    f.Dispose()
                     tS = tS & " '" & RDCommon.GetTextFromBW("333", "Bold", "", "", "", "") & " " & RDCommon.GetTextFromBW("334", "Italic", "", "", "", "") & "'"
                 Catch ex As Exception
 
@@ -352,6 +357,7 @@ Partial Public Class RDTextStyle
         Try
             ' regular
             t_Font = New System.Drawing.Font(Me.FontFamily, tSize)
+            t_Font.Dispose()
             tRegular = True
             tS = tS & " '" & RDCommon.GetTextFromBW("310", "Regular", "", "", "", "") & "'"
         Catch ex As Exception
@@ -362,6 +368,7 @@ Partial Public Class RDTextStyle
 
             ' bold
             t_Font = New System.Drawing.Font(Me.FontFamily, tSize, System.Drawing.FontStyle.Bold)
+            t_Font.Dispose()
             tBold = True
             tS = tS & " '" & RDCommon.GetTextFromBW("333", "Bold", "", "", "", "") & "'"
         Catch ex As Exception
@@ -372,6 +379,7 @@ Partial Public Class RDTextStyle
 
             ' italic
             t_Font = New System.Drawing.Font(Me.FontFamily, tSize, System.Drawing.FontStyle.Italic)
+            t_Font.Dispose()
             tItalic = True
             tS = tS & " '" & RDCommon.GetTextFromBW("334", "Italic", "", "", "", "") & "'"
         Catch ex As Exception
@@ -382,6 +390,7 @@ Partial Public Class RDTextStyle
 
             ' bold italic
             t_Font = New System.Drawing.Font(Me.FontFamily, tSize, System.Drawing.FontStyle.Bold Or System.Drawing.FontStyle.Italic)
+            t_Font.Dispose()
             tBoldItalic = True
             tS = tS & " '" & RDCommon.GetTextFromBW("333", "Bold", "", "", "", "") & " " & RDCommon.GetTextFromBW("334", "Italic", "", "", "", "") & "'"
         Catch ex As Exception
@@ -1259,40 +1268,40 @@ Partial Public Class RDTextStyle
         pWrapping = CBool(iNode.SelectSingleNode("Wrapping").InnerText = "True")                ' Wrapping Text (Boolean)
 
 
-        ' Without a UD attribute the value counts as user-defined. This matches
+        ' Without an RD attribute the value counts as user-defined. This matches
         ' DeserializeShortNotation, which always raises every flag.
-        If iNode.SelectSingleNode("FontFamily").Attributes.GetNamedItem("UD") IsNot Nothing Then
-            Me.UserDefinedFontFamily = (iNode.SelectSingleNode("FontFamily").Attributes.GetNamedItem("UD").Value = "True")
+        If iNode.SelectSingleNode("FontFamily").Attributes.GetNamedItem("RD") IsNot Nothing Then
+            Me.UserDefinedFontFamily = (iNode.SelectSingleNode("FontFamily").Attributes.GetNamedItem("RD").Value = "True")
         Else
             Me.UserDefinedFontFamily = True
         End If
-        If iNode.SelectSingleNode("FontSize").Attributes.GetNamedItem("UD") IsNot Nothing Then
-            Me.UserDefinedFontSize = CBool(iNode.SelectSingleNode("FontSize").Attributes.GetNamedItem("UD").Value = "True")
+        If iNode.SelectSingleNode("FontSize").Attributes.GetNamedItem("RD") IsNot Nothing Then
+            Me.UserDefinedFontSize = CBool(iNode.SelectSingleNode("FontSize").Attributes.GetNamedItem("RD").Value = "True")
         Else
             Me.UserDefinedFontSize = True
         End If
-        If iNode.SelectSingleNode("FontStyle").Attributes.GetNamedItem("UD") IsNot Nothing Then
-            Me.UserDefinedFontStyle = CBool(iNode.SelectSingleNode("FontStyle").Attributes.GetNamedItem("UD").Value = "True")
+        If iNode.SelectSingleNode("FontStyle").Attributes.GetNamedItem("RD") IsNot Nothing Then
+            Me.UserDefinedFontStyle = CBool(iNode.SelectSingleNode("FontStyle").Attributes.GetNamedItem("RD").Value = "True")
         Else
             Me.UserDefinedFontStyle = True
         End If
-        If iNode.SelectSingleNode("FontWeight").Attributes.GetNamedItem("UD") IsNot Nothing Then
-            Me.UserDefinedFontWeight = CBool(iNode.SelectSingleNode("FontWeight").Attributes.GetNamedItem("UD").Value = "True")
+        If iNode.SelectSingleNode("FontWeight").Attributes.GetNamedItem("RD") IsNot Nothing Then
+            Me.UserDefinedFontWeight = CBool(iNode.SelectSingleNode("FontWeight").Attributes.GetNamedItem("RD").Value = "True")
         Else
             Me.UserDefinedFontWeight = True
         End If
-        If iNode.SelectSingleNode("TextColor").Attributes.GetNamedItem("UD") IsNot Nothing Then
-            Me.UserDefinedTextColor = CBool(iNode.SelectSingleNode("TextColor").Attributes.GetNamedItem("UD").Value = "True")
+        If iNode.SelectSingleNode("TextColor").Attributes.GetNamedItem("RD") IsNot Nothing Then
+            Me.UserDefinedTextColor = CBool(iNode.SelectSingleNode("TextColor").Attributes.GetNamedItem("RD").Value = "True")
         Else
             Me.UserDefinedTextColor = True
         End If
-        If iNode.SelectSingleNode("BackgroundColor").Attributes.GetNamedItem("UD") IsNot Nothing Then
-            Me.UserDefinedBackgroundColor = CBool(iNode.SelectSingleNode("BackgroundColor").Attributes.GetNamedItem("UD").Value = "True")
+        If iNode.SelectSingleNode("BackgroundColor").Attributes.GetNamedItem("RD") IsNot Nothing Then
+            Me.UserDefinedBackgroundColor = CBool(iNode.SelectSingleNode("BackgroundColor").Attributes.GetNamedItem("RD").Value = "True")
         Else
             Me.UserDefinedBackgroundColor = True
         End If
-        If iNode.SelectSingleNode("Wrapping").Attributes.GetNamedItem("UD") IsNot Nothing Then
-            Me.UserDefinedWrapping = CBool(iNode.SelectSingleNode("Wrapping").Attributes.GetNamedItem("UD").Value = "True")
+        If iNode.SelectSingleNode("Wrapping").Attributes.GetNamedItem("RD") IsNot Nothing Then
+            Me.UserDefinedWrapping = CBool(iNode.SelectSingleNode("Wrapping").Attributes.GetNamedItem("RD").Value = "True")
         Else
             Me.UserDefinedWrapping = True
         End If
