@@ -46,9 +46,9 @@ Partial Public Class RDTree
     End Function
 
     Private Sub TreeToStringRecursive(ByVal lNode As Syncfusion.Windows.Forms.Tools.TreeNodeAdv, ByRef lTreeString As String)
-        ' The node text is altered, not escaped. For example, "a<b>&c" is written as
+        ' The node text is altered, not escaped, except for double quotes. For example, "a<b>&c" is written as
         ' "a[b]andc".
-        lTreeString += "<NODE TEXT=""" + lNode.Text.Replace("<", "[").Replace(">", "]").Replace("&", "and") + """ >" + vbCrLf
+        lTreeString += "<NODE TEXT=""" + lNode.Text.Replace("<", "[").Replace(">", "]").Replace("&", "and").Replace("""", "&quot;") + """ >" + vbCrLf
 
         'write all children
 
@@ -69,7 +69,7 @@ Partial Public Class RDTree
     End Function
 
     Private Sub ContextMenuToStringRecursive(ByVal lNode As Syncfusion.Windows.Forms.Tools.TreeNodeAdv, ByRef lTreeString As String)
-        lTreeString += "<NODE TEXT=""" + lNode.Text.Replace("<", "[").Replace(">", "]").Replace("&", "and") + """ >" + vbCrLf
+        lTreeString += "<NODE TEXT=""" + lNode.Text.Replace("<", "[").Replace(">", "]").Replace("&", "and").Replace("""", "&quot;") + """ >" + vbCrLf
 
         'write all children
         If lNode.Tag Is Nothing Then
@@ -133,11 +133,12 @@ Partial Public Class RDTree
             ' Building the message reads lCoordinates(lLevel) again. If the array is Nothing,
             ' empty or shorter than lLevel + 1, that read throws too, and the "N/A" message is
             ' used instead.
+            Dim lValue As String = "N/A"
             Try
-                Throw New Exception("Provided index for node on level " & lLevel & " is not correct. Value: " & lCoordinates(lLevel))
+                lValue = lCoordinates(lLevel)
             Catch
-                Throw New Exception("Provided index for node on level " & lLevel & " is not correct. Value: N/A")
             End Try
+            Throw New Exception("Provided index for node on level " & lLevel & " is not correct. Value: " & lValue)
         End Try
         Dim i As Integer = 1
         For Each lSubNode As Syncfusion.Windows.Forms.Tools.TreeNodeAdv In lNode.Nodes
