@@ -228,10 +228,10 @@ Partial Public Class RDTreeEnhanced
                             CType(lTargetNode.Tag, RDCell).Components.InsertAt(CType(iDragObj.GetObject, IRD_Element), CType(iDragObj.GetObject, RDCellComponent).PositionInCollection)
                             RDReportCommon.OnElementChanged(RDCommon.RedrawMode.completeReportTreeAndSelection, CType(iDragObj.GetObject, IRD_Element), Nothing)
                         ElseIf TypeOf lTargetNode.Tag Is RDCellComponent Then
-                            CType(lTargetNode.Tag, RDCell).Components.InsertAt(CType(iDragObj.GetObject, IRD_Element), CType(lTargetNode.Tag, RDCellComponent).PositionInCollection + 1)
+                            CType(lTargetNode.Tag, RDCell).Components.InsertAt(CType(iDragObj.GetObject, IRD_Element), CType(lTargetNode.Tag, RDCellComponent).PositionInCollection)
                             RDReportCommon.OnElementChanged(RDCommon.RedrawMode.completeReportTreeAndSelection, CType(iDragObj.GetObject, IRD_Element), Nothing)
                         End If
-                    ' A drop below a node is handled exactly like a drop on or above it.
+                    ' A drop below a node is handled like a drop on or above it, except that a component lands after its target.
                     Case Syncfusion.Windows.Forms.Tools.TreeViewDropPositions.BelowNode
                         If TypeOf lTargetNode.Tag Is RDCell Then
                             CType(iDragObj.GetObject, RDCellComponent).PositionInCollection = CType(lTargetNode.Tag, RDCell).PositionInCollection
@@ -258,6 +258,9 @@ Partial Public Class RDTreeEnhanced
     ''' positions.
     ''' </summary>
     Private Sub TreeDragDrop_QueryAllowedPositionsForNode(ByVal sender As Object, ByVal e As Syncfusion.Windows.Forms.Tools.QueryAllowedPositionsEventArgs)
+        If RDReportCommon.DragObject Is Nothing Then
+            Exit Sub
+        End If
         If TypeOf RDReportCommon.DragObject.GetObject Is RDbFormat Then
             e.ShowSelectionHighlight = True
             e.AllowedPositions = Syncfusion.Windows.Forms.Tools.TreeViewDropPositions.OnNode
