@@ -546,6 +546,7 @@ Public MustInherit Class RDbElement
             If Value Is Nothing OrElse Value.IsEmpty Then
                 Value = Nothing
             End If
+            Dim lPreviousFormat As RDFormat = Me.pFormat
             If Not (Me.pFormat Is Nothing) Then
                 If Me.pFormat.HasCellStyle Then
                     Log.Trace.Assert((RDReportCommon.RDFormats.ContainsKey(Me.pFormat.CellStyle.Guid) = True), "Requested Format not in the list!: " & Me.pFormat.CellStyle.Guid)
@@ -565,16 +566,16 @@ Public MustInherit Class RDbElement
 
                 ' if value does not have cell style or text style take it from the previous format or at last from my master format
                 If Not (Value.HasCellStyle) Then
-                    If Not (Me.pFormat Is Nothing) AndAlso Me.pFormat.HasCellStyle Then
-                        Value.CellStyle = Me.pFormat.CellStyle
-                    Else
+                    If Not (lPreviousFormat Is Nothing) AndAlso lPreviousFormat.HasCellStyle Then
+                        Value.CellStyle = lPreviousFormat.CellStyle
+                    ElseIf Not (Me.MasterFormat Is Nothing) Then
                         Value.CellStyle = Me.MasterFormat.CellStyle
                     End If
                 End If
                 If Not (Value.HasTextStyle) Then
-                    If Not (Me.pFormat Is Nothing) AndAlso Me.pFormat.HasTextStyle Then
-                        Value.TextStyle = Me.pFormat.TextStyle
-                    Else
+                    If Not (lPreviousFormat Is Nothing) AndAlso lPreviousFormat.HasTextStyle Then
+                        Value.TextStyle = lPreviousFormat.TextStyle
+                    ElseIf Not (Me.MasterFormat Is Nothing) Then
                         Value.TextStyle = Me.MasterFormat.TextStyle
                     End If
                 End If
@@ -1402,6 +1403,9 @@ Public MustInherit Class RDbElement
                     lTextStyle.Deserialize(lTextFormatNode)
                     If iClone = True Then
                         lTextStyle = lTextStyle.Clone
+                        If Not (lNode.Attributes.GetNamedItem("TextStyle") Is Nothing) Then
+                            lNode.Attributes.GetNamedItem("TextStyle").Value = lTextStyle.Guid
+                        End If
                     End If
 
                     RDReportCommon.RDFormats.AddFormat(lTextStyle)
