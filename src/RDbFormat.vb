@@ -158,11 +158,11 @@ Public MustInherit Class RDbFormat
         Get
             Dim lColor As System.Drawing.Color
             If RDReportCommon.userSelectedTheme IsNot Nothing Then
-                If iSection Is "header" Then
+                If iSection = "header" Then
                     lColor = RDReportCommon.userSelectedTheme.Styles(BExTheme.BExStyle.Header).Font.ForeColor.SystemColor
-                ElseIf iSection Is "detail" Then
+                ElseIf iSection = "detail" Then
                     lColor = RDReportCommon.userSelectedTheme.Styles(BExTheme.BExStyle.Detail).Font.ForeColor.SystemColor
-                ElseIf iSection Is "footer" Then
+                ElseIf iSection = "footer" Then
                     lColor = RDReportCommon.userSelectedTheme.Styles(BExTheme.BExStyle.Footer).Font.ForeColor.SystemColor
                 End If
             End If
