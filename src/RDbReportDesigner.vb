@@ -190,6 +190,7 @@ Public Class RDbReportDesigner
                     Log.Trace.Exception(exc)
                     ' A load or cookie failure returns the default value DialogResult.None, and
                     ' the window is not shown.
+                    Dispose()
                     Exit Function
                 End Try
             End If
@@ -278,17 +279,18 @@ Public Class RDbReportDesigner
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Dim mOld As Boolean = RDCommon.SuppressEvents
         Try
-
-            Dim mOld As Boolean = RDCommon.SuppressEvents
             ' Suppressing events during teardown keeps RDThreadController from queuing element
             ' changes while the window is disposed. The caller's setting is restored afterwards.
             RDCommon.SuppressEvents = True
             mApplicationData.MainWindow.MainStatusBar.Terminate()
             mApplicationData.MainWindow.Dispose()
-            RDCommon.SuppressEvents = mOld
 
         Catch ex As Exception
+            Log.Trace.Exception(ex)
+        Finally
+            RDCommon.SuppressEvents = mOld
         End Try
     End Sub
 
