@@ -163,6 +163,7 @@ Partial Public Class RDfChartDialog : Inherits System.Windows.Forms.Form
             End If
 
             Log.Push("ChartFormN:Form_QueryUnload Hide")
+            mDeliberateClosing = True
             Me.Close()
         End If
     End Sub
