@@ -92,7 +92,7 @@ Partial Public Class RDfMain
 
         lReport = Me.RDControl.Controller.Report
         ' A report that is still new cannot be deleted.
-        cmdDeleteReport.Enabled = Not (lReport.IsNew)
+        cmdDeleteReport.Enabled = Not (lReport Is Nothing OrElse lReport.IsNew)
         cmdCheckDataprovider.Enabled = False
 
         ' A page header or footer can be inserted only while the report has none.
@@ -173,7 +173,7 @@ Partial Public Class RDfMain
             cmdDeleteSection.Enabled = True
         End If
         'Column Alignment
-        If Me.RDControl.Controller.Report.Blocks.Count > 1 Then
+        If Not lReport Is Nothing AndAlso lReport.Blocks.Count > 1 Then
             cmdColumnAlign.Enabled = True
         Else
             cmdColumnAlign.Enabled = False
@@ -403,7 +403,11 @@ Partial Public Class RDfMain
         End If
         If RDReportCommon.UseExcelLikeNumbering Then
             ' This shows the block's position in its collection, then the translated coordinates.
-            mStatusBarSelection.Content = (iElement.GetCorrespondingBlock.PositionInCollection) & " | " & RDCommon.TranslateSelection(iElement.GetCoordinates)
+            If iElement.GetCorrespondingBlock Is Nothing Then
+                mStatusBarSelection.Content = ""
+            Else
+                mStatusBarSelection.Content = (iElement.GetCorrespondingBlock.PositionInCollection) & " | " & RDCommon.TranslateSelection(iElement.GetCoordinates)
+            End If
 
             If RDClipBoard.isEmpty Then
                 mStatusBarCopyCut.Content = "EMPTY"
@@ -416,7 +420,11 @@ Partial Public Class RDfMain
                 End If
                 ' The clipboard panel shows the current element's block position with the stored
                 ' selection's coordinates.
-                mStatusBarCopyCut.Content = lText & (iElement.GetCorrespondingBlock.PositionInCollection) & " | " & RDCommon.TranslateSelection(RDClipBoard.StoredSelection.GetCoordinates)
+                If iElement.GetCorrespondingBlock Is Nothing Then
+                    mStatusBarCopyCut.Content = lText & RDCommon.TranslateSelection(RDClipBoard.StoredSelection.GetCoordinates)
+                Else
+                    mStatusBarCopyCut.Content = lText & (iElement.GetCorrespondingBlock.PositionInCollection) & " | " & RDCommon.TranslateSelection(RDClipBoard.StoredSelection.GetCoordinates)
+                End If
             End If
         End If
 
