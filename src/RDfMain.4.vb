@@ -72,8 +72,9 @@ Partial Public Class RDfMain
             End If
         Catch ex As Exception
             Log.Trace.Exception(ex, Nothing)
-            ' Any exception while saving or closing is only logged, and True still lets the window
-            ' close, so a failing save prompt never keeps the application open.
+            RDThreadController.Instance.Stop()
+            ' Any exception while saving or closing is logged and the threads are stopped, and True
+            ' still lets the window close, so a failing save prompt never keeps the application open.
             Return True
         End Try
     End Function
