@@ -122,13 +122,20 @@ Partial Public Class RdPropertyContainer
     End Sub
 
     ''' <summary>
-    ''' Only one panel is expected. Only the panel held in pPropertyControl is disposed here.
+    ''' Only one panel is expected. Every panel in the container is disposed here.
     ''' </summary>
     Private Sub ReInitPropertyControl()
         Log.Debug.Assert((Me.Controls.Count = 1) OrElse ((Me.Controls.Count = 0) AndAlso (pPropertyControl Is Nothing)), "Assuming that only one panel is in the controls. Dispose implemented only for one panel!", "")
 
         ' The panel is detached from the container before its children are disposed.
+        Dim lOldPanels(Me.Controls.Count - 1) As Control
+        Me.Controls.CopyTo(lOldPanels, 0)
         Me.Controls.Clear()
+        For Each lOldPanel As Control In lOldPanels
+            If Not Object.ReferenceEquals(lOldPanel, pPropertyControl) Then
+                lOldPanel.Dispose()
+            End If
+        Next
         If Not (pPropertyControl Is Nothing) Then
             ClearControlsRecursive(pPropertyControl)
             pPropertyControl.Dispose()
