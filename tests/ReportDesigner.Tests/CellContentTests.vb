@@ -4,7 +4,7 @@ Imports System.Xml
 Imports dramevel.bi.et.common.appl
 Imports dramevel.bi.et.Communication
 
-''' <summary>Jobs C48-C55: the content of cells (texts, images, charts, fields, drag and drop).</summary>
+''' <summary>The content of cells (texts, images, charts, fields, drag and drop).</summary>
 <TestFixture>
 Public Class CellContentTests
 

@@ -4,7 +4,7 @@ Imports dramevel.bi.et.common.appl
 Imports dramevel.bi.et.Communication
 Imports Syncfusion.Windows.Forms.Tools
 
-''' <summary>Jobs D17-D21: data providers, the field catalogue and the hierarchy formatting basis.</summary>
+''' <summary>Data providers, the field catalogue and the hierarchy formatting basis.</summary>
 <TestFixture>
 Public Class DataProviderTests
 

@@ -6,7 +6,7 @@ Imports dramevel.bi.et.Communication
 Imports dramevel.bi.et.common.appl
 Imports DataSource = WAD.hosted.IMultiDataProviderHostedForm.DataSource
 
-''' <summary>Jobs H1-H8: the host interface of the designer.</summary>
+''' <summary>The host interface of the designer.</summary>
 <TestFixture>
 Public Class HostApiTests
 

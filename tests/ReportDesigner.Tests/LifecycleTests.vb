@@ -5,7 +5,7 @@ Imports System.Xml
 Imports dramevel.bi.et.common.appl
 Imports dramevel.bi.et.Communication
 
-''' <summary>Jobs L9-L16: new, open, save, save to file, delete, description, exit and page setup of a
+''' <summary>New, open, save, save to file, delete, description, exit and page setup of a
 ''' report, and the rules they rest on (format versions, text lines, query cross-references, units).</summary>
 <TestFixture>
 Public Class LifecycleTests

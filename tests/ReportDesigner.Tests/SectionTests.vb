@@ -5,7 +5,7 @@ Imports Syncfusion.Windows.Forms.Grid
 Imports Syncfusion.Windows.Forms.Tools.XPMenus
 
 ''' <summary>
-''' Jobs S31-S47: sections, rows and columns, merges, positions, conditional formatting and
+''' Sections, rows and columns, merges, positions, conditional formatting and
 ''' hierarchy row patterns. The offline start shows KM_ENTERPRISEREPORTING: one section with a
 ''' header, a detail and a footer row of five 130 px cells on a page printing 642 px wide.
 ''' </summary>

@@ -4,7 +4,7 @@ Imports dramevel.bi.et.Communication
 Imports dramevel.bi.et.common.appl
 Imports Syncfusion.Windows.Forms.Tools.XPMenus
 
-''' <summary>Jobs T22-T30 (launched tools) and R73-R75 (trace record/replay, unit-test channel).</summary>
+''' <summary>Launched tools, trace record/replay and the unit-test channel.</summary>
 <TestFixture>
 Public Class ToolsAndTraceTests
 

@@ -3,7 +3,7 @@ Imports dramevel.bi.et.common.appl
 Imports Syncfusion.Windows.Forms.Tools
 Imports Syncfusion.Windows.Forms.Tools.XPMenus
 
-''' <summary>Jobs K56, K72, V66-V71: clipboard, undo, views, selection, property panels, status bar, ruler, keys.</summary>
+''' <summary>Clipboard, undo, views, selection, property panels, status bar, ruler, keys.</summary>
 <TestFixture>
 Public Class ViewAndEditTests
 
@@ -77,7 +77,7 @@ Public Class ViewAndEditTests
     End Function
 #End Region
 
-#Region "K56 Clipboard"
+#Region "Clipboard"
     <Test>
     Public Sub CopyAndPasteACellThroughTheEditMenu()
         NewStore()
@@ -141,7 +141,7 @@ Public Class ViewAndEditTests
     End Sub
 #End Region
 
-#Region "K72 Undo"
+#Region "Undo"
     <Test>
     Public Sub UndoAndRedoAnInsertedText()
         NewStore()
@@ -268,7 +268,7 @@ Public Class ViewAndEditTests
     End Sub
 #End Region
 
-#Region "V66-V70 Views, selection, properties, status bar, ruler"
+#Region "Views, selection, properties, status bar, ruler"
     ''' <summary>Opens the View menu (its check marks) and clicks an item of it.</summary>
     Private Shared Sub ViewClick(ByVal iForm As RDfMain, ByVal iItem As String)
         Raise(iForm, "mnuView_Popup", Nothing, EventArgs.Empty)
