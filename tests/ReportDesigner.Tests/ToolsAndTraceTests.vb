@@ -63,7 +63,7 @@ Public Class ToolsAndTraceTests
         Return RDReportCommon.cRDBlock(RDReportCommon.Report.getDynamicBlocks.Item(1)).GetRows.Count
     End Function
 
-    ' T22: an unsaved report is refused (error 934); once saved, its URL goes to the browser.
+    ' An unsaved report is refused (error 934); once saved, its URL goes to the browser.
     <Test>
     Public Sub ExecuteLaunchesTheSavedReport()
         mStore = NewStore(True)
@@ -83,7 +83,7 @@ Public Class ToolsAndTraceTests
         Assert.AreNotEqual(Launched(0), Launched(1))
     End Sub
 
-    ' T23: the print version is the PDF export of the saved report, landscape when the page is.
+    ' The print version is the PDF export of the saved report, landscape when the page is.
     <Test>
     Public Sub PrintVersionExportsPdf()
         mStore = NewStore(True)
@@ -98,7 +98,7 @@ Public Class ToolsAndTraceTests
         StringAssert.Contains("&BI_COMMAND_1-PAPER_ORIENTATION=LANDSCAPE", Launched(1))
     End Sub
 
-    ' T24: publishing "into role" puts the report into the user's favourites.
+    ' Publishing "into role" puts the report into the user's favourites.
     <Test>
     Public Sub PublishIntoRoleAddsAFavourite()
         mStore = NewStore(True)
@@ -113,7 +113,7 @@ Public Class ToolsAndTraceTests
         Assert.AreEqual("RD_TOOLS3 text", lEntry.GetAttribute("text"))
     End Sub
 
-    ' T25, T26: the portal export starts the broadcaster's wizard; the broadcaster itself starts plain.
+    ' The portal export starts the broadcaster's wizard; the broadcaster itself starts plain.
     <Test>
     Public Sub PublishIntoPortalAndBroadcasterLaunchTheBroadcaster()
         mStore = NewStore(True)
@@ -126,7 +126,7 @@ Public Class ToolsAndTraceTests
         StringAssert.Contains("/bw/broadcaster?type=BiReport3&object=RD_TOOLS4&language=", Launched(1))
     End Sub
 
-    ' T27: the query designer opens the query of the report's data provider; where it is not
+    ' The query designer opens the query of the report's data provider; where it is not
     ' installed, error 602 says so.
     <Test>
     Public Sub QueryDesignerOpensTheQuery()
@@ -146,7 +146,7 @@ Public Class ToolsAndTraceTests
         StringAssert.Contains("not installed", lSay)
     End Sub
 
-    ' T28: the web analyzer gets the query view as a query view.
+    ' The web analyzer gets the query view as a query view.
     <Test>
     Public Sub WebAnalyzerOpensTheQueryView()
         mStore = NewStore(True)
@@ -154,7 +154,7 @@ Public Class ToolsAndTraceTests
         StringAssert.Contains("/bw/launch?type=QueryView&object=RD_SALES_VIEW&", Launched(0))
     End Sub
 
-    ' T29: help opens the documentation URL through the launcher; offline there is none (error 723).
+    ' Help opens the documentation URL through the launcher; offline there is none (error 723).
     <Test>
     Public Sub OnlineHelpOpensTheDocumentation()
         mStore = NewStore(True)
@@ -162,7 +162,7 @@ Public Class ToolsAndTraceTests
         StringAssert.Contains("/bw/docu?topic=RD_ReportDesigner", Launched(0))
     End Sub
 
-    ' T30: the about box names the front end's version and the backend's release.
+    ' The about box names the front end's version and the backend's release.
     <Test>
     Public Sub AboutBoxShowsBothVersions()
         mStore = NewStore(True)
@@ -175,7 +175,7 @@ Public Class ToolsAndTraceTests
         StringAssert.Contains("Backend release 70118", lSay)
     End Sub
 
-    ' R73: clicks on context menus while recording go to the trace file with their dialog answers.
+    ' Clicks on context menus while recording go to the trace file with their dialog answers.
     <Test>
     Public Sub RecordWritesTheTrace()
         mStore = NewStore()
@@ -211,7 +211,7 @@ Public Class ToolsAndTraceTests
         Return Directory.GetFiles(Path.Combine(mStore, "Traces"), "*.trc", SearchOption.AllDirectories)(0)
     End Function
 
-    ' R74: the replay starts from the recorded report, repeats the steps and gets the same report.
+    ' The replay starts from the recorded report, repeats the steps and gets the same report.
     <Test>
     Public Sub ReplayGivesTheRecordedReport()
         mStore = NewStore()
@@ -260,7 +260,7 @@ Public Class ToolsAndTraceTests
         Assert.AreEqual("Sales Structure", lText)
     End Sub
 
-    ' R74: a replay that differs from the reference is reported with its differences; the trace
+    ' A replay that differs from the reference is reported with its differences; the trace
     ' report's "Update References" then takes the new output as reference.
     <Test>
     Public Sub ReplayReportsDifferencesAndUpdatesReferences()
