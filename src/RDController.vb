@@ -127,7 +127,7 @@ Public Class RDController
         Log.Push(Log.Level.Trace, "Init Report")
         RDReportCommon.ClearCommon()
         ' 31 is the current format version and the upper bound of CheckVersion.
-        RDReportCommon.Version = 31
+        RDReportCommon.Version = RDConstants.gcMaxSaveVersion
         RDGridRepository.Clear()
         PageSetup()
         initThemes()
@@ -902,7 +902,7 @@ Public Class RDController
                 End If
             Next
 
-            RDReportCommon.Version = 31 ' needs to be reset to default value to in order to serialize the latest version
+            RDReportCommon.Version = RDConstants.gcMaxSaveVersion ' needs to be reset to default value to in order to serialize the latest version
 
             Return RDReportCommon.SerializeXMLDocument
 
@@ -1007,14 +1007,14 @@ Public Class RDController
 
         'Deserialization has to be independent of content or old data
 
-        RDReportCommon.Version = 31
+        RDReportCommon.Version = RDConstants.gcMaxSaveVersion
 
         ' Runs after the report body exists. The backend texts in pErptTexts, which LoadReport
         ' sets before DeSerialize, can then be matched to its text components.
         RDReportCommon.UpdateReportTexts()
         SetReportTexts(pErptTexts) ' set backend values
         Catch
-            RDReportCommon.Version = 31
+            RDReportCommon.Version = RDConstants.gcMaxSaveVersion
             RDCommon.SuppressEvents = lSuppressEvents
             Throw
         End Try
@@ -2046,7 +2046,7 @@ Public Class RDController
         If lVersion < 1 Then
             Message.Error("", GetTextFromBW("728", "Report Version is not valid:") & " """ & lVersion & """")
             Return False
-        ElseIf lVersion > 31 Then
+        ElseIf lVersion > RDConstants.gcMaxSaveVersion Then
             Message.Error("", _
                           GetTextFromBW("729", "This Enterprise Report was edited with a more recent version of Report Designer.") & _
                           vbNewLine & GetTextFromBW("730", "Please upgrade BEx Frontend/Report Designer in order to open this Enterprise Report."))
@@ -2106,7 +2106,7 @@ Public Class RDController
         ' merged cells and a chart gives 25, not 23. Without any listed feature the base is 22, or
         ' 9 on older backends.
         If Info.Backend.isMinimumSP10 Then
-            lVersion = 22
+            lVersion = RDConstants.gcMinSaveVersion
             ' Versions 30 and 31 are only chosen when the backend meets the "70118" level.
             If Info.Backend.isEHPMinSP("70118") Then
                 If CheckForLangDepTexts(True) Then
