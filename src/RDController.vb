@@ -993,26 +993,26 @@ Public Class RDController
         RDCommon.SuppressEvents = True
 
         Try
-        ' Formats and query metadata are read before the report body, because the report refers to
-        ' both.
-        RDReportCommon.RDFormats.Deserialize(lRTE.SelectSingleNode("Formats"))
-        RDReportCommon.Deserialize(DirectCast(lRTE.SelectSingleNode("QueryMetaData"), XmlElement))
-        'TEXTS MUST ALWAYS be deserialized last
+            ' Formats and query metadata are read before the report body, because the report refers to
+            ' both.
+            RDReportCommon.RDFormats.Deserialize(lRTE.SelectSingleNode("Formats"))
+            RDReportCommon.Deserialize(DirectCast(lRTE.SelectSingleNode("QueryMetaData"), XmlElement))
+            'TEXTS MUST ALWAYS be deserialized last
 
-        Log.Push(Log.Level.Trace, "Deserialize Report Start")
-        mReport.Deserialize(DirectCast(lRTE.SelectSingleNode("Report"), XmlElement))
-        Log.Push(Log.Level.Trace, "Deserialize Report End")
+            Log.Push(Log.Level.Trace, "Deserialize Report Start")
+            mReport.Deserialize(DirectCast(lRTE.SelectSingleNode("Report"), XmlElement))
+            Log.Push(Log.Level.Trace, "Deserialize Report End")
 
-        RDReportCommon.SerializeXMLDocument = Nothing
+            RDReportCommon.SerializeXMLDocument = Nothing
 
-        'Deserialization has to be independent of content or old data
+            'Deserialization has to be independent of content or old data
 
-        RDReportCommon.Version = RDConstants.gcMaxSaveVersion
+            RDReportCommon.Version = RDConstants.gcMaxSaveVersion
 
-        ' Runs after the report body exists. The backend texts in pErptTexts, which LoadReport
-        ' sets before DeSerialize, can then be matched to its text components.
-        RDReportCommon.UpdateReportTexts()
-        SetReportTexts(pErptTexts) ' set backend values
+            ' Runs after the report body exists. The backend texts in pErptTexts, which LoadReport
+            ' sets before DeSerialize, can then be matched to its text components.
+            RDReportCommon.UpdateReportTexts()
+            SetReportTexts(pErptTexts) ' set backend values
         Catch
             RDReportCommon.Version = RDConstants.gcMaxSaveVersion
             RDCommon.SuppressEvents = lSuppressEvents
