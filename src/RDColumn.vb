@@ -1013,7 +1013,7 @@ Public Class RDColumn
             ' The width is only written when it actually changes and stays positive. A block
             ' already wider than the printable area by more than this column's width yields zero
             ' or less, and nothing happens.
-            If CBool(Width <> lNewWidth) And lNewWidth > 0 Then
+            If Width <> lNewWidth And lNewWidth > 0 Then
                 Width = lNewWidth
                 Call OnElementChanged(RedrawMode.Grid, GetCorrespondingBlock)
             End If

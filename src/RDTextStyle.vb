@@ -1265,7 +1265,7 @@ Partial Public Class RDTextStyle
         pTextColor = RDReportCommon.ColorFromHTML(iNode.SelectSingleNode("TextColor").InnerText)           ' Text Color (Color)
         pBackgroundColor = RDReportCommon.ColorFromHTML(iNode.SelectSingleNode("BackgroundColor").InnerText)      ' BackgroundColor (Color)
 
-        pWrapping = CBool(iNode.SelectSingleNode("Wrapping").InnerText = "True")                ' Wrapping Text (Boolean)
+        pWrapping = (iNode.SelectSingleNode("Wrapping").InnerText = "True")                ' Wrapping Text (Boolean)
 
 
         ' Without an RD attribute the value counts as user-defined. This matches
@@ -1276,32 +1276,32 @@ Partial Public Class RDTextStyle
             Me.UserDefinedFontFamily = True
         End If
         If iNode.SelectSingleNode("FontSize").Attributes.GetNamedItem("RD") IsNot Nothing Then
-            Me.UserDefinedFontSize = CBool(iNode.SelectSingleNode("FontSize").Attributes.GetNamedItem("RD").Value = "True")
+            Me.UserDefinedFontSize = (iNode.SelectSingleNode("FontSize").Attributes.GetNamedItem("RD").Value = "True")
         Else
             Me.UserDefinedFontSize = True
         End If
         If iNode.SelectSingleNode("FontStyle").Attributes.GetNamedItem("RD") IsNot Nothing Then
-            Me.UserDefinedFontStyle = CBool(iNode.SelectSingleNode("FontStyle").Attributes.GetNamedItem("RD").Value = "True")
+            Me.UserDefinedFontStyle = (iNode.SelectSingleNode("FontStyle").Attributes.GetNamedItem("RD").Value = "True")
         Else
             Me.UserDefinedFontStyle = True
         End If
         If iNode.SelectSingleNode("FontWeight").Attributes.GetNamedItem("RD") IsNot Nothing Then
-            Me.UserDefinedFontWeight = CBool(iNode.SelectSingleNode("FontWeight").Attributes.GetNamedItem("RD").Value = "True")
+            Me.UserDefinedFontWeight = (iNode.SelectSingleNode("FontWeight").Attributes.GetNamedItem("RD").Value = "True")
         Else
             Me.UserDefinedFontWeight = True
         End If
         If iNode.SelectSingleNode("TextColor").Attributes.GetNamedItem("RD") IsNot Nothing Then
-            Me.UserDefinedTextColor = CBool(iNode.SelectSingleNode("TextColor").Attributes.GetNamedItem("RD").Value = "True")
+            Me.UserDefinedTextColor = (iNode.SelectSingleNode("TextColor").Attributes.GetNamedItem("RD").Value = "True")
         Else
             Me.UserDefinedTextColor = True
         End If
         If iNode.SelectSingleNode("BackgroundColor").Attributes.GetNamedItem("RD") IsNot Nothing Then
-            Me.UserDefinedBackgroundColor = CBool(iNode.SelectSingleNode("BackgroundColor").Attributes.GetNamedItem("RD").Value = "True")
+            Me.UserDefinedBackgroundColor = (iNode.SelectSingleNode("BackgroundColor").Attributes.GetNamedItem("RD").Value = "True")
         Else
             Me.UserDefinedBackgroundColor = True
         End If
         If iNode.SelectSingleNode("Wrapping").Attributes.GetNamedItem("RD") IsNot Nothing Then
-            Me.UserDefinedWrapping = CBool(iNode.SelectSingleNode("Wrapping").Attributes.GetNamedItem("RD").Value = "True")
+            Me.UserDefinedWrapping = (iNode.SelectSingleNode("Wrapping").Attributes.GetNamedItem("RD").Value = "True")
         Else
             Me.UserDefinedWrapping = True
         End If
