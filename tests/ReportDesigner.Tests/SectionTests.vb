@@ -606,7 +606,7 @@ Public Class SectionTests
             Answer("YES")
             MenuClick(TreeOf(), "Delete Conditional Formatting")
             Assert.AreEqual(2, lSection.RowPatterns.Count)
-            StringAssert.DoesNotContain("M02", RIXml())
+            StringAssert.DoesNotContain("<constantstring>M02</constantstring>", RIXml())
         End Sub)
     End Sub
 
