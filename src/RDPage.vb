@@ -742,7 +742,7 @@ Partial Public Class RDPage
     Private Sub ClearBlocks()
         Dim lControl As Control
         Dim lGrid As RDGridDyn
-        Dim lStaticGri As RDGridStatic
+        Dim lStaticGrid As RDGridStatic
         Dim lBlockCount As Integer
 
         Log.Push(Log.Level.InOut, "Clear Blocks", Nothing)
@@ -765,11 +765,11 @@ Partial Public Class RDPage
                 lControl.Dispose()
                 lControl = Nothing
             ElseIf TypeOf (lControl) Is RDGridStatic Then
-                lStaticGri = CType(lControl, RDGridStatic)
-                lStaticGri.RDGrid1.RemoveAllControlsOnGrid()
-                RemoveHandler ClearSelection, AddressOf lStaticGri.ClearSelection
-                RemoveHandler lStaticGri.RDGrid1.Leave, AddressOf pGrid_LostFocus
-                RemoveHandler lStaticGri.RDGrid1.Enter, AddressOf pGrid_GotFocus
+                lStaticGrid = CType(lControl, RDGridStatic)
+                lStaticGrid.RDGrid1.RemoveAllControlsOnGrid()
+                RemoveHandler ClearSelection, AddressOf lStaticGrid.ClearSelection
+                RemoveHandler lStaticGrid.RDGrid1.Leave, AddressOf pGrid_LostFocus
+                RemoveHandler lStaticGrid.RDGrid1.Enter, AddressOf pGrid_GotFocus
                 lControl.Hide()
                 Controls.Remove(lControl)
                 lControl.Dispose()
