@@ -202,8 +202,7 @@ Public Class Message
         If Log.Trace.UnitTestsMode Then
             Throw New Exception(CStr(Prompt))
         Else
-            Dim lMsgBoxResult As MsgBoxResult = Interaction.MsgBox(Prompt, Buttons, Title)
-            Return lMsgBoxResult
+            Return Interaction.MsgBox(Prompt, Buttons, Title)
         End If
     End Function
 
