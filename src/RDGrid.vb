@@ -19,10 +19,6 @@ Partial Public Class RDGrid
     ''' handlers then do not write back to the model.
     ''' </summary>
     Private pUpdating As Boolean
-    ''' <summary>
-    ''' True while SelectElement adds the children of a non-contiguous selection.
-    ''' </summary>
-    Private pSelectingChildren As Boolean
     Private pCurSelection As RDSelection
     Private pBlock As RDBlock
 
@@ -1126,12 +1122,12 @@ Partial Public Class RDGrid
     End Sub
 
 #Region "Synchronize Grid"
-    Public Function SelectElement(ByVal iElement As IRD_Element) As Boolean
+    Public Function SelectElement(ByVal iElement As IRD_Element, Optional ByVal iAddToSelection As Boolean = False) As Boolean
         Dim lElementCoordinates As RDCommon.GridCordinates
 
         ' Any previous selection is cleared first, except for the children of a non-contiguous
         ' selection, so each top-level call replaces the grid selection.
-        If Not pSelectingChildren Then ClearSelection()
+        If Not iAddToSelection Then ClearSelection()
 
         Log.Trace.Assert(Block IsNot Nothing, "No information provided")
 
@@ -1156,16 +1152,10 @@ Partial Public Class RDGrid
 
                 ElseIf lSel.Type = RDSelection.myType.NonContiguous Then
 
-                    Dim lWasSelectingChildren As Boolean = pSelectingChildren
-                    pSelectingChildren = True
-                    Try
-                        For Each lElementKeyValuePair As DictionaryEntry In lSel.GetChildCollection
-                            Dim lRDElement As IRD_Element = CType(lElementKeyValuePair.Value, IRD_Element)
-                            lIsBlockInGrid = lIsBlockInGrid And SelectElement(lRDElement)
-                        Next
-                    Finally
-                        pSelectingChildren = lWasSelectingChildren
-                    End Try
+                    For Each lElementKeyValuePair As DictionaryEntry In lSel.GetChildCollection
+                        Dim lRDElement As IRD_Element = CType(lElementKeyValuePair.Value, IRD_Element)
+                        lIsBlockInGrid = lIsBlockInGrid And SelectElement(lRDElement, True)
+                    Next
                     SelectElement = lIsBlockInGrid
                 Else
                     Log.Debug.Fail("try to optimize!", "")
