@@ -3042,6 +3042,7 @@ Public Partial Class RDControl
             Dim lRDSelection As RDSelection = Me.mMainDocument.CurrentSelection
             If lRDSelection Is Nothing Then Exit Sub
             Dim lUndo As RDReportCommon.RDCommandParams
+            Dim lFormat As RDFormat = Nothing
 
             If iCmdId = "cmdFillColor" Then
                 Dim myVisibleColor As Color = lRDSelection.VisibleFormat.BackgroundColor
@@ -3052,7 +3053,7 @@ Public Partial Class RDControl
                 Else
                     Exit Sub
                 End If
-                Dim lFormat As RDFormat = lRDSelection.FormatForToolbarCommands
+                lFormat = lRDSelection.FormatForToolbarCommands
                 lUndo = FormatUndoParams(lRDSelection)
                 lFormat.UndoString = "Background Color"
                 lFormat.BackgroundColor = lColor
@@ -3063,7 +3064,7 @@ Public Partial Class RDControl
                 Else
                     Exit Sub
                 End If
-                Dim lFormat As RDFormat = lRDSelection.FormatForToolbarCommands
+                lFormat = lRDSelection.FormatForToolbarCommands
                 lUndo = FormatUndoParams(lRDSelection)
                 lFormat.UndoString = "Text Color"
                 lFormat.TextColor = lColor
@@ -3071,7 +3072,7 @@ Public Partial Class RDControl
 
             'Format change could change the cell height.
 
-            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, FormatCommand(lRDSelection, lUndo, If(iCmdId = "cmdFontColor", "Text Color", "Background Color")))
+            RDReportCommon.OnElementChanged(RDCommon.RedrawMode.Formatting Or RDCommon.RedrawMode.Properties, lRDSelection, FormatCommand(lRDSelection, lUndo, lFormat.UndoString))
 
         Catch ex As Exception
             Debug.Exception(ex)
