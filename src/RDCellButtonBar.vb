@@ -218,6 +218,9 @@ Partial Public Class RDCellButtonBar
     Friend WithEvents pnlBottom As New System.Windows.Forms.Panel
 
     Private Sub Button1_doubleClick(ByVal sender As Object, ByVal e As System.EventArgs)
+        ' Events are suppressed during editing and restored to their previous value
+        ' afterwards, also when the editing throws.
+        Dim lsave As Boolean = RDCommon.SuppressEvents
         Try
             Log.Push(Log.Level.Info, "Button1_doubleClick", Nothing)
             Dim lComp As RDCellComponent = CType(CType(sender, Control).Tag, RDCellComponent)
@@ -225,9 +228,6 @@ Partial Public Class RDCellButtonBar
             If lComp Is Nothing Then
                 Return
             End If
-            ' Events are suppressed during editing and restored to their previous value
-            ' afterwards.
-            Dim lsave As Boolean = RDCommon.SuppressEvents
             RDCommon.SuppressEvents = True
             If lComp.Type = RDCellComponent.eComponentType.CustomText Then
                 ActivateTextControl(lComp)
@@ -236,6 +236,7 @@ Partial Public Class RDCellButtonBar
             End If
             RDCommon.SuppressEvents = lsave
         Catch ex As Exception
+            RDCommon.SuppressEvents = lsave
             Log.Trace.Exception(ex, Nothing)
         End Try
     End Sub
@@ -472,8 +473,10 @@ Partial Public Class RDCellButtonBar
                             pTextbox.SelectionStart = lCharStart
                             pTextbox.SelectionLength = 0
                         End If
-                        e.Handled = True
                     End If
+                    ' With the caret at the end or in empty text the key does nothing, and it never
+                    ' reaches the field delete below.
+                    e.Handled = True
                 ElseIf e.KeyCode = Keys.End Then
                     If (Control.ModifierKeys And Keys.Shift) <> Keys.Shift Then
                         pTextbox.SelectionStart = pTextbox.Text.Length
@@ -502,11 +505,12 @@ Partial Public Class RDCellButtonBar
             End If
 
             ' Also reached while editing when the textbox branch left the key unhandled. An
-            ' example is Delete with the caret at the end of the text.
+            ' example is Left with the caret at the start of the text.
             If Not e.Handled Then
                 If e.KeyCode = Keys.Delete Then
                     Dim lField As Control = CurrentSelectedField
-                    If lField Is Nothing Then
+                    ' The selection is shared by all bars; a field of another bar is not this cell's.
+                    If lField Is Nothing OrElse lField.Parent IsNot Me Then
                         Return
                     End If
                     ' Shift held skips the confirmation. Answering No consumes the key without

@@ -172,7 +172,7 @@ Public Class RDGroup
             ' In a flat query with one row dimension, the level 1 child reaches the last level
             ' at once and builds only a detail section. It is flagged as a hierarchy level
             ' when that dimension has an active hierarchy.
-            RDReportCommon.cRDGroup(lDetail).CreateFromQuery(Me.Level + 1, , lDimension.HierarchyActive)
+            RDReportCommon.cRDGroup(lDetail).CreateFromQuery(Me.Level + 1, , lDimension IsNot Nothing AndAlso lDimension.HierarchyActive)
             pDetails.Add(lDetail)
             Me.GetCorrespondingBlock.Groups.Add(lDetail.Guid, lDetail)
         End If

@@ -344,7 +344,7 @@ Public Class RDReportCommon
     End Property
 
     'Reference to the keyfigures dimension
-    Friend Shared Property KeyFigDimension(ByVal iQuerID As String) As RDDimension
+    Friend Shared Property KeyFigDimension(ByVal iQuerID As Integer) As RDDimension
         Get
             Return DirectCast(RDReportCommon.pQueries(iQuerID), RDQuery).KeyFigDimension
         End Get
@@ -788,11 +788,11 @@ Public Class RDReportCommon
     ''' <returns>the created Block</returns>
     ''' <remarks></remarks>
     Public Shared Function CreateBlockAndGenerateCatalogBWFieldsAndFilterElementsForQuery(ByVal iQuery As RDQuery, ByVal iKeepBlockInCollections As Boolean) As RDBlock
+        ' Restores the previous value rather than False, so a caller that had already
+        ' suppressed events keeps them suppressed.
+        Dim iOld As Boolean = RDCommon.SuppressEvents
         Try
             Dim LBlock As New RDBlock("dynamic")
-            ' Restores the previous value rather than False, so a caller that had already
-            ' suppressed events keeps them suppressed.
-            Dim iOld As Boolean = RDCommon.SuppressEvents
             ' Suppressing events stops ElementChanged from firing for every element the temporary
             ' block creates.
             RDCommon.SuppressEvents = True
@@ -821,6 +821,7 @@ Public Class RDReportCommon
             Return LBlock
         Catch ex As Exception
             Log.Trace.Exception(ex, Nothing)
+            RDCommon.SuppressEvents = iOld
             ' Any exception yields Nothing instead of a block.
             Return Nothing
         End Try

@@ -302,9 +302,9 @@ Public Class RDThreadController
 
     Private Sub RunOnElementChanged1()
         While Not (True = False)
-            ' While events are suppressed the queue is left untouched, and entries wait until
-            ' suppression ends.
-            If RDCommon.SuppressEvents = True Then
+            ' While events are suppressed or the thread is suspended the queue is left untouched,
+            ' and entries wait until suppression ends or Restore.
+            If RDCommon.SuppressEvents = True Or mSuspendOnElementChanged = True Then
                 Log.Push(Log.Level.Debug, "Thread: Suppressed: RunOnElementChanged skipped")
             Else
                 ' Takes one entry per 50 ms tick. For example, 20 queued changes take at least 1

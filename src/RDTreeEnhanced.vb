@@ -228,7 +228,7 @@ Partial Public Class RDTreeEnhanced
                             CType(lTargetNode.Tag, RDCell).Components.InsertAt(CType(iDragObj.GetObject, IRD_Element), CType(iDragObj.GetObject, RDCellComponent).PositionInCollection)
                             RDReportCommon.OnElementChanged(RDCommon.RedrawMode.completeReportTreeAndSelection, CType(iDragObj.GetObject, IRD_Element), Nothing)
                         ElseIf TypeOf lTargetNode.Tag Is RDCellComponent Then
-                            CType(lTargetNode.Tag, RDCell).Components.InsertAt(CType(iDragObj.GetObject, IRD_Element), CType(lTargetNode.Tag, RDCellComponent).PositionInCollection)
+                            CType(CType(lTargetNode.Tag, RDCellComponent).Parent, RDCell).Components.InsertAt(CType(iDragObj.GetObject, IRD_Element), CType(lTargetNode.Tag, RDCellComponent).PositionInCollection)
                             RDReportCommon.OnElementChanged(RDCommon.RedrawMode.completeReportTreeAndSelection, CType(iDragObj.GetObject, IRD_Element), Nothing)
                         End If
                     ' A drop below a node is handled like a drop on or above it, except that a component lands after its target.
@@ -238,7 +238,7 @@ Partial Public Class RDTreeEnhanced
                             CType(lTargetNode.Tag, RDCell).Components.InsertAt(CType(iDragObj.GetObject, IRD_Element), CType(iDragObj.GetObject, RDCellComponent).PositionInCollection)
                             RDReportCommon.OnElementChanged(RDCommon.RedrawMode.completeReportTreeAndSelection, CType(iDragObj.GetObject, IRD_Element), Nothing)
                         ElseIf TypeOf lTargetNode.Tag Is RDCellComponent Then
-                            CType(lTargetNode.Tag, RDCell).Components.InsertAt(CType(iDragObj.GetObject, IRD_Element), CType(lTargetNode.Tag, RDCellComponent).PositionInCollection + 1)
+                            CType(CType(lTargetNode.Tag, RDCellComponent).Parent, RDCell).Components.InsertAt(CType(iDragObj.GetObject, IRD_Element), CType(lTargetNode.Tag, RDCellComponent).PositionInCollection + 1)
                             RDReportCommon.OnElementChanged(RDCommon.RedrawMode.completeReportTreeAndSelection, CType(iDragObj.GetObject, IRD_Element), Nothing)
                         End If
                     Case Else

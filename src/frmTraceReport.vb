@@ -89,9 +89,9 @@ Partial Public Class frmTraceReport
                 ' contain that segment.
                 Dim lTargetFile As String = lOutputFile.Replace("\OUTPUT\", "\REFERENCES\")
                 Dim lData As String = BExFileServices.FileToStringFN(lOutputFile)
-                ' The check is case-sensitive: "Exception" does not block the copy. A file read as
+                ' The check ignores case, so "Exception" blocks the copy too. A file read as
                 ' Nothing is still copied.
-                If lData Is Nothing OrElse lData.IndexOf("exception") <= -1 Then
+                If lData Is Nothing OrElse lData.IndexOf("exception", StringComparison.OrdinalIgnoreCase) <= -1 Then
                     ' Perforce opens an existing file with edit and a new one with add. Running
                     ' both covers either case. Edit comes before the write so a tracked file is
                     ' writable first.

@@ -371,6 +371,31 @@ Public Class CellContentTests
                                             Log.Trace.Unit.InputString = "YES"
                                             KeyOn(lField, Keys.Delete)
                                             Assert.AreEqual(0, lCell.Components.Count, "Delete key")
+                                            ' a field selected in one bar: Delete on another cell's open bar asks nothing and deletes nothing
+                                            Dim lQuantityCell As RDCell = CellAt(2, 4)
+                                            SelectCell(f, lQuantityCell)
+                                            KeyOnGrid(f, lQuantityCell, Keys.F2)
+                                            Raise(Find(Of Button)(BarOf(f, lQuantityCell), Function(b) b.Tag Is Comp(lQuantityCell)), "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+                                            Dim lOther As RDCell = CellAt(2, 3)
+                                            SelectCell(f, lOther)
+                                            KeyOnGrid(f, lOther, Keys.F2)
+                                            Log.Trace.Unit.SomethingToSay = ""
+                                            Log.Trace.Unit.InputString = "YES"
+                                            KeyOnGrid(f, lOther, Keys.Delete)
+                                            Assert.AreEqual("", Log.Trace.Unit.SomethingToSay)
+                                            Assert.AreEqual(1, lQuantityCell.Components.Count)
+                                            ' Delete in a text being edited, with the caret at its end, deletes no field
+                                            Click(f.cmdInsertText)
+                                            TypeInCell(f, lOther, "Note")
+                                            KeyOnGrid(f, lOther, Keys.F2)
+                                            Dim lNote As Button = Find(Of Button)(BarOf(f, lOther), Function(b) b.Tag Is Comp(lOther))
+                                            Raise(lNote, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+                                            Raise(lNote, "OnDoubleClick", EventArgs.Empty)
+                                            Dim lBox As TextBox = BarOf(f, lOther).pTextbox
+                                            lBox.SelectionStart = lBox.Text.Length
+                                            Log.Trace.Unit.InputString = "YES"
+                                            Raise(lBox, "OnKeyDown", New KeyEventArgs(Keys.Delete))
+                                            Assert.AreEqual(1, lOther.Components.Count, "Delete at the end of a text")
                                         End Sub)
     End Sub
 

@@ -280,11 +280,14 @@ Public Class ToolsAndTraceTests
                                         End Sub)
         StringAssert.StartsWith("TRACE NOT OK", lSay)
         StringAssert.StartsWith("line ", File.ReadAllText(Path.Combine(lFolder, "DIFF.txt")))
+        ' an output that holds an exception, whatever its case, is no reference
+        File.WriteAllText(Path.Combine(lFolder, "OUTPUT", "ERROR.txt"), "System.NullReferenceException")
         Using lForm As New frmTraceReport
             lForm.FinalizeTest(lFolder, Path.GetFileName(lFolder), Path.Combine(lFolder, "DIFF.txt"), False)
             GetType(frmTraceReport).GetMethod("lblUpdaterefs_LinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lForm, New Object() {Nothing, Nothing})
         End Using
         Assert.AreEqual(File.ReadAllText(Path.Combine(lFolder, "OUTPUT", "REPORT.xml")), File.ReadAllText(Path.Combine(lFolder, "REFERENCES", "REPORT.xml")))
+        Assert.IsFalse(File.Exists(Path.Combine(lFolder, "REFERENCES", "ERROR.txt")))
     End Sub
 
     ' R75: in unit-test mode the dialogs take their answers from the input channel and say their
