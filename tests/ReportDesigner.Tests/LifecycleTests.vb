@@ -330,6 +330,15 @@ Public Class LifecycleTests
                             Answer("RPT_ONE", "Regions")
                             Click(f.cmdSave)
                             f.RDControl.InsertDPFromBExTool("KM_ENTERPRISEREPORTING", False)
+                            ' while the threads are suspended for the prompt, a queued change waits for Restore
+                            Dim lQueue As ArrayList = CType(GetType(RDThreadController).GetField("mElementInformationStack", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(RDThreadController.Instance), ArrayList)
+                            RDThreadController.Instance.Suspend()
+                            RDThreadController.Instance.SetElementInformation(RDCommon.RedrawMode.None, Nothing, Nothing)
+                            Settle(300)
+                            Assert.AreEqual(1, lQueue.Count)
+                            RDThreadController.Instance.Restore()
+                            Settle(300)
+                            Assert.AreEqual(0, lQueue.Count)
                             Log.Trace.Unit.InputString = "CANCEL"
                             f.Close()
                             Settle()
